@@ -1,0 +1,10 @@
+Public Class JwtToken
+    Public Property accessToken As String
+    Public Property expiration As Date
+    Public Function hasTokenTime() As Boolean
+        ' Minutes from expiration to now. This is negative before expiration, so a future
+        ' expiration returns True.
+        Dim day = DateDiff(DateInterval.Minute, expiration, Date.Now)
+        Return day < 1400 'bir günden az ise gecerli token var
+    End Function
+End Class
