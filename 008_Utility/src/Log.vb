@@ -18,7 +18,7 @@ Public Class Log
     ''' Always returns False, whatever the logging outcome. Any exception raised while writing the
     ''' log is swallowed here.
     ''' </summary>
-    Public Function y(ByRef hatan As String, Optional nerden As String = "") As Boolean
+    Public Function Log(ByRef hatan As String, Optional nerden As String = "") As Boolean
         Try
             LogFile.GetInstance.Log(hatan, nerden)
         Catch ex As Exception

@@ -14,7 +14,7 @@ Public Class NameParts
     Public Function IsValid() As Boolean
 
         ' OrElse stops at the first true test. "ab"/"cd" is valid, while "a"/"cd" is not.
-        If ExEmpty(FirstName) OrElse ExEmpty(LastName) OrElse FirstName.Length < 2 OrElse LastName.Length < 2 Then
+        If FirstName.ExEmpty OrElse LastName.ExEmpty OrElse FirstName.Length < 2 OrElse LastName.Length < 2 Then
             Return False
         End If
         Return True
