@@ -7,3 +7,11 @@ Public Class TrendYolProduct
     Public Property ingredients As List(Of Ingredient)
     Public Property modifierGroups As List(Of ModifierGroup)
 End Class
+Public Class Section
+End Class
+Public Class Product
+End Class
+Public Class Ingredient
+End Class
+Public Class ModifierGroup
+End Class

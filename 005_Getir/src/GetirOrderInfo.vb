@@ -169,7 +169,7 @@ Public Class CancelOption
 
 End Class
 
-Public Class Restorant
+Public Class Restaurant
 	Public Property id As String
 	Public Property averagePreparationTime As Integer
 	Public Property status As Integer

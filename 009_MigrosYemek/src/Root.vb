@@ -88,3 +88,5 @@ Public Class ResponseStoreMenu
     Public Property errorMessage As Object
     Public Property validatonErrorMessages As Object
 End Class
+Public Class Datum
+End Class
