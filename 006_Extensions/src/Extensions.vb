@@ -429,7 +429,7 @@ Public Module Extensions
             ' The path is relative, so it resolves against the current directory. An existing file
             ' is never overwritten, and any failure, such as a missing Log folder, is silently
             ' ignored.
-            Dim filename = "Log\" & firma & "-" & id & ".json"
+            Dim filename = IO.Path.Combine("Log", firma & "-" & id & ".json")
             If Not System.IO.File.Exists(filename) Then
                 System.IO.File.WriteAllText(filename, json)
             End If
@@ -457,7 +457,7 @@ Public Module Extensions
     Public Function ExFileToItem(Of T)(value As T, id As String, firma As String) As T
         Try
             Dim content As String = String.Empty
-            Dim filename = "Log\" & firma & "-" & id & ".json"
+            Dim filename = IO.Path.Combine("Log", firma & "-" & id & ".json")
             If System.IO.File.Exists(filename) Then
                 content = System.IO.File.ReadAllText(filename)
             End If
