@@ -56,7 +56,7 @@ Public Class BrimezoOrderInfo
         If addressDoorNumber.ExNotEmpty Then tmp = tmp & " Daire :" & addressDoorNumber
         If addressDescription.ExNotEmpty Then tmp = tmp & " Tarif :" & addressDescription
 
-        If region.ExNotEmpty Then tmp = tmp & region
+        If region.ExNotEmpty Then tmp = tmp & " " & region
         If city.ExNotEmpty Then tmp = tmp & " / " & city
         Return tmp
     End Function
