@@ -88,7 +88,7 @@ namespace Solnonex
 
         private string _getErrorMessage(IRestResponse response, string responseString)
         {
-            var message = responseString == null || responseString.Length == 0 ? responseString : response.StatusCode.ToString();
+            var message = responseString == null || responseString.Length == 0 ? response.StatusCode.ToString() : responseString;
             return "Status : Solnonex kullanici bilgilerini kontrol ediniz " + message;
         }
 
