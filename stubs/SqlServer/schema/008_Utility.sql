@@ -1,0 +1,42 @@
+-- The accounting database's tables, columns and views that 008 Utility reads, as the SQL Server
+-- stand-in builds them at its start. Every schema/*.sql runs in name order, statement by statement
+-- (split at ';'), through the same T-SQL rewriting as the clients' batches.
+-- A stored procedure is a table of its name: columns named like its parameters ("@ID") are the keys,
+-- the others are what EXEC returns (EXEC P @ID=5 gives those columns of the rows whose "@ID" is 5).
+
+CREATE TABLE FIRMASABITLERI (DOVIZ_AD BIGINT, KALANI_SON_TAKSITE_EKLE BIT);
+
+CREATE TABLE BANKA_POS (ID BIGINT PRIMARY KEY, GECIS_GUNU INT, BANKA_GECIS_SEKLI INT);
+
+CREATE TABLE BANKA_KART (ID BIGINT PRIMARY KEY, KESIM_GUNU INT, SON_ODEME_GUNU INT);
+
+-- GUNAY is the day as yyyyMMdd.
+CREATE TABLE S_TATILMI (GUNAY INT PRIMARY KEY, TATILMI BIT);
+
+CREATE TABLE CARI (ID BIGINT PRIMARY KEY);
+
+CREATE TABLE FINANS_DETAY (KART_ALACAKLI BIGINT, KART_BORCLU BIGINT, TUTAR DECIMAL(18, 8), DOVIZ_AD BIGINT);
+CREATE INDEX FINANS_DETAY_KART_ALACAKLI ON FINANS_DETAY (KART_ALACAKLI);
+CREATE INDEX FINANS_DETAY_KART_BORCLU ON FINANS_DETAY (KART_BORCLU);
+
+-- Each account's credit and debit per currency; Util.CreateFinansDetayOzet leaves one account out.
+CREATE VIEW [dbo].[FINANS_DETAY_CARI_OZET]
+AS
+--ALACAKLAR
+SELECT FD.KART_ALACAKLI AS KART,
+       SUM(FD.TUTAR) AS ALACAK,
+       CONVERT(DECIMAL(18, 8), 0) AS BORC,
+       FD.DOVIZ_AD
+FROM   FINANS_DETAY AS FD WITH (INDEX(FINANS_DETAY_KART_ALACAKLI)) INNER JOIN
+       CARI ON CARI.ID = FD.KART_ALACAKLI
+GROUP BY FD.KART_ALACAKLI,FD.DOVIZ_AD
+
+UNION ALL
+--BORCLAR
+SELECT FD.KART_BORCLU AS KART,
+       CONVERT(DECIMAL(18, 8), 0) AS ALACAK,
+       SUM(FD.TUTAR) AS BORC,
+       FD.DOVIZ_AD
+FROM   FINANS_DETAY AS FD WITH (INDEX(FINANS_DETAY_KART_BORCLU)) INNER JOIN
+       CARI ON CARI.ID = FD.KART_BORCLU
+GROUP BY KART_BORCLU,FD.DOVIZ_AD;
