@@ -25,6 +25,15 @@ Public Class Enumlar
         ''' </summary>
         ADISYON = 4
 
+        ''' <summary>
+        ''' GetBelgeTuru: orders and unplanned print types are taken for invoices.
+        ''' </summary>
+        faturam = FATURA
+        ''' <summary>
+        ''' Return invoices (print types 10, 11).
+        ''' </summary>
+        iade = 5
+
     End Enum
     ''' <summary>
     ''' These numbers differ from EbelgeTuru for the same names: IRSALIYE is 1 here and 2 there.
@@ -90,6 +99,29 @@ Public Class Enumlar
         ''' Enum Değeri -> 9
         ''' </summary>
         HATA = 9
+
+        ''' <summary>
+        ''' Belge.FisBasimTipi: the stored FIS_BASIM_TIPI codes 3, 4, 5, 6, 8, 10, 11, 13 in rising
+        ''' order take the members above in their order; any other code is Yok.
+        ''' </summary>
+        Normal = E_FATURA
+        YazarkasaBon = E_ARSIV
+        DeftediptenIade = E_IHRACAT
+        YazarkasaFatura = E_YOLCU_BERABERINDE
+        DeftardaII = E_IRSALIYE
+        SerbestMeslekMakbuzu = E_MUSTAHSIL
+        ZiraatOdasıKapama = E_ARSIV_ELEKTRONIK
+        DeftardaI = E_INTERNET
+        Yok = HATA
+
+        ''' <summary>
+        ''' The print types the XML writers ask for. XmlInternet is the paper e-archive (KAGIT).
+        ''' </summary>
+        XmlTaxFree = E_YOLCU_BERABERINDE
+        XmlInternet = E_ARSIV
+        XmlArsiv = E_ARSIV_ELEKTRONIK
+        XmlArsivInternetSatisi = E_INTERNET
+        EarsivIstisna = E_YOLCU_BERABERINDE
     End Enum
     ''' <summary>
     ''' Casting a BelgeTipi of 6 to BelgeBasımTipi yields E_ARSIV_ELEKTRONIK, not an ADISYON member.
@@ -102,6 +134,27 @@ Public Class Enumlar
         E_IRSALIYE = 4
         E_MUSTAHSIL = 5
         ADISYON = 6
+
+        ''' <summary>
+        ''' XmlDonus: the folder of each kind. Export and tax-free invoices go to the invoice folder.
+        ''' </summary>
+        FATURA = E_FATURA
+        IADE_FATURA = E_IHRACAT
+        TEVKIFAT = E_YOLCU_BERABERINDE
+        E_ARSIV_FATURA = E_ARSIV
+        E_ADISYON = ADISYON
+
+        ''' <summary>
+        ''' The kinds the XML writers set.
+        ''' </summary>
+        InvoiceFatura = E_FATURA
+        Efatura = E_FATURA
+        CustomsTaxFree = E_YOLCU_BERABERINDE
+        InvoiceArsiv = E_ARSIV
+        EARSIVFATURA = E_ARSIV
+        Irsaliye = E_IRSALIYE
+        MustahsilMakbuzu = E_MUSTAHSIL
+        AdisyonTarh = ADISYON
     End Enum
     ''' <summary>
     ''' HATA sits at 5, between the other members, so the members after it continue from 6 upward.
@@ -147,6 +200,51 @@ Public Class Enumlar
 
         IDIS = 10
         YATIRIMTESVIK = 11
+
+        ''' <summary>
+        ''' The buyer types the XML writers ask for. An e-archive buyer has no e-invoice profile.
+        ''' </summary>
+        EArsivFatura = TANIMSIZ
+        Efatura = TICARIFATURA
+        KamuFatura = KAMU
+        TaxFree = YOLCU_BERABER
+        SgkEfaktura = SGK
+        SgkKamuEfatura = SGK
+        SgkIlac = ILAC_TIBBICIHAZ
+        IdisEfatura = IDIS
+        ''' <summary>
+        ''' Invoice type SGK.
+        ''' </summary>
+        PasaportEFatura = SGK
+        ''' <summary>
+        ''' Invoice type ISTISNA whatever the sub-type, as a YOLCUBERABERFATURA needs.
+        ''' </summary>
+        OzelMatrah = YOLCU_BERABER
+        ''' <summary>
+        ''' Sub-types 18, 21 recompute the waived VAT: Xml.4 tests the same with type 11.
+        ''' </summary>
+        IlacTemin = YATIRIMTESVIK
+        ''' <summary>
+        ''' SEVKIYATNO of the buyer, beside the lines' ETIKETNO.
+        ''' </summary>
+        Tedarikci = IDIS
+        MustahsilMakbuzu = 12
+
+        ''' <summary>
+        ''' AliciBilgileri.EFaturaTipId: the stored E_FATURA_TIP codes 0-3, 5-10 and the rest take
+        ''' the buyer types in the order GetXmlFatura tests them.
+        ''' </summary>
+        Posta = EArsivFatura
+        EPosta = Efatura
+        Elden = TEMELFATURA
+        Web = KamuFatura
+        Yurtici = IHRACAT
+        Diger = TaxFree
+        EMM = SgkEfaktura
+        Yok = SgkKamuEfatura
+        Kagit = SgkIlac
+        YurtDisi = IdisEfatura
+        Belirsiz = YATIRIMTESVIK
 
     End Enum
 
@@ -197,6 +295,31 @@ Public Class Enumlar
         ''' Enum Değeri -> 9
         ''' </summary>
         GAI = 9
+
+        Gib = 10
+        Logo = 11
+        LogoV3 = 12
+        Paraggrafix = 13
+        Nilvera = 14
+        Veriban = 15
+        Eloar = 16
+        QnbFinansBank = 17
+        Invoiceport = 18
+        Argela = 19
+        Camlica = 20
+    End Enum
+
+    ''' <summary>
+    ''' FIS_ALT_TIPI of SGK invoices, 6 to 12: the same groups as the SGK labels in Xml.3.
+    ''' </summary>
+    Public Enum BelgeAltTipi
+        Kira = 6
+        SgkAlacak = 7
+        SgkKamuGider = 8
+        SgkTed610 = 9
+        SgkTed791 = 10
+        SgkTed793 = 11
+        SgkDiger = 12
     End Enum
 
     ''' <summary>
