@@ -199,7 +199,7 @@ Public Class Belge
     ''' </summary>
     Public Function GetUid() As String
 
-        If Not _geciciUid.IsGuid Then
+        If Not Util.IsGuid(_geciciUid) Then
             _geciciUid = System.Guid.NewGuid.ToString
             DataLayer.GetInstance.SaveRow("UPDATE FIS SET E_FATURA_GIDIS_KODU_GECICI ='" & _geciciUid & "' WHERE ID = " & Id)
 
@@ -260,7 +260,7 @@ Public Class Belge
         ElseIf belgeOlusturmaTipi = Enumlar.BelgeOlusturmaTipi.Irsaliye Then
             InitIrsaliye(fis, belgeNoSabiti, info)
 
-        ElseIf belgeOlusturmaTipi = Enumlar.BelgeOlusturmaTipi.Musahdiye Then
+        ElseIf belgeOlusturmaTipi = Enumlar.BelgeOlusturmaTipi.MUSTAHSIL Then
             InitMustahsil(fis, belgeNoSabiti)
 
         End If

@@ -196,7 +196,7 @@ Partial Public Class Xml
 	''' GetDateYatirimTesvikString as given.
 	''' </summary>
 	Private Sub YatimTesvikBelgeNo()
-		If _belge.Alici.EFaturaTipId = Utility.Enumlar.BelgeGonderimSekli.YatırimTesvik Then
+		If _belge.Alici.EFaturaTipId = Utility.Enumlar.BelgeGonderimSekli.YatirimTesvik Then
 			If _belge.YatrimTesvikNo.ExNotEmpty() Then
 				If _belge.YatrimTesvikNo.Length <> 6 Then
 					Throw New Utility.UtilityException("Yatırım belge no 6 haneli olmalidir", "Xml.YatimTesvikBelgeNo", True)
@@ -217,7 +217,7 @@ Partial Public Class Xml
 	''' number.
 	''' </summary>
 	Private Sub AddYatirimTesvikSatir(s As Satir)
-		If _belge.Alici.EFaturaTipId = Utility.Enumlar.BelgeGonderimSekli.YatırimTesvik Then
+		If _belge.Alici.EFaturaTipId = Utility.Enumlar.BelgeGonderimSekli.YatirimTesvik Then
 			If s.YatrimTesvikHarcama = 1 AndAlso s.YtbMakineAdi.ExEmpty() Then
 				Throw New Utility.UtilityException("YTB Makine Adı boş geçilemez", "Xml.AddYatirimTesvikSatir", True)
 			End If
@@ -334,7 +334,7 @@ Partial Public Class Xml
 		' Investment-incentive e-archive documents need sub-type 20, 21 or 22. Only 21 is also
 		' among the sub-types that AddYatirimTesvikSatir pairs with exemption codes. When this
 		' throws, the header lines above are already in _rowFile.
-		If _belge.Alici.EFaturaTipId = Utility.Enumlar.BelgeGonderimSekli.YatırimTesvik AndAlso Not _belge.FisAltTipi.In(20, 21, 22) Then
+		If _belge.Alici.EFaturaTipId = Utility.Enumlar.BelgeGonderimSekli.YatirimTesvik AndAlso Not _belge.FisAltTipi.In(20, 21, 22) Then
 			Throw New Utility.UtilityException("Alt belgetipi seçılmelş", "Xml.AddFisBilgileriArsiv", True)
 		End If
 		_rowFile.Add("<cbc:InvoiceTypeCode>" & GetIncoiceCodeType() & "</cbc:InvoiceTypeCode>")

@@ -51,7 +51,7 @@ Public Class Satir
             ' The check runs on read, not on assignment. A line with no international unit
             ' code therefore loads without error and fails only when the unit is requested.
             ' The message carries the product name.
-            If IsEmpty(_stokBirimAd) Then
+            If _stokBirimAd.IsEmpty Then
                 Throw New Utility.UtilityException(Ad & " Bu ürün için uluslar arası birim kodu seçilmemiş", "Xml.BirimKotrol")
             End If
             Return _stokBirimAd

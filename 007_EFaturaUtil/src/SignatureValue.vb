@@ -27,7 +27,7 @@ Public Class SignatureValue
         Signature.Clear()
         SignatureIrsaliye.Clear()
         SignatureMustahsil.Clear()
-        If firma = Enumlar.Entegratorler.DigitalPlanet Then
+        If firma = Enumlar.Entegratorler.DIGITAL_PLANET Then
             AddSignatureDigitalPlanet()
             AddSignaturaDigitalPlanetIrsaliye()
             AddSignatureDitalPlanetMustahsil()

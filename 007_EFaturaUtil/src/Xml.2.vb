@@ -3,10 +3,10 @@ Imports System.Linq
 Imports System.Text
 Imports System.Xml
 Imports System.Net.Mail
-Imports EFaturaUtil.Utility
-Imports EFaturaUtil.Utility.Enumlar
-Imports EFaturaUtil.Utility.Sabitler
-Imports EFaturaUtil.Utility.Aritmetik
+Imports Utility
+Imports Utility.Enumlar
+Imports Utility.Sabitler
+Imports Utility.Aritmetik
 Imports EFaturaUtil.Entegrator.Vesaire
 Imports Extensions
 Partial Public Class Xml

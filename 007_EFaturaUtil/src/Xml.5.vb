@@ -473,13 +473,6 @@ Partial Public Class Xml
         Return sb.ToString()
     End Function
 
-    ''' <summary>Metni xml öğe içeriği olarak yazılabilecek biçime getirir.</summary>
-    Private Shared Function XmlMetin(value As Object) As String
-        ' Convert.ToString turns Nothing into an empty string. Escape then replaces < > & " and '
-        ' with entities.
-        Return System.Security.SecurityElement.Escape(Convert.ToString(value))
-    End Function
-
 #End Region
 
 #Region "DespatchDocumentReference"

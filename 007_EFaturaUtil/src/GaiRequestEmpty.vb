@@ -1,0 +1,2 @@
+Public Class GaiRequestEmpty
+End Class

@@ -1,0 +1,3 @@
+Public Class GaiResponseInvoiceList
+    Inherits GaiResponse(Of List(Of GaiResponseInvoiceDatum))
+End Class
