@@ -247,7 +247,7 @@ Public Module Util
             Dim dt As DataTable = DataLayer.GetInstance.GetDataTable("EXEC sp_helptext 'dbo.FINANS_DETAY_CARI_OZET' ;").Value
             If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
-                    If dr(0).ToString.Contains(varsayilanCari) Then Exit Sub
+                    If Regex.IsMatch(dr(0).ToString, "<>" & varsayilanCari & "\b") Then Exit Sub
                 Next
             End If
             Dim script As String = "ALTER VIEW [dbo].[FINANS_DETAY_CARI_OZET]
