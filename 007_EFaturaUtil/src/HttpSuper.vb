@@ -190,8 +190,9 @@ Public Class HttpSuper
                 .aliasType = "PK"
             }
 
-        ' ExecuteAsync returns Nothing when no token is available or the request throws. That
-        ' value is passed straight to DeserializeObject here and in every method below.
+        ' ExecuteAsync returns an empty text when no token is available, which DeserializeObject
+        ' reads as Nothing, and Nothing when the request throws, which makes it throw here and in
+        ' every method below.
         Dim text = Await ExecuteAsync(_invoiceCustomerListApi, sonuc, gonderici)
         Dim result As InvoiceCustomerListResult = JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
         Return result
@@ -530,7 +531,7 @@ Public Class HttpSuper
     ''' <summary>
     ''' Never throws. On every path it leaves _token set to either the parsed reply or a failed
     ''' ResponseAuthSuper. The failed ones have no accessToken, which makes ExecuteAsync return
-    ''' Nothing.
+    ''' an empty text.
     ''' </summary>
     Private Async Function AuthAsync(gonderici As GondericiInfo) As Task
         Dim requestAuthSuper As RequestAuthSuper = New RequestAuthSuper(gonderici.FaturaKullaniciAdi, gonderici.FaturaSifre, gonderici.VergiNumarasi)
@@ -587,7 +588,7 @@ Public Class HttpSuper
         ' After a failed login, no request is sent and callers get Nothing rather than an
         ' exception.
         If IsNothing(_token.accessToken) Then
-            Return Nothing
+            Return String.Empty
         End If
 
         ' A Nothing request object is sent as an empty body with a JSON content type.
