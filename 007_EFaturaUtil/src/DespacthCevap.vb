@@ -179,14 +179,14 @@ vbTab & "</cac:DeliveryCustomerParty>")
         row.Add("<cac:DespatchSupplierParty>" & vbCrLf &
 vbTab & vbTab & "<cac:Party>" & vbCrLf &
 vbTab & vbTab & vbTab & "<cac:PartyIdentification>")
-        If Alici.VergiNo.Length = 11 Then
-            row.Add("<cbc:ID schemeID='TCKN'>" & XmlText(Alici.VergiNo) & "</cbc:ID>")
+        If Gonderen.VergiNo.Length = 11 Then
+            row.Add("<cbc:ID schemeID='TCKN'>" & XmlText(Gonderen.VergiNo) & "</cbc:ID>")
         Else
-            row.Add("<cbc:ID schemeID='VKN'>" & XmlText(Alici.VergiNo) & "</cbc:ID>")
+            row.Add("<cbc:ID schemeID='VKN'>" & XmlText(Gonderen.VergiNo) & "</cbc:ID>")
         End If
         row.Add("</cac:PartyIdentification>" & vbCrLf &
 vbTab & vbTab & vbTab & "<cac:PartyName>" & vbCrLf &
-vbTab & vbTab & vbTab & vbTab & "<cbc:Name>" & XmlText(_irsaliye.DeliveryContactName) & "</cbc:Name>" & vbCrLf &
+vbTab & vbTab & vbTab & vbTab & "<cbc:Name>" & XmlText(_irsaliye.DespatchContactName) & "</cbc:Name>" & vbCrLf &
 vbTab & vbTab & vbTab & "</cac:PartyName>" & vbCrLf &
 vbTab & vbTab & vbTab & "<cac:PostalAddress>" & vbCrLf &
 vbTab & vbTab & vbTab & vbTab & "<cbc:CitySubdivisionName>.</cbc:CitySubdivisionName>" & vbCrLf &

@@ -361,7 +361,7 @@ Partial Public Class Xml
         _rowFile.Add("<cbc:IssueTime>" & _belge.GetTimeString() & "</cbc:IssueTime>")
         _rowFile.Add(Me.GetNote())
         _rowFile.Add("<cbc:DocumentCurrencyCode>TRY</cbc:DocumentCurrencyCode>")
-        _rowFile.Add("<cbc:LineCountNumeric>1</cbc:LineCountNumeric>")
+        _rowFile.Add("<cbc:LineCountNumeric>" & _belge.Satirlar.Count.ToString() & "</cbc:LineCountNumeric>")
 
     End Sub
     Private Sub MustahsilAddSignature()

@@ -39,6 +39,7 @@ sealed class Database
     public Database(string schemaDir)
     {
         _db.Open();
+        Rakamyaziya.Register(_db);
         foreach (var file in Directory.GetFiles(schemaDir, "*.sql").Order(StringComparer.Ordinal))
             Run(File.ReadAllText(file), []);
     }

@@ -1,0 +1,187 @@
+Imports System.IO
+Imports System.Xml
+Imports EFaturaUtil
+Imports Utility
+
+''' <summary>
+''' The e-document jobs from their start, on receipts put into the database stand-in: the sender's
+''' profile, each document's XML in its folder, the reply to a despatch and the lookups.
+''' </summary>
+<Collection("Database")>
+Public Class EBelgeTests
+    Inherits TestBase
+
+    Private ReadOnly _gonderici As GondericiInfo
+
+    Public Sub New()
+        TestDatabase.Connect()
+        _gonderici = EBelgeVerisi.GondericiKur()
+    End Sub
+
+    Private Shared Function Oku(donus As XmlDonus, klasor As String) As XmlDocument
+        Assert.Equal(File.ReadAllText(Path.Combine(klasor, donus.FisId & ".xml")), donus.Xml)
+        Dim doc As New XmlDocument
+        doc.LoadXml(donus.Xml)
+        Return doc
+    End Function
+
+    Private Shared Function Deger(doc As XmlDocument, yol As String) As String
+        Dim ns As New XmlNamespaceManager(doc.NameTable)
+        ns.AddNamespace("cbc", "urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")
+        ns.AddNamespace("cac", "urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")
+        Return String.Join("|", doc.SelectNodes(yol, ns).Cast(Of XmlNode).Select(Function(n) n.InnerText))
+    End Function
+
+    ''' <summary>Profile, seller, buyer, line count, tax and payable totals of an invoice-like document.</summary>
+    Private Shared Sub Fatura(doc As XmlDocument, profil As String, satir As String, vergi As String, odenecek As String, Optional alici As String = EBelgeVerisi.AliciVkn)
+        Assert.Equal(profil, Deger(doc, "/*/cbc:ProfileID"))
+        Assert.Equal(EBelgeVerisi.Vkn, Deger(doc, "//cac:AccountingSupplierParty//cbc:ID[@schemeID='VKN']"))
+        Assert.Contains(alici, Deger(doc, "//cac:AccountingCustomerParty|//cac:BuyerCustomerParty"))
+        Assert.Equal("2", Deger(doc, "/*/cbc:LineCountNumeric"))
+        Assert.Equal(2, doc.DocumentElement.SelectNodes("*[local-name()='" & satir & "']").Count)
+        Assert.Equal(vergi, Deger(doc, "/*/cac:TaxTotal/cbc:TaxAmount"))
+        Assert.Equal(odenecek, Deger(doc, "//cac:LegalMonetaryTotal/cbc:PayableAmount"))
+    End Sub
+
+    <Fact>
+    Public Sub GondericiKonumaTakmaAdaVeFiseGoreBulunur()
+        Execute("INSERT INTO EBELGE (ID, LOKASYON, E_FATURA_FIRMA, ALIAS, AD, VERGI_NUMARASI) VALUES (2, 30, 7, @p0, @p1, @p2)", "urn:mail:subegb@ornekgida.test", "Örnek Gıda Şube", EBelgeVerisi.Vkn)
+        Execute("DELETE FROM LOKASYON")
+        Execute("INSERT INTO LOKASYON (ID, USTID) VALUES (30, 0), (31, 30), (32, 31), (40, 0)")
+        Dim fis = EBelgeVerisi.FisEkle(1)
+        Execute("UPDATE FIS SET LOKASYON = 32 WHERE ID = @p0", fis)
+        GondericiManege.SetNull()
+
+        Assert.Equal(30L, GondericiManege.WithLokasyon(32).Gonderici.Lokasyon)
+        Assert.Equal(0L, GondericiManege.WithLokasyon(40).Gonderici.Lokasyon)
+        Assert.Equal(30L, GondericiManege.WithFisId(fis).Gonderici.Lokasyon)
+        Assert.Equal("Örnek Gıda Şube", GondericiManege.WithAlians("urn:mail:subegb@ornekgida.test").Gonderici.Ad)
+        Assert.Equal(0L, GondericiManege.WithAlians("urn:mail:yok@ornekgida.test").Gonderici.Lokasyon)
+        Dim ilk = GondericiManege.WithCustomer().Gonderici
+        Assert.Equal({"ABC"}, ilk.FaturaSerileri.ToArray())
+        Assert.Equal({"Bağdat Cad. No:10", "İstanbul", "SUPER"}, {ilk.Adres, ilk.Il, ilk.Entegrator.ToString()})
+
+        Execute("DELETE FROM EBELGE WHERE ID = 2")
+        Assert.Equal(30L, GondericiManege.WithLokasyon(32).Gonderici.Lokasyon)
+        GondericiManege.SetNull()
+        Assert.Equal(0L, GondericiManege.WithLokasyon(32).Gonderici.Lokasyon)
+    End Sub
+
+    <Theory>
+    <InlineData(0, 3, "TICARIFATURA", "")>
+    <InlineData(0, 6, "YOLCUBERABERFATURA", "TAXFREE")>
+    <InlineData(1, 3, "TICARIFATURA", "")>
+    <InlineData(2, 3, "TEMELFATURA", "")>
+    <InlineData(3, 3, "KAMU", "")>
+    <InlineData(5, 3, "IHRACAT", "EXPORT")>
+    <InlineData(6, 3, "YOLCUBERABERFATURA", "TAXFREE")>
+    <InlineData(7, 3, "TEMELFATURA", "MAL_HIZMET")>
+    <InlineData(9, 3, "ILAC_TIBBICIHAZ", "")>
+    <InlineData(10, 3, "IDIS", "ETIKETNO")>
+    <InlineData(11, 3, "YATIRIMTESVIK", "YTBNO")>
+    Public Sub EFaturaAlicininTipineGoreProfilAlir(eFaturaTip As Integer, fisBasimTipi As Integer, profil As String, icerik As String)
+        Dim fis = EBelgeVerisi.FisEkle(eFaturaTip, fisBasimTipi)
+        Dim doc = Oku(New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlFatura(), EBelgeConsts.GetInstance.KlasorFatura)
+        Fatura(doc, profil, "InvoiceLine", "50.00", "300.00", If(profil = "YOLCUBERABERFATURA", "U12345678", EBelgeVerisi.AliciVkn))
+        Assert.Contains(icerik, doc.InnerXml)
+        Assert.Contains("#Yalnız:üç yüz TRY#", doc.InnerXml)
+    End Sub
+
+    <Theory>
+    <InlineData(11, "ELEKTRONIK", "")>
+    <InlineData(4, "KAGIT", "")>
+    <InlineData(13, "ELEKTRONIK", "3")>
+    Public Sub EArsivBasimTipineGoreYazilir(fisBasimTipi As Integer, tur As String, odemeSekli As String)
+        Dim fis = EBelgeVerisi.FisEkle(0, fisBasimTipi)
+        Dim donus = New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlArsiv()
+        Dim doc = Oku(donus, EBelgeConsts.GetInstance.KlasorArsiv)
+        Fatura(doc, "EARSIVFATURA", "InvoiceLine", "50.00", "300.00")
+        Assert.Equal(tur, donus.DocumentType)
+        Assert.Equal(odemeSekli, Deger(doc, "//cac:PaymentMeans/cbc:PaymentMeansCode"))
+    End Sub
+
+    <Fact>
+    Public Sub EAdisyonYazilir()
+        Dim fis = EBelgeVerisi.FisEkle(0)
+        Dim doc = Oku(New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.ADISYON, _gonderici).GetXmlAdisyon(), EBelgeConsts.GetInstance.KlasorAdisyon)
+        Fatura(doc, "EARSIVBELGE", "CreditNoteLine", "50.00", "300.00", "11111111111")
+        Assert.Equal("ADISYON", Deger(doc, "/*/cbc:CreditNoteTypeCode"))
+    End Sub
+
+    <Fact>
+    Public Sub MustahsilMakbuzuKesintileriyleYazilir()
+        Dim fis = EBelgeVerisi.FisEkle(1)
+        Execute("UPDATE FIS SET KDV_TOPLAM = 0, STOPAJ_ORAN = 2, STOPAJ_TUTAR = 5, GENELTOPLAM = 245 WHERE ID = @p0", fis)
+        Dim doc = Oku(New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.MUSTAHSIL, _gonderici).MustahsilGetXml(), EBelgeConsts.GetInstance.KlasorMustahsil)
+        Fatura(doc, "EARSIVBELGE", "CreditNoteLine", "5.00", "245.00")
+        Assert.Contains("#Yalnız:iki yüz kırk beş TRY#", doc.InnerXml)
+    End Sub
+
+    ''' <summary>A despatch, then both replies of its receiver to that file.</summary>
+    <Fact>
+    Public Sub IrsaliyeVeAlicininCevabiYazilir()
+        Dim fis = EBelgeVerisi.FisEkle(1)
+        Dim donus = New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _gonderici).IrsaliyeGetXml()
+        Dim doc = Oku(donus, EBelgeConsts.GetInstance.KlasorIrsaliye)
+        Assert.Equal("TEMELIRSALIYE", Deger(doc, "/*/cbc:ProfileID"))
+        Assert.Equal(EBelgeVerisi.Vkn, Deger(doc, "//cac:DespatchSupplierParty//cac:PartyIdentification/cbc:ID"))
+        Assert.Equal(EBelgeVerisi.AliciVkn, Deger(doc, "//cac:DeliveryCustomerParty//cac:PartyIdentification/cbc:ID"))
+        Assert.Equal("2.000|5.000", Deger(doc, "//cbc:DeliveredQuantity"))
+        Assert.Equal("34ABC123|Ali Veli|Kaya", Deger(doc, "//cac:DriverPerson/cbc:FirstName|//cac:DriverPerson/cbc:FamilyName|//cbc:LicensePlateID"))
+
+        Dim dosya = Path.Combine(EBelgeConsts.GetInstance.KlasorIrsaliye, fis & ".xml")
+        Dim cevap As New IrsaliyeInfo With {.InboxDespatchId = donus.Uid, .DespatchContactName = "Örnek Gıda", .ActualDeliveryDate = Date.Today}
+        cevap.Lines.Add(New IrsaliyeSatir With {.LineId = "1", .KabulEdilen = 2})
+        Assert.Contains("Satır Sayısı Aynı Değil", New IrsaliyeCevap(dosya).GetXml(cevap))
+        cevap.Lines.Add(New IrsaliyeSatir With {.LineId = "2", .KabulEdilen = 4, .Rededilen = 1, .RedSebebi = "Kırık"})
+
+        Dim makbuz As New XmlDocument
+        makbuz.LoadXml(New IrsaliyeCevap(dosya).GetXml(cevap))
+        Assert.Equal(EBelgeVerisi.Vkn & "|" & EBelgeVerisi.AliciVkn, String.Join("|", {"SenderInfo", "ReceipentInfo"}.Select(Function(p) makbuz.SelectSingleNode("//" & p & "//Value").InnerText)))
+        Assert.Equal("2|4", String.Join("|", makbuz.SelectNodes("//ReceivedQuantity/Quantity").Cast(Of XmlNode).Select(Function(n) n.InnerText)))
+
+        makbuz.LoadXml(New DespacthCevap(dosya, cevap).GetXml())
+        Assert.Equal(donus.Uid, Deger(makbuz, "//cac:DespatchDocumentReference/cbc:ID"))
+        Assert.Equal(EBelgeVerisi.AliciVkn, Deger(makbuz, "//cac:DeliveryCustomerParty//cac:PartyIdentification/cbc:ID"))
+        Assert.Equal(EBelgeVerisi.Vkn & "|Örnek Gıda", Deger(makbuz, "//cac:DespatchSupplierParty//cac:PartyIdentification/cbc:ID|//cac:DespatchSupplierParty//cac:PartyName/cbc:Name"))
+        Assert.Equal("0|1", Deger(makbuz, "//cbc:RejectedQuantity"))
+    End Sub
+
+    <Fact>
+    Public Sub BelgeTuruVeAdisyonBilgisiBulunur()
+        Dim fis = EBelgeVerisi.FisEkle(1, 10)
+        Dim uid = New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlFatura().Uid
+        Assert.Equal(Enumlar.EbelgeTuru.iade, GetBelgeTuru.cp(uid))
+        Dim tur = Function(tip As Integer)
+                      Execute("UPDATE FIS SET FIS_BASIM_TIPI = @p0 WHERE ID = @p1", tip, fis)
+                      Return GetBelgeTuru.cp(fis)
+                  End Function
+        Assert.Equal({Enumlar.EbelgeTuru.fatura, Enumlar.EbelgeTuru.irsaliye, Enumlar.EbelgeTuru.faturam}, {tur(5), tur(13), tur(0)})
+
+        Execute("DELETE FROM EADISYON_BELGE_BILGI WHERE [@FIS] = @p0", fis)
+        Execute("INSERT INTO EADISYON_BELGE_BILGI ([@FIS], BelgeNo, ETTN, BelgeTipi) VALUES (@p0, @p1, @p2, @p3)", fis, "ABC2026000000001", uid, "EADISYON")
+        Dim bilgi = EAdisyonBelgeBilgi.GetInfo(fis)
+        Assert.Equal({"ABC2026000000001", uid, "EADISYON"}, {bilgi.BelgeNo, bilgi.ETTN, bilgi.BelgeTipi})
+    End Sub
+
+    <Theory>
+    <InlineData("UPDATE CARI SET VERGI_NUMARASI = NULL WHERE ID = 700000 + @p0", "F", "Vergino/Tckn boş olamaz")>
+    <InlineData("UPDATE FIS SET FIS_TARIHI = @p1 WHERE ID = @p0", "F", "Belge tarihi bugün'den büyük olamaz")>
+    <InlineData("UPDATE FIS SET SATIR_TOPLAM = 260 WHERE ID = @p0", "F", "Satır toplamlarında hata var")>
+    <InlineData("UPDATE FIS SET FIS_BASIM_TIPI = 3 WHERE ID = @p0", "A", "Fiş basım tipi boş")>
+    <InlineData("UPDATE FIS SET SEVK_PERSONEL_AD = NULL WHERE ID = @p0", "I", "SEVK_PERSONEL_ADI")>
+    <InlineData("UPDATE FIS SET SEVK_PERSONEL_AD = NULL, KARGO_CARISI = 700000 + ID WHERE ID = @p0; UPDATE CARI SET IL = NULL WHERE ID = 700000 + @p0", "I", "{ IL }")>
+    Public Sub EksikVeyaTutarsizFisReddedilir(sql As String, tur As String, hata As String)
+        Dim fis = EBelgeVerisi.FisEkle(1, 11)
+        Execute(sql, fis, Date.Now.AddHours(1))
+        Dim ex = Assert.Throws(Of UtilityException)(
+            Sub()
+                If tur = "I" Then
+                    Call New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _gonderici).IrsaliyeGetXml()
+                Else
+                    Call New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlArsiv()
+                End If
+            End Sub)
+        Assert.Contains(hata, ex.Message)
+    End Sub
+End Class
