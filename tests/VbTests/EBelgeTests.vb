@@ -121,11 +121,13 @@ Public Class EBelgeTests
     <Fact>
     Public Sub IrsaliyeVeAlicininCevabiYazilir()
         Dim fis = EBelgeVerisi.FisEkle(1)
+        Execute("UPDATE FIS SET ASIL_SATICI_CARISI = 700000 + ID WHERE ID = @p0", fis)
         Dim donus = New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _gonderici).IrsaliyeGetXml()
         Dim doc = Oku(donus, EBelgeConsts.GetInstance.KlasorIrsaliye)
         Assert.Equal("TEMELIRSALIYE", Deger(doc, "/*/cbc:ProfileID"))
         Assert.Equal(EBelgeVerisi.Vkn, Deger(doc, "//cac:DespatchSupplierParty//cac:PartyIdentification/cbc:ID"))
         Assert.Equal(EBelgeVerisi.AliciVkn, Deger(doc, "//cac:DeliveryCustomerParty//cac:PartyIdentification/cbc:ID"))
+        Assert.Equal(EBelgeVerisi.AliciVkn, Deger(doc, "//cac:SellerSupplierParty//cac:PartyIdentification/cbc:ID"))
         Assert.Equal("2.000|5.000", Deger(doc, "//cbc:DeliveredQuantity"))
         Assert.Equal("34ABC123|Ali Veli|Kaya", Deger(doc, "//cac:DriverPerson/cbc:FirstName|//cac:DriverPerson/cbc:FamilyName|//cbc:LicensePlateID"))
 
