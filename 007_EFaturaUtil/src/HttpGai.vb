@@ -30,7 +30,7 @@ Public Class HttpGai
     Private _gtGidenUblPath = "https://integration-test.gai.com.tr/api/IntegrationGidenFatura/GetUblXmlOutboxInvoice"
     Private _gtGelenUblPath = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/GetUblXmlInboxInvoice"
 
-    Private _gtGidenPdfPath = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/DownloadInboxInvoice"
+    Private _gtGidenPdfPath = "https://integration-test.gai.com.tr/api/IntegrationGidenFatura/DownloadOutboxInvoice"
     Private _gtGelenPdfPath = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/DownloadInboxInvoice"
 
     Private _dtInvoiceRedKAbul = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/SendInvoiceResponse"
@@ -179,6 +179,7 @@ Public Class HttpGai
         ' new list.
         Utility.Filing.GetInstance.DeleteFile(zipFilePath)
         Utility.Filing.GetInstance.DeleteFile(xmlPath)
+        IO.Directory.CreateDirectory(_tempPah)
         ' The data field is expected to be Base64 of a zip archive. Invalid Base64 throws here,
         ' and this method has no catch.
         IO.File.WriteAllBytes(zipFilePath, System.Convert.FromBase64String(strList.data))

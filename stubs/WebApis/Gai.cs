@@ -110,23 +110,22 @@ public static class Gai
         {
             var isRead = Get(b, "isRead").ValueKind != JsonValueKind.False;
             var marked = new List<string>();
-            foreach (var e in Strs(b, "ettnList", "ettn"))
+            foreach (var e in Strs(b, "ettnList"))
                 if (Inbox.TryGetValue(e, out var d)) { d.IsRead = isRead; marked.Add(d.Ettn); }
             return Resp(marked.Count > 0, marked.Count > 0 ? "" : "Fatura bulunamadı", marked, marked.Count);
         });
 
         Post(app, "/api/IntegrationGelenFatura/SendInvoiceResponse", b =>
         {
-            var ettn = Str(b, "ettn", "ettnList");
-            var answer = (Str(b, "status", "responseStatus", "type") ?? "").ToUpperInvariant();
-            var status = answer is "KABUL" or "ACCEPT" or "ACCEPTED" ? "KABUL" : answer is "RED" or "REJECT" or "REJECTED" ? "RED" : null;
-            if (status == null) return Resp(false, "Yanıt KABUL ya da RED olmalı", null);
+            var ettn = Str(b, "ettn");
+            var status = Str(b, "status")?.ToUpperInvariant();
+            if (status is not ("KABUL" or "RED")) return Resp(false, "Yanıt KABUL ya da RED olmalı", null);
             if (ettn == null || !Inbox.TryGetValue(ettn, out var d)) return Resp(false, "Fatura bulunamadı: " + ettn, null);
             lock (d)
             {
                 if (d.Status != "YENI") return Resp(false, "Faturaya daha önce yanıt verilmiş: " + d.Status, null);
                 d.Status = status;
-                d.Description = Str(b, "description", "note") ?? (status == "KABUL" ? "Fatura kabul edildi" : "Fatura reddedildi");
+                d.Description = status == "KABUL" ? "Fatura kabul edildi" : "Fatura reddedildi";
             }
             return Resp(true, d.Description, d.Ettn);
         });
@@ -136,7 +135,7 @@ public static class Gai
         Post(app, "/api/IntegrationGibKullaniciListe/CheckUserDetail", b =>
         {
             var (u, a) = FindAlias(b) ?? default;
-            if (u == null) return Resp(false, "Kayıtlı kullanıcı bulunamadı: " + Str(b, "identifier", "vkn", "vknTckn"), null);
+            if (u == null) return Resp(false, "Kayıtlı kullanıcı bulunamadı: " + Str(b, "identifier"), null);
             return Resp(true, "", new
             {
                 identifier = u.Identifier, alias = a.Name, aliasType = a.DocumentType, title = u.Title, type = u.Type, accountType = u.AccountType,
@@ -193,7 +192,7 @@ public static class Gai
 
     static object Ubl(ConcurrentDictionary<string, Doc> box, JsonElement b)
     {
-        var ettn = Str(b, "ettn", "ettnList");
+        var ettn = Str(b, "ettn");
         return ettn != null && box.TryGetValue(ettn, out var d)
             ? Resp(true, "", Convert.ToBase64String(Encoding.UTF8.GetBytes(d.Xml)), 1)
             : Resp(false, "Fatura bulunamadı: " + ettn, null);
@@ -201,7 +200,7 @@ public static class Gai
 
     static object Pdf(ConcurrentDictionary<string, Doc> box, JsonElement b)
     {
-        var ettns = Strs(b, "ettnList", "ettn");
+        var ettns = Strs(b, "ettnList");
         var missing = ettns.Where(e => !box.ContainsKey(e)).ToList();
         if (ettns.Count == 0 || missing.Count > 0) return Resp(false, "Fatura bulunamadı: " + string.Join(", ", missing), null);
         var lines = new List<string>();
@@ -267,8 +266,8 @@ public static class Gai
 
     static (GibUser u, GibAlias a)? FindAlias(JsonElement b)
     {
-        var id = Str(b, "identifier", "vkn", "vknTckn");
-        var type = Str(b, "documentType", "type");
+        var id = Str(b, "identifier");
+        var type = Str(b, "documentType");
         if (id == null || !Users.TryGetValue(id, out var u)) return null;
         var a = u.Aliases.FirstOrDefault(a => a.Active && (type == null || string.Equals(a.DocumentType, type, StringComparison.OrdinalIgnoreCase)));
         return a == null ? null : (u, a);
