@@ -6,9 +6,11 @@ Imports EFaturaUtil
 Imports Utility
 
 ''' <summary>
-''' GAI jobs against the integrator's test host. Incoming invoices are placed there as a sender's
-''' integrator would deliver them; the registered users are the ones the host was given.
+''' GAI jobs against the integrator's test host: an invoice built from a stored receipt is sent;
+''' incoming invoices are placed there as a sender's integrator would deliver them; the registered
+''' users are the ones the host was given.
 ''' </summary>
+<Collection("Database")>
 Public Class HttpGaiTests
     Inherits TestBase
 
@@ -21,7 +23,7 @@ Public Class HttpGaiTests
                       xmlns:cac="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"
                       xmlns:cbc="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2">
                       <cbc:ID><%= no %></cbc:ID><cbc:UUID><%= ettn %></cbc:UUID><cbc:IssueDate>2024-05-06</cbc:IssueDate>
-                      <cac:AccountingSupplierParty><cac:Party><cac:PartyName><cbc:Name>GAİ ALICI TİCARET A.Ş.</cbc:Name></cac:PartyName></cac:Party></cac:AccountingSupplierParty>
+                      <cac:AccountingSupplierParty><cac:Party><cac:PartyName><cbc:Name>TEDARİKÇİ KAĞIT A.Ş.</cbc:Name></cac:PartyName></cac:Party></cac:AccountingSupplierParty>
                       <cac:LegalMonetaryTotal><cbc:PayableAmount currencyID="TRY">118.00</cbc:PayableAmount></cac:LegalMonetaryTotal>
                   </Invoice>
         Using w As New WebClient With {.Encoding = Encoding.UTF8}
@@ -31,11 +33,32 @@ Public Class HttpGaiTests
     End Function
 
     <Fact>
+    Public Async Function J30_InvoiceSendThenStatusUblAndPdf() As Task
+        TestDatabase.Connect()
+        EBelgeVerisi.GondericiKur(Enumlar.Entegratorler.GAI)
+        Execute("UPDATE EBELGE SET E_FATURA_FIRMA_KODU = @p0, E_FATURA_SIFRE = @p1", Hesap.FaturaFirmaKodu, Hesap.FaturaSifre)
+        Dim fis = EBelgeVerisi.FisEkle(1)
+        GondericiManege.SetNull()
+        Dim gonderici = GondericiManege.WithFisId(fis).Gonderici
+        Dim xml = New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, gonderici).GetXmlFatura()
+
+        Dim gonderim = Await Gai.InvoiceSend(gonderici, xml, "urn:mail:defaultpk@denizkirtasiye.test")
+        Assert.True(gonderim.IsSuccess, gonderim.message)
+        Assert.Equal({xml.Uid, xml.Uid}, {gonderim.id, gonderim.refNo})
+        Dim durum = (Await Gai.InvoiceGetStatus(gonderici, New List(Of String) From {gonderim.id})).data.Single()
+        Assert.Equal({xml.Uid, "GONDERILDI"}, {durum.ettn, durum.status})
+        Dim ubl = Await Gai.InvoiceGet(gonderici, gonderim.id, "", False)
+        Assert.Equal(xml.Xml, Encoding.UTF8.GetString(Convert.FromBase64String(ubl.data)))
+        Dim pdf = Await Gai.InvoiceGetPdf(gonderici, gonderim.id, False)
+        Assert.Contains("Odenecek Tutar: 300", Encoding.ASCII.GetString(Convert.FromBase64String(pdf.data)))
+    End Function
+
+    <Fact>
     Public Async Function J30_IncomingInvoicesAreListedAnsweredAndMarkedRead() As Task
         Dim a = Gelen("GAI2024000000001"), b = Gelen("GAI2024000000002")
         Dim liste = Await Gai.GetInvoiceListAsync(Hesap)
         Dim fa = liste.data.Single(Function(x) x.ettn = a)
-        Assert.Equal({"GAI2024000000001", "YENI", "GAİ ALICI TİCARET A.Ş."}, {fa.docNo, fa.docStatus, fa.accountName})
+        Assert.Equal({"GAI2024000000001", "YENI", "TEDARİKÇİ KAĞIT A.Ş."}, {fa.docNo, fa.docStatus, fa.accountName})
         Assert.Equal(118.0, fa.payableAmount)
 
         Assert.True((Await Gai.Kabul(Hesap, a)).IsSuccess)
@@ -55,11 +78,11 @@ Public Class HttpGaiTests
 
     <Fact>
     Public Async Function J30_RegisteredUsers() As Task
-        Assert.True(Await Gai.HasCustomerInvoice(Hesap, "4445556667"))
+        Assert.True(Await Gai.HasCustomerInvoice(Hesap, EBelgeVerisi.AliciVkn))
         Assert.False(Await Gai.HasCustomerInvoice(Hesap, "1111111111"))
-        Assert.True(Await Gai.HasCustomerDespatchAsync(Hesap, "4445556667"))
+        Assert.True(Await Gai.HasCustomerDespatchAsync(Hesap, EBelgeVerisi.AliciVkn))
         Assert.False(Await Gai.HasCustomerDespatchAsync(Hesap, "12345678901"))
-        Assert.Equal("GAİ ALICI TİCARET A.Ş.", Await Gai.GetCustomerInvoice(Hesap, "4445556667"))
+        Assert.Equal("DENİZ KIRTASİYE LTD. ŞTİ.", Await Gai.GetCustomerInvoice(Hesap, EBelgeVerisi.AliciVkn))
 
         For i = 1 To 2
             Dim m = (Await Gai.CustomerListAsync(Hesap)).Single(Function(x) x.TaxPersonelId = "12345678901")
