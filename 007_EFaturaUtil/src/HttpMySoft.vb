@@ -101,12 +101,12 @@ Public Class HttpMySoft
         Dim resutData As String = String.Empty
         Try
             ' If sign-in fails, _token is still set but holds no access token, and the check below
-            ' returns Nothing without sending the request.
+            ' returns an empty text without sending the request, which the callers read as no result.
             If IsNothing(_token) OrElse (Not (_token.isSuccessed)) Then
                 Auth(gonderici)
             End If
             If IsNothing(_token.access_token) Then
-                Return Nothing
+                Return String.Empty
             End If
 
             Dim client = New RestClient(path)
@@ -346,8 +346,8 @@ Public Class HttpMySoft
 #End Region
     ''' <summary>
     ''' Unlike ExecuteGet, the response body is returned whatever the status code, so callers also
-    ''' deserialize error bodies. Nothing is returned only when there is no access token or an
-    ''' exception was thrown and logged.
+    ''' deserialize error bodies. An empty text is returned when there is no access token, and
+    ''' Nothing when an exception was thrown and logged.
     ''' </summary>
     Private Async Function ExecuteAsync(Of T)(path As String, obj As T, gonderici As GondericiInfo) As Task(Of String)
         Try
@@ -355,7 +355,7 @@ Public Class HttpMySoft
                 Auth(gonderici)
             End If
             If IsNothing(_token.access_token) Then
-                Return Nothing
+                Return String.Empty
             End If
 
             ' A Nothing payload is posted as an empty JSON body rather than the text "null".
