@@ -220,15 +220,17 @@ public static class MySoft
         }
     }
 
-    // Gives the document its ETTN (the UBL's UUID when it has one) and number, then keeps it. Callers hold Gate.
+    // Gives the document its ETTN (the UBL's UUID when it has one) and number, then keeps it. A sent prefix
+    // always takes the next number of its series (the UBL's number is then a placeholder). Callers hold Gate.
     static IResult Store(Doc d, Account owner, string prefix, string ettnName)
     {
         var uuid = Guid.TryParse(d.Ettn, out var g) ? g.ToString() : Guid.NewGuid().ToString();
         if (Docs.Any(o => o.Ettn.Equals(uuid, StringComparison.OrdinalIgnoreCase)))
             return Fail("Bu ETTN ile daha önce belge alındı: " + uuid, "DUPLICATE");
-        if (!Regex.IsMatch(d.DocNo, "^[A-Z0-9]{3}[0-9]{13}$") || Docs.Any(o => o.DocNo == d.DocNo))
+        var series = Regex.IsMatch(prefix ?? "", "^[A-Z0-9]{3}$");
+        if (series || !Regex.IsMatch(d.DocNo, "^[A-Z0-9]{3}[0-9]{13}$") || Docs.Any(o => o.DocNo == d.DocNo))
         {
-            var p = Regex.IsMatch(prefix ?? "", "^[A-Z0-9]{3}$") ? prefix
+            var p = series ? prefix
                 : Regex.IsMatch(d.DocNo, "^[A-Z0-9]{3}") ? d.DocNo[..3]
                 : d.Kind switch { EArsiv => "ARS", Irsaliye => "IRS", Yanit => "YNT", _ => "FTR" };
             var key = p + d.DocDate.Year;
