@@ -45,7 +45,7 @@ Public Class HttpMySoft
     Private _daspatcheSendYanitPath As String = "https://edocumentapitest.mysoft.com.tr/api/ReceiptOutbox/receiptOutboxWithUblXml"
     Private _daspatcheGetPdfGiden As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxPdfAsZip?despatchETTN="
     Private _daspatcheGetPdfGelen As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchInbox/getDespatchInboxPdfAsZip?despatchETTN="
-    Private _daspatcheGetUblGiden As String = "https://edocumentapitest.mysoft.com.tr/api/InvoiceInbox/getInvoiceInboxUBLXMLAsZip?despatchETTN="
+    Private _daspatcheGetUblGiden As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxUBLXMLAsZip?despatchETTN="
     Private _daspatcheGetUblGelen As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchInbox/getDespatchInboxUBLXMLAsZip?despatchETTN="
     Private _daspatcheGetDocumentListPaht = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxWithHeaderInfoList"
     Private _daspatchGetStatusPath = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxStatus?despatchETTN="

@@ -7,18 +7,26 @@ Imports Newtonsoft.Json
 Imports Utility
 
 ''' <summary>
-''' J29: HttpMySoft against the MySoft test host, with the sender of the stand-in's account. Incoming
-''' invoices come from another taxpayer and are placed on the host as its sender would.
+''' J29: HttpMySoft against the MySoft test host, for a sender profile that holds the host's
+''' account (integrator code 8) and documents built by the XML jobs from receipts in the database.
+''' Incoming documents are placed on the host as their sender would.
 ''' </summary>
+<Collection("Database")>
 Public Class HttpMySoftTests
     Inherits TestBase
 
     Private Const Host As String = "https://edocumentapitest.mysoft.com.tr"
+    Private Const PkAlias As String = "urn:mail:defaultpk@alicigida.com.tr"
+    Private ReadOnly _g As GondericiInfo
+    Private ReadOnly _my As HttpMySoft = HttpMySoft.GetInstance
 
-    Private Shared Function Gonderici(Optional sifre As String = "MySoft.Test.2024") As GondericiInfo
-        Return New GondericiInfo With {.Entegrator = Enumlar.Entegratorler.MYSOFT, .FaturaKullaniciAdi = "mysofttest",
-            .FaturaSifre = sifre, .VergiNumarasi = "1234567801", .FaturaAlias = "urn:mail:defaultpk@mysofttest.com.tr"}
-    End Function
+    Public Sub New()
+        TestDatabase.Connect()
+        EBelgeVerisi.GondericiKur(8)
+        Execute("UPDATE EBELGE SET E_FATURA_KULLANICI_ADI = @p0, E_FATURA_SIFRE = @p1, VERGI_NUMARASI = @p2", "mysofttest", "MySoft.Test.2024", "1234567801")
+        GondericiManege.SetNull()
+        _g = GondericiManege.WithCustomer().Gonderici
+    End Sub
 
     Private Shared Function Post(yol As String, govde As String, Optional tur As String = "application/xml") As String
         Using w As New WebClient With {.Encoding = Encoding.UTF8}
@@ -47,30 +55,82 @@ Public Class HttpMySoftTests
     End Function
 
     <Fact>
+    Public Async Function J29_InvoiceAndArchiveAreSentThenStatusUblAndPdfComeBack() As Task
+        Dim xml = New Xml(EBelgeVerisi.FisEkle(1), "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _g).GetXmlFatura()
+        Dim gonderim = Await _my.InvoiceSend(_g, xml, PkAlias)
+        Assert.True(gonderim.IsSucces(), gonderim.GetErrorMessage())
+        Assert.Equal(xml.Uid, gonderim.invoiceUUID)
+        Assert.Matches("^ABC\d{13}$", gonderim.invoiceId)
+
+        Dim durum = Await _my.InvoiceGetStatus(_g, gonderim.invoiceUUID)
+        Assert.Equal({gonderim.invoiceId, "Gönderildi"}, {durum.data.docNo, durum.data.invoiceStatusText})
+        Assert.Equal(xml.Xml, Acik((Await _my.InvoiceGetUbl(_g, gonderim.invoiceUUID, False)).data))
+        Assert.StartsWith("%PDF", Acik((Await _my.InvoiceGetPdf(_g, gonderim.invoiceUUID, False)).data))
+
+        Dim arsiv = New Xml(EBelgeVerisi.FisEkle(0, 11), "ARS", Enumlar.BelgeOlusturmaTipi.FATURA, _g).GetXmlArsiv()
+        Dim a = Await _my.ArchivevSend(_g, arsiv)
+        Assert.True(a.IsSucces(), a.GetErrorMessage())
+        Assert.Matches("^ARS\d{13}$", a.invoiceId)
+        Assert.Equal(a.invoiceId, (Await _my.InvoiceGetStatus(_g, a.invoiceUUID)).data.docNo)
+    End Function
+
+    <Fact>
     Public Async Function J29_IncomingInvoicesAreListedAcceptedAndDenied() As Task
         Dim kabul = GelenFatura(), red = GelenFatura()
-        Dim my = HttpMySoft.GetInstance
-        Dim liste = Await my.InvoiceGetDocumentList(Gonderici, 7)
+        Dim liste = Await _my.InvoiceGetDocumentList(_g, 7)
         Assert.True(liste.succeed)
         Dim d = liste.data.Single(Function(x) x.ettn = kabul)
         Assert.Equal({"TICARIFATURA", "9876543210", "Gönderildi"}, {d.profile, d.vknTckn, d.invoiceStatusText})
         Assert.Equal(118.0, d.payableAmount)
 
-        Assert.True((Await my.Kabul(Gonderici, kabul)).data)
-        Assert.True((Await my.Red(Gonderici, red)).data)
-        Dim sonra = (Await my.InvoiceGetDocumentList(Gonderici, 7)).data
+        Assert.True((Await _my.Kabul(_g, kabul)).data)
+        Assert.True((Await _my.Red(_g, red)).data)
+        Dim sonra = (Await _my.InvoiceGetDocumentList(_g, 7)).data
         Assert.Equal("Kabul edildi", sonra.Single(Function(x) x.ettn = kabul).invoiceStatusText)
         Assert.Equal("Reddedildi", sonra.Single(Function(x) x.ettn = red).invoiceStatusText)
-        ' An answered invoice takes no second answer; the PDF and UBL of an incoming one come back zipped.
-        Assert.False((Await my.Kabul(Gonderici, red)).succeed)
-        Assert.Contains(red, Acik((Await my.InvoiceGetUbl(Gonderici, red, True)).data))
+        ' An answered invoice takes no second answer; the UBL of an incoming one comes back zipped.
+        Assert.False((Await _my.Kabul(_g, red)).succeed)
+        Assert.Contains(red, Acik((Await _my.InvoiceGetUbl(_g, red, True)).data))
+    End Function
+
+    <Fact>
+    Public Async Function J29_DespatchIsSentListedAndItsStatusAndUblComeBack() As Task
+        Dim xml = New Xml(EBelgeVerisi.FisEkle(1), "IRS", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _g).IrsaliyeGetXml()
+        Dim gonderim = Await _my.DespatchSend(_g, xml, PkAlias)
+        Assert.True(gonderim.succeed, gonderim.message)
+        Assert.Equal(xml.Uid, gonderim.data.despatchETTN)
+        Assert.Matches("^IRS\d{13}$", gonderim.data.docNo)
+
+        Dim durum = Await _my.DespatchGetStatus(_g, xml.Uid)
+        Assert.Equal({gonderim.data.docNo, "Gönderildi"}, {durum.data.docNo, durum.data.despatchStatusText})
+        Dim liste = Await _my.DespatchGetDocumentList(_g, 7)
+        Assert.Equal(EBelgeVerisi.AliciVkn, liste.data.Single(Function(x) x.ettn = xml.Uid).vknTckn)
+        Assert.Equal(xml.Xml, Acik((Await _my.DespatchGetUbl(_g, xml.Uid, False)).data))
+    End Function
+
+    ''' <summary> An incoming despatch is fetched, answered with a receipt advice, and the answer sent. </summary>
+    <Fact>
+    Public Async Function J29_DespatchReceiptAdviceIsSent() As Task
+        Dim irsaliye = New Xml(EBelgeVerisi.FisEkle(1), "IRS", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _g).IrsaliyeGetXml()
+        Post("/stub/incoming?to=mysofttest", irsaliye.Xml)
+        Dim dosya = Path.Combine(EBelgeConsts.GetInstance.Klasor, irsaliye.Uid & ".xml")
+        File.WriteAllText(dosya, Acik((Await _my.DespatchGetUbl(_g, irsaliye.Uid, True)).data))
+        Dim cevap As New IrsaliyeInfo With {.InboxDespatchId = irsaliye.Uid, .DespatchContactName = "Örnek Gıda", .ActualDeliveryDate = Date.Today}
+        cevap.Lines.Add(New IrsaliyeSatir With {.LineId = "1", .KabulEdilen = 2})
+        cevap.Lines.Add(New IrsaliyeSatir With {.LineId = "2", .KabulEdilen = 5})
+        Dim makbuz = New DespacthCevap(dosya, cevap).GetXml()
+
+        Dim yanit = Await _my.DespatchSendYanit(_g, makbuz, PkAlias)
+        Assert.True(yanit.succeed, yanit.message)
+        Assert.Contains("<cbc:UUID>" & yanit.data.receiptETTN & "</cbc:UUID>", makbuz)
+        Assert.NotEmpty(yanit.data.docNo)
     End Function
 
     <Fact>
     Public Sub J29_CustomerListFollowsEveryPage()
         Dim ek = Enumerable.Range(1, 501).Select(Function(i) New With {.identifierNumber = (7000000000L + i).ToString, .gibAccountName = "Mükellef " & i}).ToList()
         Post("/stub/gibaccounts", JsonConvert.SerializeObject(ek), "application/json")
-        Dim liste = HttpMySoft.GetInstance.InvoiceCustomerList(Gonderici)
+        Dim liste = _my.InvoiceCustomerList(_g)
         Assert.True(liste.succeed)
         Assert.Equal(0, liste.afterValue)
         Assert.True(liste.data.Count > 501)
@@ -82,9 +142,10 @@ Public Class HttpMySoftTests
     Public Async Function J29_WrongPasswordGivesNoResultAndALogEntry() As Task
         Dim dosya = Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt")
         Dim once = If(File.Exists(dosya), File.ReadAllText(dosya).Length, 0)
+        Dim yanlis As New GondericiInfo With {.Entegrator = Enumlar.Entegratorler.MYSOFT, .FaturaKullaniciAdi = "mysofttest", .FaturaSifre = "yanlis"}
         Dim my As New HttpMySoft()
-        Assert.Null(Await my.InvoiceGetStatus(Gonderici("yanlis"), Guid.NewGuid.ToString))
-        Assert.Null(my.InvoiceCustomerList(Gonderici("yanlis")))
+        Assert.Null(Await my.InvoiceGetStatus(yanlis, Guid.NewGuid.ToString))
+        Assert.Null(my.InvoiceCustomerList(yanlis))
         Assert.Contains("MYSOFT kullanici bilgilerini kontrol ediniz", File.ReadAllText(dosya).Substring(once))
     End Function
 End Class
