@@ -357,38 +357,10 @@ public static class MySoft
         return Ok(true);
     }
 
-    // A one-page PDF listing the stored document's header.
-    static byte[] Pdf(Doc d)
+    // The stored document's header as a one-page PDF.
+    static byte[] Pdf(Doc d) => global::Pdf.Page(new[]
     {
-        string Text(string s) => Regex.Replace(new string(s.Replace('ı', 'i').Normalize(NormalizationForm.FormD)
-            .Where(ch => CharUnicodeInfo.GetUnicodeCategory(ch) != UnicodeCategory.NonSpacingMark).ToArray()), @"[^\x20-\x7E]", "?")
-            .Replace(@"\", @"\\").Replace("(", @"\(").Replace(")", @"\)");
-        var content = new StringBuilder("BT /F1 11 Tf 50 800 Td 16 TL");
-        foreach (var line in new[]
-        {
-            $"{d.Kind} {d.DocNo}", $"ETTN: {d.Ettn}", $"Tarih: {d.DocDate:yyyy-MM-dd}", $"Gonderen: {d.SenderId} {d.SenderName}",
-            $"Alici: {d.ReceiverId} {d.ReceiverName}", $"Tutar: {d.Payable.ToString(CultureInfo.InvariantCulture)} {d.Currency}", $"Durum: {d.Status}",
-        })
-            content.Append(" (").Append(Text(line)).Append(") '");
-        content.Append(" ET");
-        string[] objects =
-        {
-            "<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
-            "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 4 0 R >> >> /Contents 5 0 R >>",
-            "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>",
-            $"<< /Length {content.Length} >>\nstream\n{content}\nendstream",
-        };
-        var pdf = new StringBuilder("%PDF-1.4\n");
-        var offsets = new List<int>();
-        for (var i = 0; i < objects.Length; i++)
-        {
-            offsets.Add(pdf.Length);
-            pdf.Append($"{i + 1} 0 obj\n{objects[i]}\nendobj\n");
-        }
-        var xref = pdf.Length;
-        pdf.Append($"xref\n0 {objects.Length + 1}\n0000000000 65535 f \n");
-        foreach (var o in offsets) pdf.Append($"{o:D10} 00000 n \n");
-        pdf.Append($"trailer\n<< /Size {objects.Length + 1} /Root 1 0 R >>\nstartxref\n{xref}\n%%EOF\n");
-        return Encoding.ASCII.GetBytes(pdf.ToString());
-    }
+        $"{d.Kind} {d.DocNo}", $"ETTN: {d.Ettn}", $"Tarih: {d.DocDate:yyyy-MM-dd}", $"Gonderen: {d.SenderId} {d.SenderName}",
+        $"Alici: {d.ReceiverId} {d.ReceiverName}", $"Tutar: {d.Payable.ToString(CultureInfo.InvariantCulture)} {d.Currency}", $"Durum: {d.Status}",
+    });
 }

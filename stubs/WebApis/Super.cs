@@ -533,7 +533,7 @@ public static class Super
         var (bytes, ext) = C(outputType) switch
         {
             "XML" or "UBL" => (d.Xml, "xml"),
-            "PDF" => (Pdf(lines), "pdf"),
+            "PDF" => (Pdf.Page(lines), "pdf"),
             "HTML" => (Encoding.UTF8.GetBytes("<html><body>" + string.Concat(lines.Select(l => "<p>" + WebUtility.HtmlEncode(l) + "</p>")) + "</body></html>"), "html"),
             _ => (null, null)
         };
@@ -542,24 +542,5 @@ public static class Super
         using (var archive = new ZipArchive(ms, ZipArchiveMode.Create, true))
         using (var entry = archive.CreateEntry(d.Id + "." + ext).Open()) entry.Write(bytes);
         return ms.ToArray();
-    }
-
-    // one page, Helvetica, one line of text per item
-    static byte[] Pdf(string[] lines)
-    {
-        static string Latin(string s) => new(s.Select(c => c switch { 'ğ' => 'g', 'Ğ' => 'G', 'ş' => 's', 'Ş' => 'S', 'ı' => 'i', 'İ' => 'I', _ => c < 256 ? c : '?' }).ToArray());
-        var text = "BT /F1 11 Tf 14 TL 50 800 Td\n" + string.Concat(lines.Select(l => "(" + Latin(l).Replace("\\", "\\\\").Replace("(", "\\(").Replace(")", "\\)") + ") '\n")) + "ET";
-        var objects = new[] { "<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
-            "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 4 0 R >> >> /Contents 5 0 R >>",
-            "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>",
-            $"<< /Length {text.Length} >>\nstream\n{text}\nendstream" };
-        var pdf = new StringBuilder("%PDF-1.4\n");
-        var offsets = new List<int>();
-        for (var i = 0; i < objects.Length; i++) { offsets.Add(pdf.Length); pdf.Append($"{i + 1} 0 obj\n{objects[i]}\nendobj\n"); }
-        var xref = pdf.Length;
-        pdf.Append($"xref\n0 {objects.Length + 1}\n0000000000 65535 f \n");
-        foreach (var o in offsets) pdf.Append($"{o:D10} 00000 n \n");
-        pdf.Append($"trailer\n<< /Size {objects.Length + 1} /Root 1 0 R >>\nstartxref\n{xref}\n%%EOF\n");
-        return Encoding.Latin1.GetBytes(pdf.ToString());
     }
 }
