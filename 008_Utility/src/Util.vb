@@ -238,9 +238,9 @@ Public Module Util
     End Function
 
     ''' <summary>
-    ''' Zero does nothing. If any line of the view's text from sp_helptext contains the id's digits,
-    ''' the view is left as is. Otherwise it is rewritten to leave that account out of both the
-    ''' credit and the debit side.
+    ''' Zero does nothing. If any line of the view's text from sp_helptext already leaves the id out
+    ''' ("<>" and the whole id), the view is left as is. Otherwise it is rewritten to leave that
+    ''' account out of both the credit and the debit side.
     ''' </summary>
     Sub CreateFinansDetayOzet(varsayilanCari As Long)
         If varsayilanCari <> 0 Then
