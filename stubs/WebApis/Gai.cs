@@ -2,8 +2,8 @@
 // integration-test.gai.com.tr and integration.gai.com.tr): login with a JWT-style bearer token,
 // outgoing invoices (CreateUbl, status, UBL, PDF), incoming invoices (new list, mark read, UBL, PDF,
 // accept/reject) and the GIB registered-user list (CheckUser, CheckUserDetail, GetGibUserListFile).
-// The account comes from the "Gai" configuration section. Tests place incoming invoices with
-// POST /stub/incoming (UBL XML as the body) and registered users with POST /stub/users (or Gai:Users).
+// The account and the registered users come from the "Gai" configuration section. Tests place
+// incoming invoices with POST /stub/incoming (UBL XML as the body).
 #nullable enable
 using System;
 using System.Collections.Concurrent;
@@ -170,12 +170,6 @@ public static class Gai
             var ettn = Val(root, Cbc + "UUID") ?? Guid.NewGuid().ToString();
             Inbox[ettn] = new Doc { Ettn = ettn, Xml = xml, Status = "YENI", Description = "Yeni gelen fatura", Envelope = Guid.NewGuid().ToString() };
             return Results.Json(new { ettn });
-        }).RequireHost(Hosts);
-
-        app.MapPost("/stub/users", (List<GibUser> users) =>
-        {
-            foreach (var u in users) Users[u.Identifier] = u;
-            return Results.Json(new { count = Users.Count });
         }).RequireHost(Hosts);
     }
 

@@ -4,7 +4,7 @@
 // It checks the account in the "Super" section of appsettings.json, issues bearer tokens, keeps every
 // sent document in memory under a new 16-character document id and its UUID, and answers the
 // status, get and list calls from what it keeps. Stand-in only: POST /stub/incoming places a document
-// addressed to an account, POST /stub/users adds a user to the GIB user list.
+// addressed to an account.
 #nullable disable
 using System;
 using System.Collections.Generic;
@@ -296,7 +296,7 @@ public static class Super
         app.MapGet("/v1/DealerDocument/About", () => Results.Json(new { name = "Super dealer document service", version = Cfg["Super:Version"] }, Opts))
             .RequireHost(H("dealerrestapi"));
 
-        // stand-in only: a document from another party, and a new user in the GIB list
+        // stand-in only: a document from another party
         var all = new[] { "authrestapi", "gibuserlistrestapi", "einvoicerestapi", "earchiveinvoicerestapi", "echeckrestapi", "dealerrestapi",
             "edespatchinvoicerestapi", "eproducersreceiptrestapi" }.SelectMany(H).ToArray();
         app.MapPost("/stub/incoming", async (HttpContext c) =>
@@ -319,12 +319,6 @@ public static class Super
                 Keep(d, null);
                 return Results.Json(new { documentId = d.Id, uuid = d.Uuid }, Opts);
             }
-        }).RequireHost(all);
-        app.MapPost("/stub/users", async (HttpContext c) =>
-        {
-            var u = await Read<SuperUser>(c);
-            if (string.IsNullOrEmpty(u?.Identifier)) return Results.Json(new { status = "InputValidationFailed" }, Opts, statusCode: 400);
-            lock (Gate) { Users.RemoveAll(x => x.Identifier == u.Identifier); Users.Add(u); return Results.Json(new { count = Users.Count }, Opts); }
         }).RequireHost(all);
     }
 
