@@ -73,7 +73,7 @@ public static class Super
     record StatusReq(List<string> uuidList, string uuidType, string documentDirection, string uuid);
     record ReplyReq(string invoiceUUID, string responseType, string responseMessage, string refDespatchAdviceUUID, string rejectReason);
     record ReceiptAdviceReq(string erpReferenceId, string receiptAdviceData);
-    record IncomingReq(string kind, string xml, string receiverIdentity, string receiverAlias, string senderAlias);
+    record IncomingReq(string kind, string xml);
 
     static readonly JsonSerializerOptions Opts = new() { PropertyNameCaseInsensitive = true };
     static readonly object Gate = new();
@@ -312,9 +312,8 @@ public static class Super
                 if (Docs.Any(x => x.Uuid == d.Uuid)) return Results.Json(new { status = "DuplicateUUID", statusDescription = d.Uuid }, Opts, statusCode: 409);
                 if (d.Id?.Length == 16 && Docs.Any(x => x.Owner == (d.SenderId ?? "") && x.Id == d.Id))
                     return Results.Json(new { status = "DuplicateID", statusDescription = d.Id }, Opts, statusCode: 409);
-                d.ReceiverId = r.receiverIdentity ?? d.ReceiverId ?? Cfg["Super:Identity"];
-                d.ReceiverAlias = r.receiverAlias ?? (r.receiverIdentity == null && d.ReceiverId == Cfg["Super:Identity"] ? Cfg["Super:Alias"] : null);
-                d.SenderAlias = r.senderAlias;
+                d.ReceiverId ??= Cfg["Super:Identity"];
+                d.ReceiverAlias = d.ReceiverId == Cfg["Super:Identity"] ? Cfg["Super:Alias"] : null;
                 d.Owner = d.SenderId ?? "";
                 Keep(d, null);
                 return Results.Json(new { documentId = d.Id, uuid = d.Uuid }, Opts);
