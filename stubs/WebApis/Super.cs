@@ -12,7 +12,6 @@ using System.Globalization;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
-using System.Net;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.Json;
@@ -517,7 +516,7 @@ public static class Super
         status = d.Status, envelopeUUID = d.Envelope, statusDescription = d.Description, erpReferenceId = d.Erp
     };
 
-    // the document as asked: its UBL, or a PDF/HTML view of it; zipped (one entry) when compressed data is asked for
+    // the document as asked: its UBL, or a PDF view of it; zipped (one entry) when compressed data is asked for
     static byte[] Output(Doc d, string outputType, bool zip)
     {
         var lines = new[] { $"{d.Kind} {d.Id}", $"UUID: {d.Uuid}", $"Tarih: {d.Issue:dd.MM.yyyy HH:mm}", $"Senaryo: {d.Profile} {d.TypeCode}",
@@ -525,9 +524,8 @@ public static class Super
             $"Ödenecek: {d.Payable.ToString(CultureInfo.InvariantCulture)} {d.Currency}", $"Durum: {d.Status} {d.Description}" };
         var (bytes, ext) = C(outputType) switch
         {
-            "XML" or "UBL" => (d.Xml, "xml"),
+            "XML" => (d.Xml, "xml"),
             "PDF" => (Pdf.Page(lines), "pdf"),
-            "HTML" => (Encoding.UTF8.GetBytes("<html><body>" + string.Concat(lines.Select(l => "<p>" + WebUtility.HtmlEncode(l) + "</p>")) + "</body></html>"), "html"),
             _ => (null, null)
         };
         if (bytes == null || !zip) return bytes;
