@@ -61,7 +61,7 @@ public static class MySoft
         app.MapPost("/oauth/token", async (HttpContext c) =>
         {
             var form = c.Request.HasFormContentType ? await c.Request.ReadFormAsync() : null;
-            string P(string k) => form?[k].FirstOrDefault() ?? c.Request.Query[k].FirstOrDefault();
+            string P(string k) => form?[k].FirstOrDefault();
             if (P("grant_type") != "password")
                 return Results.Json(new { error = "unsupported_grant_type" }, statusCode: 400);
             var account = Accounts.FirstOrDefault(a => a.UserName == P("username") && a.Password == P("password"));
@@ -291,10 +291,9 @@ public static class MySoft
         return d;
     }
 
+    // The list windows come as the caller's short date (CStr of a midnight), the GIB list's start as yyyy-MM-dd.
     static DateTime? ParseDate(string s) =>
-        DateTime.TryParseExact(s, new[] { "dd.MM.yyyy", "dd.MM.yyyy HH:mm:ss", "d.M.yyyy", "d.M.yyyy H:mm:ss", "yyyy-MM-dd", "yyyy-MM-ddTHH:mm:ss" },
-            CultureInfo.InvariantCulture, DateTimeStyles.None, out var d) || DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, out d)
-            ? d : null;
+        DateTime.TryParseExact(s, new[] { "d.M.yyyy", "yyyy-MM-dd" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out var d) ? d : null;
 
     static IEnumerable<Doc> Window(IEnumerable<Doc> docs, ListReq r)
     {
