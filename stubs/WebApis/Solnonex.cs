@@ -16,7 +16,6 @@ static class Solnonex
     {
         ["bank_account_data"] = new(), ["bank_account_configuration"] = new(),
     };
-    static readonly string[] Operators = { "=", "!=", "<>", ">", ">=", "<", "<=" };
 
     public static void Map(WebApplication app)
     {
@@ -53,29 +52,23 @@ static class Solnonex
             signedIn.MapPost($"/{name}/{name}_list", async (HttpContext ctx) =>
             {
                 var q = JsonNode.Parse(await new StreamReader(ctx.Request.Body).ReadToEndAsync())?.AsObject() ?? new JsonObject();
+                // The library asks for rows whose field is greater than a value, ascending by a field.
                 var filters = ((JsonArray?)q["filters"] ?? new JsonArray()).Select(f => f!.AsObject()).ToList();
-                if (filters.Any(f => !Operators.Contains((string?)f["operator"])))
+                if (filters.Any(f => (string?)f["operator"] != ">"))
                     return Results.Json(new { status = false, message = "Geçersiz operatör" }, statusCode: 400);
                 IEnumerable<JsonObject> rows;
                 lock (Gate) rows = Tables[name].Select(r => r.DeepClone().AsObject()).ToList();
                 foreach (var f in filters)
                 {
-                    string field = (string)f["field"]!, op = (string)f["operator"]!, value = f["value"]?.ToString() ?? "";
-                    rows = rows.Where(r => Holds(Compare(r[field]?.ToString(), value), op)).ToList();
+                    string field = (string)f["field"]!, value = f["value"]?.ToString() ?? "";
+                    rows = rows.Where(r => Compare(r[field]?.ToString(), value) > 0).ToList();
                 }
-                IOrderedEnumerable<JsonObject>? sorted = null;
-                foreach (var s in ((JsonArray?)q["sorting"] ?? new JsonArray()).Select(s => s!.AsObject()))
+                foreach (var s in (JsonArray?)q["sorting"] ?? new JsonArray())
                 {
-                    string field = (string)s["field"]!;
-                    bool desc = string.Equals((string?)s["sort"], "desc", StringComparison.OrdinalIgnoreCase);
-                    Func<JsonObject, string?> key = r => r[field]?.ToString();
-                    sorted = sorted == null
-                        ? (desc ? rows.OrderByDescending(key, Comparer) : rows.OrderBy(key, Comparer))
-                        : (desc ? sorted.ThenByDescending(key, Comparer) : sorted.ThenBy(key, Comparer));
+                    string field = (string)s!["field"]!;
+                    rows = rows.OrderBy(r => r[field]?.ToString(), Comparer);
                 }
-                rows = (sorted ?? rows).Skip(Number(q["offset"], 0));
-                int limit = Number(q["limit"], -1);
-                var data = new JsonArray((limit < 0 ? rows : rows.Take(limit)).ToArray<JsonNode?>());
+                var data = new JsonArray(rows.Skip(Number(q["offset"])).Take(Number(q["limit"])).ToArray<JsonNode?>());
                 return Results.Json(new JsonObject { ["status"] = true, ["data"] = data });
             });
 
@@ -92,13 +85,7 @@ static class Solnonex
         }
     }
 
-    static int Number(JsonNode? n, int none) =>
-        n == null || n.ToString() == "" ? none : int.Parse(n.ToString(), CultureInfo.InvariantCulture);
-
-    static bool Holds(int c, string op) => op switch
-    {
-        "=" => c == 0, "!=" or "<>" => c != 0, ">" => c > 0, ">=" => c >= 0, "<" => c < 0, _ => c <= 0,
-    };
+    static int Number(JsonNode? n) => int.Parse(n!.ToString(), CultureInfo.InvariantCulture);
 
     // Numbers (ids, amounts) compare by value, anything else as text.
     static readonly Comparer<string?> Comparer = Comparer<string?>.Create(Compare);
