@@ -286,16 +286,12 @@ public static class Gai
         catch (JsonException) { return default; }
     }
 
-    // Request names are matched without regard to case; a list given where one value is wanted yields its first item.
-    static JsonElement Get(JsonElement o, params string[] names) =>
-        o.ValueKind == JsonValueKind.Object ? o.EnumerateObject().FirstOrDefault(p => names.Contains(p.Name, StringComparer.OrdinalIgnoreCase)).Value : default;
+    // Request names as HttpGai's request classes write them: a list is an array of strings, one value a string.
+    static JsonElement Get(JsonElement o, string name) =>
+        o.ValueKind == JsonValueKind.Object && o.TryGetProperty(name, out var v) ? v : default;
 
-    static List<string> Strs(JsonElement o, params string[] names)
-    {
-        var v = Get(o, names);
-        return v.ValueKind == JsonValueKind.Array ? v.EnumerateArray().Where(e => e.ValueKind == JsonValueKind.String).Select(e => e.GetString()!).ToList()
-            : v.ValueKind == JsonValueKind.String ? new List<string> { v.GetString()! } : new List<string>();
-    }
+    static List<string> Strs(JsonElement o, string name) =>
+        Get(o, name) is { ValueKind: JsonValueKind.Array } v ? v.EnumerateArray().Select(e => e.GetString()!).ToList() : new List<string>();
 
-    static string? Str(JsonElement o, params string[] names) => Strs(o, names).FirstOrDefault();
+    static string? Str(JsonElement o, string name) => Get(o, name) is { ValueKind: JsonValueKind.String } v ? v.GetString() : null;
 }
