@@ -177,7 +177,6 @@ sealed class Database
                 decimal d => (double)d,
                 DateTime t => t.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture),
                 bool b => b ? 1 : 0,
-                Guid g => g.ToString(),
                 _ => value
             });
         using var r = cmd.ExecuteReader();

@@ -1,6 +1,6 @@
 // Stands in for the accounting program's Microsoft SQL Server, which 008 Utility's DataLayer (and 007
 // through it) reaches with System.Data.SqlClient. It speaks enough TDS for that client (pre-login,
-// SQL login, SQL batches, RPC calls such as sp_executesql) on 127.0.0.1 and runs every statement on
+// SQL login, SQL batches, sp_executesql RPC calls) on 127.0.0.1 and runs every statement on
 // an in-memory SQLite database built from schema/*.sql, after turning the T-SQL into SQLite's.
 //
 // Usage: SqlServer [port]   (or SQLSERVER_PORT; default 14330)

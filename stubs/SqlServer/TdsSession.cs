@@ -1,5 +1,5 @@
 // One client of the SQL Server stand-in: the TDS 7.4 messages that System.Data.SqlClient sends
-// (pre-login without encryption, login with SQL user and password, SQL batch, RPC, attention) and
+// (pre-login without encryption, login with SQL user and password, SQL batch, sp_executesql RPC, attention) and
 // the token streams it reads back (login ack, result sets, row counts, errors).
 using System.Globalization;
 using System.Net.Sockets;
@@ -113,7 +113,7 @@ sealed class TdsSession(TcpClient client, Database db, string user, string passw
         return true;
     }
 
-    /// <summary>A SQL batch, or an RPC: sp_executesql (statement, declarations, values) or a procedure by name.</summary>
+    /// <summary>A SQL batch, or an RPC of sp_executesql (statement, declarations, values), as SqlCommand sends one with parameters.</summary>
     void Answer(byte[] m, bool rpc)
     {
         byte done = rpc ? (byte)0xFF : (byte)0xFD;
@@ -125,10 +125,9 @@ sealed class TdsSession(TcpClient client, Database db, string user, string passw
                 outcomes = db.Run(Encoding.Unicode.GetString(m, p, m.Length - p), []);
             else
             {
-                int nameLength = m[p] | m[p + 1] << 8;
-                p += 2;
-                string proc = nameLength == 0xFFFF ? ((m[p] | m[p + 1] << 8) == 10 ? "sp_executesql" : "?") : Encoding.Unicode.GetString(m, p, nameLength * 2);
-                p += nameLength == 0xFFFF ? 4 : nameLength * 2 + 2;
+                if ((m[p] | m[p + 1] << 8) != 0xFFFF || (m[p + 2] | m[p + 3] << 8) != 10)
+                    throw new SqlError(50000, "Only sp_executesql is served as an RPC");
+                p += 6; // 0xFFFF, procedure id 10 (sp_executesql), option flags
                 var args = new List<(string Name, object Value)>();
                 while (p < m.Length)
                 {
@@ -136,10 +135,7 @@ sealed class TdsSession(TcpClient client, Database db, string user, string passw
                     p += 1 + m[p] * 2;
                     args.Add((name, ReadValue(m, ref p)));
                 }
-                if (proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
-                    outcomes = db.Run((string)args[0].Value, args.Skip(2).ToList());
-                else
-                    outcomes = db.Run($"EXEC {proc} " + string.Join(", ", args.Select(a => $"{a.Name}={a.Name}")), args);
+                outcomes = db.Run((string)args[0].Value, args.Skip(2).ToList());
             }
             var w = new Writer();
             foreach (var o in outcomes)
@@ -165,10 +161,10 @@ sealed class TdsSession(TcpClient client, Database db, string user, string passw
         byte type = m[p++];
         switch (type)
         {
-            case 0xE7 or 0xEF or 0xA7 or 0xAF or 0xA5 or 0xAD: // n/var/char, var/binary
+            case 0xE7: // nvarchar, (max) in parts
             {
                 int max = m[p] | m[p + 1] << 8;
-                p += type is 0xA5 or 0xAD ? 2 : 7;
+                p += 7;
                 byte[] data;
                 if (max == 0xFFFF)
                 {
@@ -186,16 +182,7 @@ sealed class TdsSession(TcpClient client, Database db, string user, string passw
                     data = m[p..(p + len)];
                     p += len;
                 }
-                return type is 0xA5 or 0xAD ? data : type is 0xE7 or 0xEF ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data);
-            }
-            case 0x63 or 0x23: // ntext, text
-            {
-                p += 9;
-                int len = BitConverter.ToInt32(m, p);
-                p += 4;
-                if (len < 0) return null;
-                p += len;
-                return type == 0x63 ? Encoding.Unicode.GetString(m, p - len, len) : Encoding.Latin1.GetString(m, p - len, len);
+                return Encoding.Unicode.GetString(data);
             }
             case 0x6A or 0x6C: // decimal, numeric
             {
@@ -207,19 +194,7 @@ sealed class TdsSession(TcpClient client, Database db, string user, string passw
                 Array.Copy(m, p - len + 1, digits, 0, len - 1);
                 return new decimal(BitConverter.ToInt32(digits, 0), BitConverter.ToInt32(digits, 4), BitConverter.ToInt32(digits, 8), m[p - len] == 0, scale);
             }
-            case 0x28 or 0x2A: // date, datetime2
-            {
-                byte scale = type == 0x2A ? m[p++] : (byte)0;
-                int len = m[p++];
-                p += len;
-                if (len == 0) return null;
-                int at = p - 3;
-                var date = new DateTime(1, 1, 1).AddDays(m[at] | m[at + 1] << 8 | m[at + 2] << 16);
-                var time = new byte[8];
-                Array.Copy(m, p - len, time, 0, len - 3);
-                return date.AddTicks(BitConverter.ToInt64(time) * (long)Math.Pow(10, 7 - scale));
-            }
-            default: // intn, bitn, fltn, moneyn, datetimn, guid
+            default: // intn, bitn, datetimn
             {
                 int len = m[p + 1];
                 p += 2 + len;
@@ -227,18 +202,10 @@ sealed class TdsSession(TcpClient client, Database db, string user, string passw
                 int at = p - len;
                 return (type, len) switch
                 {
-                    (0x26, 1) => m[at],
-                    (0x26, 2) => BitConverter.ToInt16(m, at),
                     (0x26, 4) => BitConverter.ToInt32(m, at),
                     (0x26, 8) => BitConverter.ToInt64(m, at),
                     (0x68, _) => m[at] != 0,
-                    (0x6D, 4) => BitConverter.ToSingle(m, at),
-                    (0x6D, 8) => BitConverter.ToDouble(m, at),
-                    (0x6E, 4) => BitConverter.ToInt32(m, at) / 10000m,
-                    (0x6E, 8) => ((long)BitConverter.ToInt32(m, at) << 32 | BitConverter.ToUInt32(m, at + 4)) / 10000m,
-                    (0x6F, 4) => new DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(m, at)).AddMinutes(BitConverter.ToUInt16(m, at + 2)),
                     (0x6F, 8) => new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(m, at)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(m, at + 4) / 0.3)),
-                    (0x24, 16) => new Guid(m.AsSpan(at, 16)),
                     _ => throw new SqlError(50000, $"Parameter type {type} is not served")
                 };
             }
