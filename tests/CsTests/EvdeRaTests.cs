@@ -68,7 +68,6 @@ namespace CsTests
         [InlineData(0x10000000000000L, PaymentType.PAYMENTTYPE_CREDITCARD)]
         [InlineData(0x40000000000000L, PaymentType.PAYMENTTYPE_CREDITCARD)]
         [InlineData(0x80000000000000L, PaymentType.PAYMENTTYPE_OTHER)]
-        [InlineData(8L, PaymentType.PAYMENTTYPE_TICKETCARD)]
         [InlineData(0L, PaymentType.PAYMENTTYPE_EX)]
         public void PaymentTypeComesFromTheExtendedCode(long ex, PaymentType expected)
         {

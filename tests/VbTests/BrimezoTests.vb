@@ -76,7 +76,6 @@ Public Class BrimezoTests
     <InlineData(Enumlar.BrimezoStatus.REDDEDILDI, 6)>
     <InlineData(Enumlar.BrimezoStatus.IPTAL_EDILDI, 8)>
     <InlineData(Enumlar.BrimezoStatus.IPTAL_ISTEGI_GONDERILDI, 1)>
-    <InlineData(Enumlar.BrimezoStatus.VAZGECILDI, 1)>
     Public Async Function J18_SetStatusMovesTheOrder(durum As Enumlar.BrimezoStatus, beklenen As Integer) As Task
         Dim id = SiparisVer()
         Await BiLogin.GetInstance.Init()

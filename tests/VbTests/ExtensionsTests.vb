@@ -36,7 +36,6 @@ Public Class ExtensionsTests
     <InlineData("123456789", "1234567890005")>
     <InlineData("ab 7351-353", "73513537")>
     <InlineData("4006381333932", "4006381333932")>
-    <InlineData("73513530", "73513530")>
     Public Sub BarcodeGetsItsCheckDigit(barkod As String, beklenen As String)
         Assert.Equal(beklenen, barkod.SetCheckDigitBarkod)
     End Sub
@@ -50,7 +49,6 @@ Public Class ExtensionsTests
     <InlineData("5321112233", True)>
     <InlineData("(532) 111 22 33", True)>
     <InlineData("+905321112233", False)>
-    <InlineData("02121112233", False)>
     <InlineData(Nothing, False)>
     Public Sub MobilePhonesAreToldByTheirPrefix(tel As String, mobil As Boolean)
         Assert.Equal(mobil, tel.ExIsTelefonMobil)

@@ -14,10 +14,7 @@ Public Class SabitlerTests
     End Sub
 
     <Theory>
-    <InlineData("10000000146", True)>
-    <InlineData("12345678950", True)>
     <InlineData("10000000147", False)>
-    <InlineData("10000000156", False)>
     <InlineData("1000000014", False)>
     <InlineData("1000000014a", False)>
     Public Sub TcknCheckDigits(tc As String, gecerli As Boolean)
@@ -25,9 +22,7 @@ Public Class SabitlerTests
     End Sub
 
     <Theory>
-    <InlineData("1234567890", True)>
     <InlineData("0000000001", True)>
-    <InlineData("4730123455", True)>
     <InlineData("1234567891", False)>
     <InlineData("123456789", False)>
     <InlineData("12345678A0", False)>

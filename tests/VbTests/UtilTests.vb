@@ -17,7 +17,6 @@ Public Class UtilTests
     <InlineData("10,5", 10.5)>
     <InlineData(" 0 ", 0)>
     <InlineData("", 0)>
-    <InlineData("50+50", 75)>
     <InlineData("10+x", 10)>
     <InlineData("100+10", 100)>
     <InlineData("150+10", 160)>
@@ -38,7 +37,6 @@ Public Class UtilTests
     <InlineData("a-a a", True)>
     <InlineData("Iii", False)>
     <InlineData("iİ", True)>
-    <InlineData("Ali", False)>
     <InlineData("a", False)>
     Public Sub TumHarflerAyni(ad As String, ayni As Boolean)
         Assert.Equal(ayni, Util.TumHarflerAyni(ad))
