@@ -96,9 +96,10 @@ Public Class HttpGaiTests
     <Fact>
     Public Async Function J30_WrongPasswordGivesNoResultAndALogEntry() As Task
         GetType(HttpGai).GetField("_token", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Gai, Nothing)
+        Dim dosya = Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt")
+        Dim once = If(File.Exists(dosya), File.ReadAllText(dosya).Length, 0)
         Dim yanlis As New GondericiInfo With {.FaturaFirmaKodu = "gai-entegrasyon", .FaturaSifre = "yanlis"}
         Assert.Null(Await Gai.InvoiceGetStatus(yanlis, New List(Of String) From {Guid.NewGuid.ToString}))
-        Dim log = File.ReadAllText(Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt"))
-        Assert.Contains("GAI kullanici bilgilerini kontrol ediniz{", log)
+        Assert.Contains("GAI kullanici bilgilerini kontrol ediniz{", File.ReadAllText(dosya).Substring(once))
     End Function
 End Class
