@@ -64,7 +64,7 @@ public class SolnonexTests : TestBase
 
         Assert.False(s.LoginInfo.status);
         Assert.Null(s.GetBankaHesapHareketleri("0"));
-        Assert.True(Refusals() > before);
+        Assert.Equal(before + 2, Refusals()); // the sign-in, and the one the list tries again
     }
 
     // Log entries that carry the service's refusal.
