@@ -123,7 +123,7 @@ Public Class HttpMySoftTests
         Dim yanit = Await _my.DespatchSendYanit(_g, makbuz, PkAlias)
         Assert.True(yanit.succeed, yanit.message)
         Assert.Contains("<cbc:UUID>" & yanit.data.receiptETTN & "</cbc:UUID>", makbuz)
-        Assert.NotEmpty(yanit.data.docNo)
+        Assert.Matches("^[A-Z0-9]{3}\d{13}$", yanit.data.docNo)
     End Function
 
     <Fact>
