@@ -46,7 +46,9 @@ Public Class UtilTests
     Public Sub DateRules()
         Assert.Equal(#3/31/2024#, Util.GetTaksitTarihi(3, 2024, 31))
         Assert.Equal(#3/15/2024 10:30 AM#, Util.DateTimeParse("15.03.2024 10:30"))
-        Assert.True(Util.DateTimeParse("01.01.1700") > Date.Now.AddMinutes(-1))
-        Assert.True(Util.DateParse("yok") > Date.Now.AddMinutes(-1))
+        ' Both fall back to now; "yok" goes through text, so to the second.
+        Dim once = Date.Now.AddSeconds(-1)
+        Assert.InRange(Util.DateTimeParse("01.01.1700"), once, Date.Now)
+        Assert.InRange(Util.DateParse("yok"), once, Date.Now)
     End Sub
 End Class
