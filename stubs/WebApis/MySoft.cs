@@ -5,19 +5,12 @@
 // Accounts come from the "MySoft" settings section; documents are kept in memory. Incoming documents are
 // those addressed to the caller's tax number, or placed by a test through POST /stub/incoming.
 #nullable disable
-using System;
-using System.Collections.Generic;
 using System.Globalization;
-using System.IO;
 using System.IO.Compression;
-using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Xml.Linq;
-using Microsoft.AspNetCore.Builder;
-using Microsoft.AspNetCore.Http;
-using Microsoft.Extensions.Configuration;
 
 public static class MySoft
 {

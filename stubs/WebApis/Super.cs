@@ -6,20 +6,12 @@
 // status, get and list calls from what it keeps. Stand-in only: POST /stub/incoming places a document
 // addressed to an account.
 #nullable disable
-using System;
-using System.Collections.Generic;
 using System.Globalization;
-using System.IO;
 using System.IO.Compression;
-using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.Json;
-using System.Threading.Tasks;
 using System.Xml.Linq;
-using Microsoft.AspNetCore.Builder;
-using Microsoft.AspNetCore.Http;
-using Microsoft.Extensions.Configuration;
 
 public static class Super
 {
