@@ -10,7 +10,7 @@ using Xunit;
 using CsTests;
 
 /// <summary>
-/// J1 against the Solnonex service at BasePath. Bank configurations and transactions are put in
+/// Solnonex.Start against the Solnonex service at BasePath. Bank configurations and transactions are put in
 /// through the service's _add endpoints with the token of the library's own login.
 /// </summary>
 public class SolnonexTests : TestBase
@@ -33,7 +33,7 @@ public class SolnonexTests : TestBase
     }
 
     [Fact]
-    public void J1_ListsTransactionsAfterAnIdOldestFirstWithTheirBank()
+    public void ListsTransactionsAfterAnIdOldestFirstWithTheirBank()
     {
         var s = new Start(User());
         var ziraat = Add(s, "bank_account_configuration", new { bankname = "Ziraat", bankiban = "TR12 0001 0000 0000 0000 0000 01" });
@@ -57,7 +57,7 @@ public class SolnonexTests : TestBase
     }
 
     [Fact]
-    public void J1_WrongPasswordGivesNoListAndALogEntry()
+    public void WrongPasswordGivesNoListAndALogEntry()
     {
         var before = Refusals();
         var s = new Start(User("yanlis"));

@@ -34,7 +34,7 @@ Public Class BrimezoTests
     End Function
 
     <Fact>
-    Public Async Function J17_PendingOrdersWithTheirLines() As Task
+    Public Async Function PendingOrdersWithTheirLines() As Task
         Dim id = SiparisVer()
         Await BiLogin.GetInstance.Init()
         Dim orders As New OrdersBrimezo
@@ -55,7 +55,7 @@ Public Class BrimezoTests
     End Function
 
     <Fact>
-    Public Async Function J17_RefusedLoginGivesNoOrders() As Task
+    Public Async Function RefusedLoginGivesNoOrders() As Task
         Dim parola = Bilgi.p
         Try
             Bilgi.p = "yanlis"
@@ -76,7 +76,7 @@ Public Class BrimezoTests
     <InlineData(Enumlar.BrimezoStatus.REDDEDILDI, 6)>
     <InlineData(Enumlar.BrimezoStatus.IPTAL_EDILDI, 8)>
     <InlineData(Enumlar.BrimezoStatus.IPTAL_ISTEGI_GONDERILDI, 1)>
-    Public Async Function J18_SetStatusMovesTheOrder(durum As Enumlar.BrimezoStatus, beklenen As Integer) As Task
+    Public Async Function SetStatusMovesTheOrder(durum As Enumlar.BrimezoStatus, beklenen As Integer) As Task
         Dim id = SiparisVer()
         Await BiLogin.GetInstance.Init()
         Await BrimezoStatus.GetInstance.SetStatus(id, durum, 7, "Kurye Ali", "Malzeme kalmadı")
@@ -87,14 +87,14 @@ Public Class BrimezoTests
     End Function
 
     <Fact>
-    Public Async Function J18_BusyLevelIsRecorded() As Task
+    Public Async Function BusyLevelIsRecorded() As Task
         Await BiLogin.GetInstance.Init()
         Assert.True(Await BrimezoStatus.GetInstance.ChangeStatus(3))
         Assert.Equal(3, Site("/api/magaza/" & Bilgi.s).Value(Of Integer)("yogunluk"))
     End Function
 
     <Fact>
-    Public Async Function J19_ProductsAndStockAreStored() As Task
+    Public Async Function ProductsAndStockAreStored() As Task
         Await BiLogin.GetInstance.Init()
         Dim urun = Await BrimezoSend.SendProduct(New List(Of BrimezoUrun) From {
             New BrimezoUrun With {.Barkod = "8690000000031", .Adi = "Künefe", .Birimi = "ADET", .Fiyati = 85.5D, .Kdv = 10D}})

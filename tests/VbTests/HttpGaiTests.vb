@@ -33,7 +33,7 @@ Public Class HttpGaiTests
     End Function
 
     <Fact>
-    Public Async Function J30_InvoiceSendThenStatusUblAndPdf() As Task
+    Public Async Function InvoiceSendThenStatusUblAndPdf() As Task
         TestDatabase.Connect()
         EBelgeVerisi.GondericiKur(Enumlar.Entegratorler.GAI)
         Execute("UPDATE EBELGE SET E_FATURA_FIRMA_KODU = @p0, E_FATURA_SIFRE = @p1", Hesap.FaturaFirmaKodu, Hesap.FaturaSifre)
@@ -54,7 +54,7 @@ Public Class HttpGaiTests
     End Function
 
     <Fact>
-    Public Async Function J30_IncomingInvoicesAreListedAnsweredAndMarkedRead() As Task
+    Public Async Function IncomingInvoicesAreListedAnsweredAndMarkedRead() As Task
         Dim a = Gelen("GAI2024000000001"), b = Gelen("GAI2024000000002")
         Dim liste = Await Gai.GetInvoiceListAsync(Hesap)
         Dim fa = liste.data.Single(Function(x) x.ettn = a)
@@ -77,7 +77,7 @@ Public Class HttpGaiTests
     End Function
 
     <Fact>
-    Public Async Function J30_RegisteredUsers() As Task
+    Public Async Function RegisteredUsers() As Task
         Assert.True(Await Gai.HasCustomerInvoice(Hesap, EBelgeVerisi.AliciVkn))
         Assert.False(Await Gai.HasCustomerInvoice(Hesap, "1111111111"))
         Assert.True(Await Gai.HasCustomerDespatchAsync(Hesap, EBelgeVerisi.AliciVkn))
@@ -94,7 +94,7 @@ Public Class HttpGaiTests
     End Function
 
     <Fact>
-    Public Async Function J30_WrongPasswordGivesNoResultAndALogEntry() As Task
+    Public Async Function WrongPasswordGivesNoResultAndALogEntry() As Task
         GetType(HttpGai).GetField("_token", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Gai, Nothing)
         Dim dosya = Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt")
         Dim once = If(File.Exists(dosya), File.ReadAllText(dosya).Length, 0)

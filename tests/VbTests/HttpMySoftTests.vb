@@ -7,7 +7,7 @@ Imports Newtonsoft.Json
 Imports Utility
 
 ''' <summary>
-''' J29: HttpMySoft against the MySoft test host, for a sender profile that holds the host's
+''' HttpMySoft against the MySoft test host, for a sender profile that holds the host's
 ''' account (integrator code 8) and documents built by the XML jobs from receipts in the database.
 ''' Incoming documents are placed on the host as their sender would.
 ''' </summary>
@@ -55,7 +55,7 @@ Public Class HttpMySoftTests
     End Function
 
     <Fact>
-    Public Async Function J29_InvoiceAndArchiveAreSentThenStatusUblAndPdfComeBack() As Task
+    Public Async Function InvoiceAndArchiveAreSentThenStatusUblAndPdfComeBack() As Task
         Dim xml = New Xml(EBelgeVerisi.FisEkle(1), "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _g).GetXmlFatura()
         Dim gonderim = Await _my.InvoiceSend(_g, xml, PkAlias)
         Assert.True(gonderim.IsSucces(), gonderim.GetErrorMessage())
@@ -75,7 +75,7 @@ Public Class HttpMySoftTests
     End Function
 
     <Fact>
-    Public Async Function J29_IncomingInvoicesAreListedAcceptedAndDenied() As Task
+    Public Async Function IncomingInvoicesAreListedAcceptedAndDenied() As Task
         Dim kabul = GelenFatura(), red = GelenFatura()
         Dim liste = Await _my.InvoiceGetDocumentList(_g, 7)
         Assert.True(liste.succeed)
@@ -94,7 +94,7 @@ Public Class HttpMySoftTests
     End Function
 
     <Fact>
-    Public Async Function J29_DespatchIsSentListedAndItsStatusAndUblComeBack() As Task
+    Public Async Function DespatchIsSentListedAndItsStatusAndUblComeBack() As Task
         Dim xml = New Xml(EBelgeVerisi.FisEkle(1), "IRS", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _g).IrsaliyeGetXml()
         Dim gonderim = Await _my.DespatchSend(_g, xml, PkAlias)
         Assert.True(gonderim.succeed, gonderim.message)
@@ -110,7 +110,7 @@ Public Class HttpMySoftTests
 
     ''' <summary> An incoming despatch is fetched, answered with a receipt advice, and the answer sent. </summary>
     <Fact>
-    Public Async Function J29_DespatchReceiptAdviceIsSent() As Task
+    Public Async Function DespatchReceiptAdviceIsSent() As Task
         Dim irsaliye = New Xml(EBelgeVerisi.FisEkle(1), "IRS", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _g).IrsaliyeGetXml()
         Post("/stub/incoming?to=mysofttest", irsaliye.Xml)
         Dim dosya = Path.Combine(EBelgeConsts.GetInstance.Klasor, irsaliye.Uid & ".xml")
@@ -127,7 +127,7 @@ Public Class HttpMySoftTests
     End Function
 
     <Fact>
-    Public Sub J29_CustomerListFollowsEveryPage()
+    Public Sub CustomerListFollowsEveryPage()
         Dim ek = Enumerable.Range(1, 501).Select(Function(i) New With {.identifierNumber = (7000000000L + i).ToString, .gibAccountName = "Mükellef " & i}).ToList()
         Post("/stub/gibaccounts", JsonConvert.SerializeObject(ek), "application/json")
         Dim liste = _my.InvoiceCustomerList(_g)
@@ -139,7 +139,7 @@ Public Class HttpMySoftTests
     End Sub
 
     <Fact>
-    Public Async Function J29_WrongPasswordGivesNoResultAndALogEntry() As Task
+    Public Async Function WrongPasswordGivesNoResultAndALogEntry() As Task
         Dim dosya = Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt")
         Dim once = If(File.Exists(dosya), File.ReadAllText(dosya).Length, 0)
         Dim yanlis As New GondericiInfo With {.Entegrator = Enumlar.Entegratorler.MYSOFT, .FaturaKullaniciAdi = "mysofttest", .FaturaSifre = "yanlis"}

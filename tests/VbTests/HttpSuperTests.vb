@@ -73,7 +73,7 @@ Public Class HttpSuperTests
     End Sub
 
     <Fact>
-    Public Async Function J27_EachKindIsSentAndReadBack() As Task
+    Public Async Function EachKindIsSentAndReadBack() As Task
         Dim g = Gonderici()
         Dim fatura = FisXml(Enumlar.BelgeOlusturmaTipi.FATURA, 1).GetXmlFatura()
         Dim f = Await Super.InvoiceSend(g, fatura, AliciFatura)
@@ -101,7 +101,7 @@ Public Class HttpSuperTests
     End Function
 
     <Fact>
-    Public Async Function J28_IncomingInvoicesAreListedFetchedAndAnswered() As Task
+    Public Async Function IncomingInvoicesAreListedFetchedAndAnswered() As Task
         Dim g = Gonderici()
         Dim kabul = Yerlestir("Invoice"), red = Yerlestir("Invoice")
 
@@ -119,7 +119,7 @@ Public Class HttpSuperTests
     End Function
 
     <Fact>
-    Public Async Function J28_IncomingDespatchesAreAcceptedRejectedOrPartlyAccepted() As Task
+    Public Async Function IncomingDespatchesAreAcceptedRejectedOrPartlyAccepted() As Task
         Dim g = Gonderici()
         Dim kismi = Yerlestir("Despatch"), kabul = Yerlestir("Despatch"), red = Yerlestir("Despatch")
 
@@ -138,7 +138,7 @@ Public Class HttpSuperTests
     End Function
 
     <Fact>
-    Public Async Function J28_UserListsAndAbout() As Task
+    Public Async Function UserListsAndAbout() As Task
         Dim g = Gonderici()
         Assert.True((Await Super.InvoiceIsCustomer("9876543210", g)).isEInvoiceUser)
         Assert.False((Await Super.InvoiceIsCustomer("1111111111", g)).isEInvoiceUser)
