@@ -80,7 +80,7 @@ Public Class DespacthCevap
             Gonderen.Ulke = GonderenNode.SelectSingleNode("cac:PostalAddress/cac:Country/cbc:Name", nsmgr).InnerText
             Gonderen.Il = GonderenNode.SelectSingleNode("cac:PostalAddress/cbc:CityName", nsmgr).InnerText
             Gonderen.Ilce = GonderenNode.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nsmgr).InnerText
-            Gonderen.SokakAdi = If(IsNothing(GonderenNode.SelectSingleNode("cac:PostalAddress/StreetName", nsmgr)), "", GonderenNode.SelectSingleNode("cac:PostalAddress/StreetName", nsmgr).InnerText)
+            Gonderen.SokakAdi = If(IsNothing(GonderenNode.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nsmgr)), "", GonderenNode.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nsmgr).InnerText)
             Gonderen.BinaAdi = If(IsNothing(GonderenNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr)), "", GonderenNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr).InnerText)
         End If
 
@@ -93,7 +93,7 @@ Public Class DespacthCevap
             Alici.Ulke = AliciNode.SelectSingleNode("cac:PostalAddress/cac:Country/cbc:Name", nsmgr).InnerText
             Alici.Il = AliciNode.SelectSingleNode("cac:PostalAddress/cbc:CityName", nsmgr).InnerText
             Alici.Ilce = AliciNode.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nsmgr).InnerText
-            Alici.SokakAdi = If(IsNothing(AliciNode.SelectSingleNode("cac:PostalAddress/StreetName", nsmgr)), "", AliciNode.SelectSingleNode("cac:PostalAddress/StreetName", nsmgr).InnerText)
+            Alici.SokakAdi = If(IsNothing(AliciNode.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nsmgr)), "", AliciNode.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nsmgr).InnerText)
             Alici.BinaAdi = If(IsNothing(AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr)), "", AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr).InnerText)
             Alici.WebUrl = If(IsNothing(AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr)), "", AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr).InnerText)
         End If

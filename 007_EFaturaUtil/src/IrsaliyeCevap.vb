@@ -72,7 +72,7 @@ Public Class IrsaliyeCevap
             Gonderen.Ulke = cari.SelectSingleNode("cac:PostalAddress/cac:Country/cbc:Name", nms).InnerText
             Gonderen.Il = cari.SelectSingleNode("cac:PostalAddress/cbc:CityName", nms).InnerText
             Gonderen.Ilce = cari.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nms).InnerText
-            Gonderen.SokakAdi = If(IsNothing(cari.SelectSingleNode("cac:PostalAddress/StreetName", nms)), "", cari.SelectSingleNode("cac:PostalAddress/StreetName", nms).InnerText)
+            Gonderen.SokakAdi = If(IsNothing(cari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms)), "", cari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms).InnerText)
             Gonderen.BinaAdi = If(IsNothing(cari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", cari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
         End If
 
@@ -86,7 +86,7 @@ Public Class IrsaliyeCevap
             Alici.Ulke = dcari.SelectSingleNode("cac:PostalAddress/cac:Country/cbc:Name", nms).InnerText
             Alici.Il = dcari.SelectSingleNode("cac:PostalAddress/cbc:CityName", nms).InnerText
             Alici.Ilce = dcari.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nms).InnerText
-            Alici.SokakAdi = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/StreetName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/StreetName", nms).InnerText)
+            Alici.SokakAdi = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms).InnerText)
             Alici.BinaAdi = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
             Alici.WebUrl = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
         End If

@@ -141,6 +141,7 @@ Public Class EBelgeTests
         makbuz.LoadXml(New IrsaliyeCevap(dosya).GetXml(cevap))
         Assert.Equal(EBelgeVerisi.Vkn & "|" & EBelgeVerisi.AliciVkn, String.Join("|", {"SenderInfo", "ReceipentInfo"}.Select(Function(p) makbuz.SelectSingleNode("//" & p & "//Value").InnerText)))
         Assert.Equal("2|4", String.Join("|", makbuz.SelectNodes("//ReceivedQuantity/Quantity").Cast(Of XmlNode).Select(Function(n) n.InnerText)))
+        Assert.Equal("Bağdat Cad. No:10|Atatürk Cad. No:5", String.Join("|", {"SenderInfo", "ReceipentInfo"}.Select(Function(p) makbuz.SelectSingleNode("//" & p & "//StreetName").InnerText)))
 
         makbuz.LoadXml(New DespacthCevap(dosya, cevap).GetXml())
         Assert.Equal(donus.Uid, Deger(makbuz, "//cac:DespatchDocumentReference/cbc:ID"))
