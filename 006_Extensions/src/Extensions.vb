@@ -165,14 +165,14 @@ Public Module Extensions
         End If
         Dim bitecek As Integer
         ' Up to 7 digits are right-padded with zeros to a 7-digit EAN-8 body, and 9 to 12 digits
-        ' to a 12-digit EAN-13 body. Input with no digits at all becomes "0000000" and ends as
+        ' to a 12-digit EAN-13 body; longer input is cut to its first 12 digits. Input with no digits at all becomes "0000000" and ends as
         ' "00000000".
         If cleaned.Length <= 8 Then
             bitecek = 8
             ' If length is less than 7, pad the codes to 7 digits
             If cleaned.Length < 7 Then cleaned = cleaned.PadRight(7, "0")
 
-        ElseIf cleaned.Length <= 12 Then
+        Else
             bitecek = 13
             ' If length is less than 12, pad the codes to 12 digits
             If cleaned.Length < 12 Then cleaned = cleaned.PadRight(12, "0")

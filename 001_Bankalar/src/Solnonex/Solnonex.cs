@@ -31,6 +31,11 @@ namespace Solnonex
         {
             var filter = new Filtre.Root(id,lenght);
             var result = _executeGet<Hareketler.Hareketler>("bank_account_data/bank_account_data_list", filter);
+            if (result != null && result.data == null)
+            {
+                // A status-false reply carries no list.
+                result = null;
+            }
 
            
             
