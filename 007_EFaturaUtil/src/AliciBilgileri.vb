@@ -58,6 +58,9 @@ Public Class AliciBilgileri
         Dim dr = Utility.DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_CARI @ID=" & fis.Id).Value.Rows(0)
 
         Adi = dr("AD").ToString().Trim()
+        WebAddress = dr("WEB").ToString()
+        TicariSicilNo = dr("TICARI_SICILNO").ToString()
+        MersisNo = dr("MERSIS_NO").ToString()
         ' The document's customer name replaces the stored one only when it is longer than 5
         ' characters.
         If fis.MusteriAd.NotEmpty() AndAlso fis.MusteriAd.Length > 5 Then
@@ -77,10 +80,6 @@ Public Class AliciBilgileri
         Ilce = dr("ILCE").ToString()
         Il = dr("IL").ToString()
         PostaKodu = dr("POSTA_KODU").ToString()
-        WebAddress = dr("WEB").ToString()
-
-        TicariSicilNo = dr("TICARI_SICILNO").ToString()
-        MersisNo = dr("MERSIS_NO").ToString()
 
 
         EFaturaVar = dr("EFATURA")
@@ -144,7 +143,7 @@ Public Class AliciBilgileri
             If c > 2 Then
                 Il = x(c - 1).Trim()
                 Ilce = x(c - 2).Trim()
-                Adress = Adress.Replace("/" & Ilce, "").Replace("/" & Il, "").Trim()
+                Adress = String.Join("/", x, 0, c - 2).Trim()
             End If
         End If
 

@@ -376,11 +376,11 @@ Public Class Belge
                     ' tevkifat 93 = 837. The amount in words then uses this figure.
                     PayableAmount = Me.TaxInclusiveAmount - Me.KdvToplam - Me.OtvToplam - Me.TefkifatToplam
                     PayableAmount = Aritmetik.GetInstance.Yuvarla(PayableAmount)
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Me.PayableAmount) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Me.PayableAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 Else
                     ' In this branch the words use the rounded grand total, which is the same
                     ' value as PayableAmount above.
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Aritmetik.GetInstance.Yuvarla(Geneltoplam)) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Aritmetik.GetInstance.Yuvarla(Geneltoplam).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 End If
 
             End With
@@ -481,9 +481,9 @@ Public Class Belge
                 If FisAltTipi = 5 Then
                     PayableAmount = Me.TaxInclusiveAmount - Me.KdvToplam - Me.OtvToplam - Me.TefkifatToplam
                     PayableAmount = Aritmetik.GetInstance.Yuvarla(PayableAmount)
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Me.PayableAmount) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Me.PayableAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 Else
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Aritmetik.GetInstance.Yuvarla(Geneltoplam)) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Aritmetik.GetInstance.Yuvarla(Geneltoplam).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 End If
 
             End With
@@ -576,9 +576,9 @@ Public Class Belge
                 If FisAltTipi = 5 Then
                     PayableAmount = Me.TaxInclusiveAmount - Me.KdvToplam - Me.OtvToplam - Me.TefkifatToplam
                     PayableAmount = Aritmetik.GetInstance.Yuvarla(PayableAmount)
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Me.PayableAmount) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Me.PayableAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 Else
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Aritmetik.GetInstance.Yuvarla(Geneltoplam)) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Aritmetik.GetInstance.Yuvarla(Geneltoplam).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 End If
 
 
@@ -588,7 +588,7 @@ Public Class Belge
                 ' empty, which makes PersonIsEmpty true.
                 Dim name = .Item("SEVK_PERSONEL_AD").ToString.Trim.Split(" "c)
                 Me.SevkPersonelSoyadi = name(name.Length - 1)
-                Me.SevkPersonelAdi = If(name.Length > 1, .Item("SEVK_PERSONEL_AD").ToString.Substring(0, .Item("SEVK_PERSONEL_AD").ToString.Length - Me.SevkPersonelSoyadi.Length), name(0)).Trim
+                Me.SevkPersonelAdi = If(name.Length > 1, .Item("SEVK_PERSONEL_AD").ToString.Trim.Substring(0, .Item("SEVK_PERSONEL_AD").ToString.Trim.Length - Me.SevkPersonelSoyadi.Length), name(0)).Trim
                 Me.SevkPersonelTckn = .Item("SEVK_PERSONEL_TCKN").ToString
                 Me.SevkAracPlaka = .Item("SEVK_ARAC_PLAKA").ToString
                 Me.SevkDorsePlaka = .Item("SEVK_DORSE_PLAKA").ToString
@@ -704,9 +704,9 @@ Public Class Belge
                 If FisAltTipi = 5 Then
                     PayableAmount = Me.TaxInclusiveAmount - Me.KdvToplam - Me.OtvToplam - Me.TefkifatToplam
                     PayableAmount = Aritmetik.GetInstance.Yuvarla(PayableAmount)
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Me.PayableAmount) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Me.PayableAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 Else
-                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & CStr(Aritmetik.GetInstance.Yuvarla(Geneltoplam)) & ",1," & CStr(DovizAdId) & ")").Value
+                    Yaziyla = DataLayer.GetInstance.GetString("SELECT [dbo].[RAKAMYAZIYA] (" & Aritmetik.GetInstance.Yuvarla(Geneltoplam).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1," & CStr(DovizAdId) & ")").Value
                 End If
 
                 ' Rates are passed through the same rounding as the amounts.
@@ -826,11 +826,11 @@ Public Class Belge
                         Dim stopajKodu As String = r.Item("STOK_OTV_LISTE_KOD").ToString
                         Dim stpOran As Decimal = Sabitler.Conv.CDec_(r.Item("OTV_ORAN"))
 
-                        Dim stpaj As Otv = (From stp In Otvler Where stp.Ad = stopajAdi AndAlso stp.Kod = stopajKodu AndAlso stp.Oran = stpOran).FirstOrDefault
+                        Dim stpaj As Otv = (From stp In SatirStopajlar Where stp.Ad = stopajAdi AndAlso stp.Kod = stopajKodu AndAlso stp.Oran = stpOran).FirstOrDefault
 
                         If IsNothing(stpaj) Then
                             stpaj = New Otv(stopajAdi, stopajKodu, stpOran)
-                            Otvler.Add(stpaj)
+                            SatirStopajlar.Add(stpaj)
                         End If
 
 

@@ -82,11 +82,11 @@ Public Class GondericiInfo
     Public Property VadeTarihiGonderilir As Boolean
     ''' <summary>
     ''' Cache key built from password, firm code, user name, integrator number and location; for
-    ''' example integrator 3 and location 12 end the key with "Firma :312".
+    ''' example integrator 3 and location 12 end the key with "Firma :3:12".
     ''' </summary>
     Public ReadOnly Property Key As String
         Get
-            Return "E_BELGE_" + FaturaSifre + FaturaFirmaKodu + FaturaKullaniciAdi + "Firma :" + CStr(Extensions.GetEnumInt(Entegrator)) + CStr(Lokasyon)
+            Return "E_BELGE_" + FaturaSifre + FaturaFirmaKodu + FaturaKullaniciAdi + "Firma :" + CStr(Extensions.GetEnumInt(Entegrator)) + ":" + CStr(Lokasyon)
         End Get
     End Property
     Public Signatures As SignatureValue

@@ -167,6 +167,25 @@ Public Class EBelgeTests
         Assert.Equal({"ABC2026000000001", uid, "EADISYON"}, {bilgi.BelgeNo, bilgi.ETTN, bilgi.BelgeTipi})
     End Sub
 
+    <Fact>
+    Public Sub FisteYazilanAliciKayitliCarininSicilBilgileriniAlmaz()
+        Dim fis = EBelgeVerisi.FisEkle(1)
+        Execute("UPDATE CARI SET WEB = @p1, TICARI_SICILNO = @p2, MERSIS_NO = @p3 WHERE ID = 700000 + @p0", fis, "www.denizkirtasiye.test", "123456", "0123456789012345")
+        Execute("UPDATE FIS SET MUSTERI_AD = @p1 WHERE ID = @p0", fis, "Ayşe Yılmaz")
+        Dim alici = New Belge(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).Alici
+        Assert.Equal({"Ayşe Yılmaz", "", "", ""}, {alici.Adi, alici.WebAddress, alici.TicariSicilNo, alici.MersisNo})
+    End Sub
+
+    <Fact>
+    Public Sub SatirStopajiOtvdenAyriToplanir()
+        Dim fis = EBelgeVerisi.FisEkle(1)
+        Execute("UPDATE FIS SET OTV_TOPLAM = 10, SATIR_STOPAJ_TOPLAM = 4 WHERE ID = @p0", fis)
+        Execute("UPDATE FIS_DETAY SET TOPLAM_OTV = 10, OTV_ORAN = 5, SATIR_STOPAJ_TUTAR = 4, STOK_OTV_LISTE_AD = @p1, STOK_OTV_LISTE_KOD = @p2 WHERE FIS = @p0 AND MIKTAR_FIS = 2", fis, "ÖTV", "0071")
+        Dim belge As New Belge(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici)
+        Assert.Equal({200D, 10D}, belge.Otvler.SelectMany(Function(o) {o.Matrah, o.Tutar}).ToArray())
+        Assert.Equal({200D, 4D}, belge.SatirStopajlar.SelectMany(Function(o) {o.Matrah, o.Tutar}).ToArray())
+    End Sub
+
     <Theory>
     <InlineData("UPDATE CARI SET VERGI_NUMARASI = NULL WHERE ID = 700000 + @p0", "F", "Vergino/Tckn boş olamaz")>
     <InlineData("UPDATE FIS SET FIS_TARIHI = @p1 WHERE ID = @p0", "F", "Belge tarihi bugün'den büyük olamaz")>
