@@ -21,12 +21,12 @@ Public Class AdisyonSendResult
         Public Property completed As Boolean
 
         ''' <summary>
-        ''' Starts from errorMessage. statusDescription is added after a space only when ExNotEmpty
-        ''' holds, so "E" and "S" give "E S".
+        ''' Starts from errorMessage, or "" when it is not set. statusDescription is added after a
+        ''' space only when ExNotEmpty holds, so "E" and "S" give "E S".
         ''' </summary>
         Public ReadOnly Property Message As String
             Get
-                Dim _message = errorMessage.ToString()
+                Dim _message = If(errorMessage, "")
                 If statusDescription.ExNotEmpty() Then
                     _message = _message + " " + statusDescription.ToString()
                 End If

@@ -14,6 +14,7 @@ Imports Utility
 Public Class HttpGai
 
     Private _token As GaiResponseToken
+    Private _tokenKey As String
     Private _tempPah As String
 
 #Region "Path"
@@ -160,8 +161,9 @@ Public Class HttpGai
         Dim request = New GaiRequestHasCustomer(vkn, "Invoice")
         Dim retval = Await ExecuteAsync(Of GaiRequestHasCustomer, GaiResponse(Of GibResponseCostomerDto))(gonderici, _getCustometPath, request)
 
-        ' If the call failed, retval is Nothing and this line throws.
-        Return retval.data.title
+        ' If the call failed or the number is not registered, there is no title and Nothing is
+        ' returned.
+        Return retval?.data?.title
     End Function
 
     Public Async Function HasCustomerDespatchAsync(gonderici As GondericiInfo, vkn As String) As Task(Of Boolean)
@@ -172,6 +174,8 @@ Public Class HttpGai
 
     Public Async Function CustomerListAsync(gonderici As GondericiInfo) As Task(Of List(Of EFaturaMusteri))
         Dim strList = Await ExecuteAsync(Of GaiRequestEmpty, GaiResponse(Of String))(gonderici, _gibInvoiceCustomerListPath, New GaiRequestEmpty)
+        ' A failed call gives no list, as the other calls give no result.
+        If IsNothing(strList?.data) Then Return Nothing
 
         Dim xmlPath = IO.Path.Combine(_tempPah, "newUserPkList.xml")
         Dim zipFilePath = IO.Path.Combine(_tempPah, "userlist.zip")
@@ -222,10 +226,10 @@ Public Class HttpGai
         Dim retval As M
         Try
 
-            ' The token lives on the shared singleton and is not tied to a sender, so a later call
-            ' for another sender reuses it. It logs in again only when there is no token, the last
-            ' login failed (status False), or hasTokenTime reports it unusable.
-            If IsNothing(_token) OrElse IsNothing(_token.jwtToken) OrElse IsNothing(_token.jwtToken.accessToken) OrElse Not _token.status OrElse Not _token.jwtToken.hasTokenTime Then
+            ' The token lives on the shared singleton, with the Key of the sender it was taken for.
+            ' It logs in again when there is no token, the last login failed (status False),
+            ' hasTokenTime reports it unusable, or the call is for another sender.
+            If IsNothing(_token) OrElse IsNothing(_token.jwtToken) OrElse IsNothing(_token.jwtToken.accessToken) OrElse Not _token.status OrElse Not _token.jwtToken.hasTokenTime OrElse _tokenKey <> gonderici.Key Then
                 Await _loginAsync(gonderici)
             End If
 
@@ -254,6 +258,7 @@ Public Class HttpGai
 
     Private Async Function _loginAsync(ByVal gonderici As GondericiInfo) As Task
         Dim contentString As String = String.Empty
+        _tokenKey = gonderici.Key
         Try
             Dim request = New GaiLoginRequest(gonderici.FaturaFirmaKodu, gonderici.FaturaSifre)
             Dim path = _loginPath

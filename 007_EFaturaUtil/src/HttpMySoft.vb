@@ -51,10 +51,13 @@ Public Class HttpMySoft
     Private _daspatchGetStatusPath = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxStatus?despatchETTN="
 
     ''' <summary>
-    ''' Once a token with isSuccessed True is held, every later call reuses it whatever sender is
-    ''' passed in. Sign-in runs again only when no token exists yet or the last attempt failed.
+    ''' Once a token with isSuccessed True is held, later calls for the same sender reuse it until
+    ''' it expires. Sign-in runs again when no token exists yet, the last attempt failed, the token
+    ''' has expired or it was taken for another sender (_tokenKey holds that sender's Key).
     ''' </summary>
     Private _token As ResponsAuthMySoft
+    Private _tokenKey As String
+    Private _tokenExpires As Date
     ''' Müşteri Listesi Al
     Public Function InvoiceCustomerList(gonderici As GondericiInfo) As InvoiceCustomerListResultMySoft
         ' The first page is requested with cursor 0.
@@ -102,7 +105,7 @@ Public Class HttpMySoft
         Try
             ' If sign-in fails, _token is still set but holds no access token, and the check below
             ' returns an empty text without sending the request, which the callers read as no result.
-            If IsNothing(_token) OrElse (Not (_token.isSuccessed)) Then
+            If IsNothing(_token) OrElse (Not (_token.isSuccessed)) OrElse Date.Now >= _tokenExpires OrElse _tokenKey <> gonderici.Key Then
                 Auth(gonderici)
             End If
             If IsNothing(_token.access_token) Then
@@ -116,22 +119,22 @@ Public Class HttpMySoft
             Dim response As IRestResponse = client.Execute(request)
             resutData = response.Content
             ' A non-200 reply is logged with its body, or with the status code when there is no
-            ' body, and Nothing is returned.
+            ' body, and an empty text is returned, as after an exception.
             If response.StatusCode <> HttpStatusCode.OK Then
                 Log.GetInstance.Log("Status : " & If(Not (IsNothing(resutData)), resutData, response.StatusCode), "")
-                Return Nothing
+                Return String.Empty
             End If
 
             Return resutData
         Catch ex As Exception
             Log.GetInstance.Log(ex.Message, "Status : " & If(Not (IsNothing(resutData)), resutData, ex.Message))
-            Return Nothing
+            Return String.Empty
         End Try
     End Function
     Private Function ExecuteGetCustomerList(afterValue As Integer, gonderici As GondericiInfo) As InvoiceCustomerListResultMySoft
         Dim resutData As String = String.Empty
         Try
-            If IsNothing(_token) OrElse (Not (_token.isSuccessed)) Then
+            If IsNothing(_token) OrElse (Not (_token.isSuccessed)) OrElse Date.Now >= _tokenExpires OrElse _tokenKey <> gonderici.Key Then
                 Auth(gonderici)
             End If
             If IsNothing(_token.access_token) Then
@@ -165,6 +168,7 @@ Public Class HttpMySoft
     ''' </summary>
     Private Sub Auth(gonderici As GondericiInfo)
         Dim result As String = String.Empty
+        _tokenKey = gonderici.Key
         Try
             Dim path As String = _autPath
 
@@ -181,6 +185,7 @@ Public Class HttpMySoft
                 _token = New ResponsAuthMySoft() With {.isSuccessed = False, .resultMessageCode = response.StatusCode}
             Else
                 _token = JsonConvert.DeserializeObject(Of ResponsAuthMySoft)(result)
+                _tokenExpires = Date.Now.AddSeconds(_token.expires_in)
             End If
         Catch ex As Exception
             Log.GetInstance.Log(ex.Message, "Status : " & If(Not (IsNothing(result)), result, ex.Message))
@@ -346,12 +351,12 @@ Public Class HttpMySoft
 #End Region
     ''' <summary>
     ''' Unlike ExecuteGet, the response body is returned whatever the status code, so callers also
-    ''' deserialize error bodies. An empty text is returned when there is no access token, and
-    ''' Nothing when an exception was thrown and logged.
+    ''' deserialize error bodies. An empty text is returned when there is no access token or an
+    ''' exception was thrown and logged.
     ''' </summary>
     Private Async Function ExecuteAsync(Of T)(path As String, obj As T, gonderici As GondericiInfo) As Task(Of String)
         Try
-            If IsNothing(_token) OrElse (Not (_token.isSuccessed)) Then
+            If IsNothing(_token) OrElse (Not (_token.isSuccessed)) OrElse Date.Now >= _tokenExpires OrElse _tokenKey <> gonderici.Key Then
                 Auth(gonderici)
             End If
             If IsNothing(_token.access_token) Then
@@ -371,7 +376,7 @@ Public Class HttpMySoft
             End Using
         Catch ex As Exception
             Log.GetInstance.Log(ex.Message, "")
-            Return Nothing
+            Return String.Empty
         End Try
     End Function
 

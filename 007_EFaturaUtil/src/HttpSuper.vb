@@ -10,18 +10,18 @@ Imports RestSharp
 Imports Utility.Extensions
 ''' <summary>
 ''' Singleton client for the e-document service. Every address starts as the test address, and the
-''' constructor swaps them all to live ones. One shared token serves every call, whichever
-''' GondericiInfo is passed.
+''' constructor swaps them all to live ones. One shared token serves the calls of the sender it
+''' was taken for; a call for another GondericiInfo takes a new one.
 ''' </summary>
 Public Class HttpSuper
 
     ''' <summary>
-    ''' Holds the result of the most recent AuthAsync call, whether it succeeded or failed. It is
-    ''' not keyed by sender, so a call for another GondericiInfo reuses this token while it is still
-    ''' valid. There is no lock around it: concurrent calls can each authenticate, and the last one
-    ''' to finish replaces it.
+    ''' Holds the result of the most recent AuthAsync call, whether it succeeded or failed, and
+    ''' _tokenKey the Key of the sender it was taken for. There is no lock around it: concurrent
+    ''' calls can each authenticate, and the last one to finish replaces it.
     ''' </summary>
     Private _token As ResponseAuthSuper
+    Private _tokenKey As String
 
     'test
     Private ReadOnly _autPath = "https://authrestapitest.superentegrator.com/Auth/AccessToken"
@@ -190,9 +190,8 @@ Public Class HttpSuper
                 .aliasType = "PK"
             }
 
-        ' ExecuteAsync returns an empty text when no token is available, which DeserializeObject
-        ' reads as Nothing, and Nothing when the request throws, which makes it throw here and in
-        ' every method below.
+        ' ExecuteAsync returns an empty text when no token is available or the request throws,
+        ' which DeserializeObject reads as Nothing, here and in every method below.
         Dim text = Await ExecuteAsync(_invoiceCustomerListApi, sonuc, gonderici)
         Dim result As InvoiceCustomerListResult = JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
         Return result
@@ -534,6 +533,7 @@ Public Class HttpSuper
     ''' an empty text.
     ''' </summary>
     Private Async Function AuthAsync(gonderici As GondericiInfo) As Task
+        _tokenKey = gonderici.Key
         Dim requestAuthSuper As RequestAuthSuper = New RequestAuthSuper(gonderici.FaturaKullaniciAdi, gonderici.FaturaSifre, gonderici.VergiNumarasi)
         Dim path As String = _autPath
         Dim content = If(Not IsNothing(requestAuthSuper), JsonConvert.SerializeObject(requestAuthSuper), "")
@@ -579,14 +579,14 @@ Public Class HttpSuper
 
     Private Async Function ExecuteAsync(Of T)(path As String, obj As T, gonderici As GondericiInfo) As Task(Of String)
         ' A new token is fetched when there is none, it has no accessToken, the last login failed,
-        ' or hasTokenTime is False. Otherwise the cached token is reused without contacting the
-        ' auth endpoint.
-        If IsNothing(_token) OrElse IsNothing(_token.accessToken) OrElse Not _token.isSuccessed OrElse Not _token.hasTokenTime Then
+        ' hasTokenTime is False or it was taken for another sender. Otherwise the cached token is
+        ' reused without contacting the auth endpoint.
+        If IsNothing(_token) OrElse IsNothing(_token.accessToken) OrElse Not _token.isSuccessed OrElse Not _token.hasTokenTime OrElse _tokenKey <> gonderici.Key Then
             Await AuthAsync(gonderici)
         End If
 
         ' After a failed login, no request is sent and callers get Nothing rather than an
-        ' exception.
+        ' exception; the same holds when the request throws.
         If IsNothing(_token.accessToken) Then
             Return String.Empty
         End If
@@ -606,7 +606,7 @@ Public Class HttpSuper
             End Using
         Catch ex As Exception
             Utility.Log.GetInstance.Log(ex.Message, "")
-            Return Nothing
+            Return String.Empty
         End Try
 
         Return resultString
@@ -614,7 +614,7 @@ Public Class HttpSuper
 
 
     ''' <summary>
-    ''' Like ExecuteAsync, this returns any response body regardless of status, and Nothing only
+    ''' Like ExecuteAsync, this returns any response body regardless of status. It returns Nothing
     ''' when the request itself throws.
     ''' </summary>
     Private Async Function ExecuteGetAsync(path As String) As Task(Of String)

@@ -2,9 +2,9 @@ Public Class JwtToken
     Public Property accessToken As String
     Public Property expiration As Date
     Public Function hasTokenTime() As Boolean
-        ' Minutes from expiration to now. This is negative before expiration, so a future
+        ' Minutes from expiration to now. This is negative before expiration, so only a future
         ' expiration returns True.
         Dim day = DateDiff(DateInterval.Minute, expiration, Date.Now)
-        Return day < 1400 'bir günden az ise gecerli token var
+        Return day < 0 'süresi dolmadıysa gecerli token var
     End Function
 End Class

@@ -17,7 +17,7 @@ public static class MySoft
     const string Host = "edocumentapitest.mysoft.com.tr";
     const string EFatura = "EFATURA", EArsiv = "EARSIVFATURA", Irsaliye = "IRSALIYE", Yanit = "YANIT";
 
-    record Account(string UserName, string Password, string Identifier, string Name, string Alias);
+    record Account(string UserName, string Password, string Identifier, string Name, string Alias, int Lifetime);
 
     class Doc
     {
@@ -45,10 +45,10 @@ public static class MySoft
 
     public static void Map(WebApplication app)
     {
+        var lifetime = app.Configuration.GetValue("MySoft:TokenLifetimeSeconds", 3600);
         Accounts = app.Configuration.GetSection("MySoft:Accounts").GetChildren()
             .Select(a => new Account(a["UserName"] ?? "", a["Password"] ?? "", a["Identifier"] ?? "", a["Name"] ?? "",
-                a["Alias"] ?? "urn:mail:defaultpk@" + a["UserName"])).ToList();
-        var lifetime = app.Configuration.GetValue("MySoft:TokenLifetimeSeconds", 3600);
+                a["Alias"] ?? "urn:mail:defaultpk@" + a["UserName"], a.GetValue("TokenLifetimeSeconds", lifetime))).ToList();
         lock (Gate) foreach (var a in Accounts) AddGib(a.Identifier, a.Name, a.Alias);
 
         app.MapPost("/oauth/token", async (HttpContext c) =>
@@ -61,8 +61,8 @@ public static class MySoft
             if (account == null)
                 return Results.Json(new { error = "invalid_grant", error_description = "Kullanıcı adı veya şifre hatalı" }, statusCode: 400);
             var token = Convert.ToHexString(RandomNumberGenerator.GetBytes(24));
-            lock (Gate) Tokens[token] = (account, DateTime.UtcNow.AddSeconds(lifetime));
-            return Results.Json(new { access_token = token, token_type = "bearer", expires_in = lifetime });
+            lock (Gate) Tokens[token] = (account, DateTime.UtcNow.AddSeconds(account.Lifetime));
+            return Results.Json(new { access_token = token, token_type = "bearer", expires_in = account.Lifetime });
         }).RequireHost(Host);
 
         var api = app.MapGroup("/api").RequireHost(Host);

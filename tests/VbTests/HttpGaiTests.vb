@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Net
-Imports System.Reflection
 Imports System.Text
 Imports EFaturaUtil
 Imports Utility
@@ -83,6 +82,7 @@ Public Class HttpGaiTests
         Assert.True(Await Gai.HasCustomerDespatchAsync(Hesap, EBelgeVerisi.AliciVkn))
         Assert.False(Await Gai.HasCustomerDespatchAsync(Hesap, "12345678901"))
         Assert.Equal("DENİZ KIRTASİYE LTD. ŞTİ.", Await Gai.GetCustomerInvoice(Hesap, EBelgeVerisi.AliciVkn))
+        Assert.Null(Await Gai.GetCustomerInvoice(Hesap, "1111111111"))
 
         For i = 1 To 2
             Dim m = (Await Gai.CustomerListAsync(Hesap)).Single(Function(x) x.TaxPersonelId = "12345678901")
@@ -95,11 +95,20 @@ Public Class HttpGaiTests
 
     <Fact>
     Public Async Function WrongPasswordGivesNoResultAndALogEntry() As Task
-        GetType(HttpGai).GetField("_token", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Gai, Nothing)
+        ' The token the right password got is not lent to a sender with another one.
+        Assert.True((Await Gai.GetInvoiceListAsync(Hesap)).status)
         Dim dosya = Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt")
         Dim once = If(File.Exists(dosya), File.ReadAllText(dosya).Length, 0)
         Dim yanlis As New GondericiInfo With {.FaturaFirmaKodu = "gai-entegrasyon", .FaturaSifre = "yanlis"}
         Assert.Null(Await Gai.InvoiceGetStatus(yanlis, New List(Of String) From {Guid.NewGuid.ToString}))
         Assert.Contains("GAI kullanici bilgilerini kontrol ediniz{", File.ReadAllText(dosya).Substring(once))
+        Assert.Null(Await Gai.GetCustomerInvoice(yanlis, EBelgeVerisi.AliciVkn))
+        Assert.Null(Await Gai.CustomerListAsync(yanlis))
     End Function
+
+    <Fact>
+    Public Sub TokenServesUntilItsExpiration()
+        Assert.True(New JwtToken With {.expiration = Date.Now.AddHours(1)}.hasTokenTime)
+        Assert.False(New JwtToken With {.expiration = Date.Now.AddHours(-3)}.hasTokenTime)
+    End Sub
 End Class

@@ -138,6 +138,33 @@ Public Class HttpMySoftTests
         Assert.Equal(liste.data.Count, liste.data.Select(Function(x) x.id).Distinct.Count)
     End Sub
 
+    ''' <summary>
+    ''' A second account (the host gives it two-second tokens) sees its own inbox, not the first
+    ''' account's, and goes on after its token has lapsed.
+    ''' </summary>
+    <Fact>
+    Public Async Function EachAccountSignsInForItselfAndALapsedTokenIsRenewed() As Task
+        Dim ettn = GelenFatura()
+        Assert.Contains((Await _my.InvoiceGetDocumentList(_g, 7)).data, Function(x) x.ettn = ettn)
+        Dim sube As New GondericiInfo With {.Entegrator = Enumlar.Entegratorler.MYSOFT, .FaturaKullaniciAdi = "mysoftsube", .FaturaSifre = "MySoft.Sube.2024"}
+        Dim liste = Await _my.InvoiceGetDocumentList(sube, 7)
+        Assert.True(liste.succeed)
+        Assert.DoesNotContain(liste.data, Function(x) x.ettn = ettn)
+        Await Task.Delay(2500)
+        Assert.True((Await _my.InvoiceGetDocumentList(sube, 7)).succeed)
+    End Function
+
+    ''' <summary> A host that does not answer gives callers no result, not an exception. </summary>
+    <Fact>
+    Public Async Function UnreachableHostGivesNoResult() As Task
+        Dim my As New HttpMySoft()
+        For Each alan In {"_kabulPath", "_invoiceGetDocumentListPaht"}
+            GetType(HttpMySoft).GetField(alan, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(my, "https://127.0.0.1:1/")
+        Next
+        Assert.Null(Await my.Kabul(_g, Guid.NewGuid.ToString))
+        Assert.Null(Await my.InvoiceGetDocumentList(_g, 7))
+    End Function
+
     <Fact>
     Public Async Function WrongPasswordGivesNoResultAndALogEntry() As Task
         Dim dosya = Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt")

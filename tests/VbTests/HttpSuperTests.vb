@@ -84,6 +84,7 @@ Public Class HttpSuperTests
         Dim m = Await Super.MustahsilSend(g, FisXml(Enumlar.BelgeOlusturmaTipi.MUSTAHSIL, 1).MustahsilGetXml())
         Assert.True(f.IsSucces And a.IsSucces And e.IsSucces And i.IsSucces And m.IsSucces, f.GetErrorMessage & a.GetErrorMessage & e.GetErrorMessage & i.GetErrorMessage & m.GetErrorMessage)
         Assert.True(ad.isSuccess, ad.Message)
+        Assert.Equal("", New AdisyonSendResult With {.isSuccess = True}.Message)
         Assert.Equal({"ABC", "ABC", "FIS", "ADS", "ABC", "MST"}, {f.invoiceId, a.invoiceId, e.invoiceId, ad.documentId, i.despatchAdviceId, m.documentId}.Select(Function(x) x.Substring(0, 3)))
         Assert.Equal(fatura.Uid, f.invoiceUUID)
 
@@ -152,12 +153,21 @@ Public Class HttpSuperTests
         Dim log = Path.Combine(Environment.CurrentDirectory, "Log", Sabitler.ErrorFileHarfi & Date.Now.ToString("yyyyMMdd") & ".txt")
         Dim kayit = Function() If(File.Exists(log), Split(File.ReadAllText(log), "SUPER ENTEGRATOR kullanici bilgilerini kontrol ediniz").Length, 1)
         Dim once = kayit()
-        TokenSil()
+        ' The token the right password got is not lent to a profile with another one.
+        Assert.True((Await Super.InvoiceIsCustomer("9876543210", Gonderici())).isEInvoiceUser)
         Try
             Assert.Null(Await Super.InvoiceIsCustomer("9876543210", Gonderici("yanlis")))
             Assert.Equal(once + 1, kayit())
         Finally
             TokenSil()
         End Try
+    End Function
+
+    ''' <summary> A host that does not answer gives callers no result, not an exception. </summary>
+    <Fact>
+    Public Async Function UnreachableHostGivesNoResult() As Task
+        Dim s = CType(Activator.CreateInstance(GetType(HttpSuper), True), HttpSuper)
+        GetType(HttpSuper).GetField("_invoiceIsCustomerApi", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(s, "https://127.0.0.1:1/")
+        Assert.Null(Await s.InvoiceIsCustomer("9876543210", Gonderici()))
     End Function
 End Class
