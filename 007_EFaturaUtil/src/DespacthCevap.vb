@@ -108,7 +108,7 @@ Public Class DespacthCevap
                 Dim m As New EslestirmeSatir With {.Id = n.SelectSingleNode("cbc:ID", nsmgr).InnerText,
                                                 .KotrolSatirId = n.SelectSingleNode("cbc:ID", nsmgr).InnerText,
                                   .BirimAd = n.SelectSingleNode("cbc:DeliveredQuantity", nsmgr).Attributes("unitCode").Value.ToString,
-                                  .Miktar = n.SelectSingleNode("cbc:DeliveredQuantity", nsmgr).InnerText}
+                                  .Miktar = Decimal.Parse(n.SelectSingleNode("cbc:DeliveredQuantity", nsmgr).InnerText, Globalization.CultureInfo.InvariantCulture)}
                 Dim ItemNode = n.SelectSingleNode("cac:Item", nsmgr)
                 m.Ad = ItemNode.SelectSingleNode("cbc:Name", nsmgr).InnerText
                 Dim ManufacturersItemIdentification = ItemNode.SelectSingleNode("cac:ManufacturersItemIdentification", nsmgr)
@@ -144,9 +144,7 @@ Public Class DespacthCevap
         row.Add("<cbc:CopyIndicator>false</cbc:CopyIndicator>")
         row.Add("<cbc:UUID>" & Guid.NewGuid.ToString & "</cbc:UUID>")
         row.Add("<cbc:IssueDate>" & Date.Now.ToString("yyyy-MM-dd") & "</cbc:IssueDate>")
-        ' Takes characters 12 to 19 of the culture-formatted current time. With a "dd.MM.yyyy
-        ' HH:mm:ss" format that is the HH:mm:ss part. Other formats give a different slice.
-        row.Add("<cbc:IssueTime>" & Mid(Date.Now.ToString, 12, 8) & "</cbc:IssueTime>")
+        row.Add("<cbc:IssueTime>" & Date.Now.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "</cbc:IssueTime>")
         row.Add("<cbc:ReceiptAdviceTypeCode>SEVK</cbc:ReceiptAdviceTypeCode>")
         row.Add("<cbc:Note>" & Sabitler.ClearText(_irsaliye.Note, False) & "</cbc:Note>")
         row.Add("<cac:DespatchDocumentReference>")
@@ -218,8 +216,8 @@ vbTab & "</cac:DespatchSupplierParty>")
             Dim kt = Satirlar.Where(Function(x) x.KotrolSatirId = ks.LineId).ElementAtOrDefault(0)
             row.Add("<cac:ReceiptLine>" & vbCrLf &
 vbTab & vbTab & "<cbc:ID>" & XmlText(ks.LineId) & "</cbc:ID>" & vbCrLf &
-vbTab & vbTab & "<cbc:ReceivedQuantity unitCode='" & XmlText(kt.BirimAd) & "'>" & ks.KabulEdilen & "</cbc:ReceivedQuantity>" & vbCrLf &
-vbTab & vbTab & "<cbc:RejectedQuantity unitCode='" & XmlText(kt.BirimAd) & "'>" & ks.Rededilen & "</cbc:RejectedQuantity>" & vbCrLf &
+vbTab & vbTab & "<cbc:ReceivedQuantity unitCode='" & XmlText(kt.BirimAd) & "'>" & ks.KabulEdilen.ToString(Globalization.CultureInfo.InvariantCulture) & "</cbc:ReceivedQuantity>" & vbCrLf &
+vbTab & vbTab & "<cbc:RejectedQuantity unitCode='" & XmlText(kt.BirimAd) & "'>" & ks.Rededilen.ToString(Globalization.CultureInfo.InvariantCulture) & "</cbc:RejectedQuantity>" & vbCrLf &
 vbTab & vbTab & "<cbc:RejectReason>" & XmlText(ks.RedSebebi) & "</cbc:RejectReason>" & vbCrLf &
 vbTab & vbTab & "<cac:DespatchLineReference>" & vbCrLf &
 vbTab & vbTab & vbTab & "<cbc:LineID>" & XmlText(kt.Id) & "</cbc:LineID>" & vbCrLf &

@@ -103,8 +103,7 @@ Public Class IrsaliyeCevap
                 ' The unitCode attribute is required. The code stored here becomes the unit of all
                 ' five quantities in the reply line.
                 nSatir.BirimAd = elm.SelectSingleNode("cbc:DeliveredQuantity", nms).Attributes("unitCode").Value.ToString()
-                ' CDec parses with the current culture's separators.
-                nSatir.Miktar = CDec(elm.SelectSingleNode("cbc:DeliveredQuantity", nms).InnerText)
+                nSatir.Miktar = Decimal.Parse(elm.SelectSingleNode("cbc:DeliveredQuantity", nms).InnerText, Globalization.CultureInfo.InvariantCulture)
                 Dim eItem = elm.SelectSingleNode("cac:Item", nms)
                 nSatir.Ad = eItem.SelectSingleNode("cbc:Name", nms).InnerText
                 ' Barkod is set only when a manufacturer ID exists and is non-empty; otherwise it
@@ -176,8 +175,6 @@ Public Class IrsaliyeCevap
 
     ''' <summary>
     ''' Each quantity becomes an element named by ad, holding unitCode and Quantity child elements.
-    ''' Decimal.ToString follows the current culture, so 12.5 is written as "12,5" under a
-    ''' comma-decimal culture.
     ''' </summary>
     Private Sub addQuantity(ad As String, eLine As XmlElement, xml As XmlDocument, birimAd As String, miktar As Decimal)
         Dim OversupplyQuantity As XmlElement = xml.CreateElement(ad)
@@ -186,7 +183,7 @@ Public Class IrsaliyeCevap
         Dim Quantity As XmlElement = xml.CreateElement("Quantity")
 
         unitCode.InnerText = birimAd
-        Quantity.InnerText = miktar.ToString()
+        Quantity.InnerText = miktar.ToString(Globalization.CultureInfo.InvariantCulture)
 
         OversupplyQuantity.AppendChild(unitCode)
         OversupplyQuantity.AppendChild(Quantity)
@@ -226,7 +223,7 @@ Public Class IrsaliyeCevap
         ' Date and time come from the local clock at build time. A fresh GUID is made on each
         ' call, so calling GetXml twice yields two distinct receipts.
         IssueDate.InnerText = Date.Now.ToString("yyyy-MM-dd")
-        IssueTime.InnerText = Date.Now.ToString("HH:mm:ss")
+        IssueTime.InnerText = Date.Now.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         ReceiptAdviceTypeCode.InnerText = FisBilgi.Tipkodu
         CopyIndicator.InnerText = "false"
         UUID.InnerText = Guid.NewGuid().ToString()

@@ -150,6 +150,34 @@ Public Class EBelgeTests
         Assert.Equal("0|1", Deger(makbuz, "//cbc:RejectedQuantity"))
     End Sub
 
+    ''' <summary>Both replies read and write quantities and times in XML form under any culture of the thread.</summary>
+    <Theory>
+    <InlineData("tr-TR")>
+    <InlineData("fi-FI")>
+    Public Sub IrsaliyeCevabiKulturdenBagimsizYazilir(kultur As String)
+        Dim fis = EBelgeVerisi.FisEkle(1)
+        Dim donus = New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _gonderici).IrsaliyeGetXml()
+        Dim dosya = Path.Combine(EBelgeConsts.GetInstance.KlasorIrsaliye, fis & ".xml")
+        Dim cevap As New IrsaliyeInfo With {.InboxDespatchId = donus.Uid, .ActualDeliveryDate = Date.Today}
+        cevap.Lines.Add(New IrsaliyeSatir With {.LineId = "1", .KabulEdilen = 1.5D, .Rededilen = 0.5D})
+        cevap.Lines.Add(New IrsaliyeSatir With {.LineId = "2", .KabulEdilen = 5})
+        Dim onceki = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo(kultur)
+        Try
+            Dim makbuz As New XmlDocument
+            makbuz.LoadXml(New IrsaliyeCevap(dosya).GetXml(cevap))
+            Assert.Equal("2.000|5.000", String.Join("|", makbuz.SelectNodes("//DeliveredQuantity/Quantity").Cast(Of XmlNode).Select(Function(n) n.InnerText)))
+            Assert.Equal("1.5|5", String.Join("|", makbuz.SelectNodes("//ReceivedQuantity/Quantity").Cast(Of XmlNode).Select(Function(n) n.InnerText)))
+            Assert.Matches("^\d\d:\d\d:\d\d$", makbuz.SelectSingleNode("//IssueTime").InnerText)
+
+            makbuz.LoadXml(New DespacthCevap(dosya, cevap).GetXml())
+            Assert.Equal("1.5|0.5|5|0", Deger(makbuz, "//cbc:ReceivedQuantity|//cbc:RejectedQuantity"))
+            Assert.Matches("^\d\d:\d\d:\d\d$", Deger(makbuz, "/*/cbc:IssueTime"))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = onceki
+        End Try
+    End Sub
+
     <Fact>
     Public Sub BelgeTuruVeAdisyonBilgisiBulunur()
         Dim fis = EBelgeVerisi.FisEkle(1, 10)
