@@ -95,7 +95,7 @@ Public Class DespacthCevap
             Alici.Ilce = AliciNode.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nsmgr).InnerText
             Alici.SokakAdi = If(IsNothing(AliciNode.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nsmgr)), "", AliciNode.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nsmgr).InnerText)
             Alici.BinaAdi = If(IsNothing(AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr)), "", AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr).InnerText)
-            Alici.WebUrl = If(IsNothing(AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr)), "", AliciNode.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nsmgr).InnerText)
+            Alici.WebUrl = If(IsNothing(AliciNode.SelectSingleNode("cbc:WebsiteURI", nsmgr)), "", AliciNode.SelectSingleNode("cbc:WebsiteURI", nsmgr).InnerText)
         End If
         Dim NodeList = _xml.SelectNodes("*/cac:DespatchLine", nsmgr)
         ' Satirlar stays Nothing when the file has no DespatchLine. AddLine needs it whenever

@@ -74,6 +74,7 @@ Public Class IrsaliyeCevap
             Gonderen.Ilce = cari.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nms).InnerText
             Gonderen.SokakAdi = If(IsNothing(cari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms)), "", cari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms).InnerText)
             Gonderen.BinaAdi = If(IsNothing(cari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", cari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
+            Gonderen.WebUrl = If(IsNothing(cari.SelectSingleNode("cbc:WebsiteURI", nms)), "", cari.SelectSingleNode("cbc:WebsiteURI", nms).InnerText)
         End If
 
 
@@ -88,7 +89,7 @@ Public Class IrsaliyeCevap
             Alici.Ilce = dcari.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nms).InnerText
             Alici.SokakAdi = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms).InnerText)
             Alici.BinaAdi = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
-            Alici.WebUrl = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
+            Alici.WebUrl = If(IsNothing(dcari.SelectSingleNode("cbc:WebsiteURI", nms)), "", dcari.SelectSingleNode("cbc:WebsiteURI", nms).InnerText)
         End If
 
 
@@ -250,7 +251,7 @@ Public Class IrsaliyeCevap
         SenderInfo.AppendChild(PartyName)
         PartyName.InnerText = Gonderen.Ad
 
-        If Alici.WebUrl = String.Empty Then
+        If Gonderen.WebUrl <> String.Empty Then
             Dim WebURL As XmlElement = xml.CreateElement("WebURL")
             SenderInfo.AppendChild(WebURL)
             WebURL.InnerText = Gonderen.WebUrl
