@@ -74,6 +74,7 @@ Public Class IrsaliyeCevap
             Gonderen.Ilce = cari.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nms).InnerText
             Gonderen.SokakAdi = If(IsNothing(cari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms)), "", cari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms).InnerText)
             Gonderen.BinaAdi = If(IsNothing(cari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", cari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
+            Gonderen.WebUrl = If(IsNothing(cari.SelectSingleNode("cbc:WebsiteURI", nms)), "", cari.SelectSingleNode("cbc:WebsiteURI", nms).InnerText)
         End If
 
 
@@ -88,7 +89,7 @@ Public Class IrsaliyeCevap
             Alici.Ilce = dcari.SelectSingleNode("cac:PostalAddress/cbc:CitySubdivisionName", nms).InnerText
             Alici.SokakAdi = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:StreetName", nms).InnerText)
             Alici.BinaAdi = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
-            Alici.WebUrl = If(IsNothing(dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms)), "", dcari.SelectSingleNode("cac:PostalAddress/cbc:BuildingName", nms).InnerText)
+            Alici.WebUrl = If(IsNothing(dcari.SelectSingleNode("cbc:WebsiteURI", nms)), "", dcari.SelectSingleNode("cbc:WebsiteURI", nms).InnerText)
         End If
 
 
@@ -103,8 +104,7 @@ Public Class IrsaliyeCevap
                 ' The unitCode attribute is required. The code stored here becomes the unit of all
                 ' five quantities in the reply line.
                 nSatir.BirimAd = elm.SelectSingleNode("cbc:DeliveredQuantity", nms).Attributes("unitCode").Value.ToString()
-                ' CDec parses with the current culture's separators.
-                nSatir.Miktar = CDec(elm.SelectSingleNode("cbc:DeliveredQuantity", nms).InnerText)
+                nSatir.Miktar = Decimal.Parse(elm.SelectSingleNode("cbc:DeliveredQuantity", nms).InnerText, Globalization.CultureInfo.InvariantCulture)
                 Dim eItem = elm.SelectSingleNode("cac:Item", nms)
                 nSatir.Ad = eItem.SelectSingleNode("cbc:Name", nms).InnerText
                 ' Barkod is set only when a manufacturer ID exists and is non-empty; otherwise it
@@ -176,8 +176,6 @@ Public Class IrsaliyeCevap
 
     ''' <summary>
     ''' Each quantity becomes an element named by ad, holding unitCode and Quantity child elements.
-    ''' Decimal.ToString follows the current culture, so 12.5 is written as "12,5" under a
-    ''' comma-decimal culture.
     ''' </summary>
     Private Sub addQuantity(ad As String, eLine As XmlElement, xml As XmlDocument, birimAd As String, miktar As Decimal)
         Dim OversupplyQuantity As XmlElement = xml.CreateElement(ad)
@@ -186,7 +184,7 @@ Public Class IrsaliyeCevap
         Dim Quantity As XmlElement = xml.CreateElement("Quantity")
 
         unitCode.InnerText = birimAd
-        Quantity.InnerText = miktar.ToString()
+        Quantity.InnerText = miktar.ToString(Globalization.CultureInfo.InvariantCulture)
 
         OversupplyQuantity.AppendChild(unitCode)
         OversupplyQuantity.AppendChild(Quantity)
@@ -226,7 +224,7 @@ Public Class IrsaliyeCevap
         ' Date and time come from the local clock at build time. A fresh GUID is made on each
         ' call, so calling GetXml twice yields two distinct receipts.
         IssueDate.InnerText = Date.Now.ToString("yyyy-MM-dd")
-        IssueTime.InnerText = Date.Now.ToString("HH:mm:ss")
+        IssueTime.InnerText = Date.Now.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         ReceiptAdviceTypeCode.InnerText = FisBilgi.Tipkodu
         CopyIndicator.InnerText = "false"
         UUID.InnerText = Guid.NewGuid().ToString()
@@ -253,7 +251,7 @@ Public Class IrsaliyeCevap
         SenderInfo.AppendChild(PartyName)
         PartyName.InnerText = Gonderen.Ad
 
-        If Alici.WebUrl = String.Empty Then
+        If Gonderen.WebUrl <> String.Empty Then
             Dim WebURL As XmlElement = xml.CreateElement("WebURL")
             SenderInfo.AppendChild(WebURL)
             WebURL.InnerText = Gonderen.WebUrl
