@@ -110,17 +110,17 @@ Partial Public Class Xml
                 _rowFile.Add("</cac:PartyIdentification>")
 
                 _rowFile.Add("<cac:PartyName>")
-                _rowFile.Add("<cbc:Name>" & cari.Ad & "</cbc:Name>")
+                _rowFile.Add("<cbc:Name>" & XmlMetin(cari.Ad) & "</cbc:Name>")
                 _rowFile.Add("</cac:PartyName>")
 
                 _rowFile.Add("<cac:PostalAddress>")
-                _rowFile.Add("<cbc:StreetName>" & cari.Adres & "</cbc:StreetName>")
+                _rowFile.Add("<cbc:StreetName>" & XmlMetin(cari.Adres) & "</cbc:StreetName>")
                 _rowFile.Add("<cbc:BuildingNumber></cbc:BuildingNumber>")
-                _rowFile.Add("<cbc:CitySubdivisionName>" & cari.Ilce & "</cbc:CitySubdivisionName>")
-                _rowFile.Add("<cbc:CityName>" & cari.Il & "</cbc:CityName>")
+                _rowFile.Add("<cbc:CitySubdivisionName>" & XmlMetin(cari.Ilce) & "</cbc:CitySubdivisionName>")
+                _rowFile.Add("<cbc:CityName>" & XmlMetin(cari.Il) & "</cbc:CityName>")
                 _rowFile.Add("<cac:Country>")
 
-                _rowFile.Add("<cbc:Name>" & cari.Ulke & "</cbc:Name>")
+                _rowFile.Add("<cbc:Name>" & XmlMetin(cari.Ulke) & "</cbc:Name>")
                 _rowFile.Add("</cac:Country>")
                 _rowFile.Add("</cac:PostalAddress>")
 
@@ -177,10 +177,10 @@ Partial Public Class Xml
         End If
         _rowFile.Add("<cac:Delivery>")
         _rowFile.Add("<cac:DeliveryAddress>")
-        _rowFile.Add("<cbc:StreetName>" & _belge.SevkAdress & "</cbc:StreetName>")
+        _rowFile.Add("<cbc:StreetName>" & XmlMetin(_belge.SevkAdress) & "</cbc:StreetName>")
         _rowFile.Add("<cbc:BuildingNumber></cbc:BuildingNumber>")
-        _rowFile.Add("<cbc:CitySubdivisionName>" & _belge.SevkIlce & "</cbc:CitySubdivisionName>")
-        _rowFile.Add("<cbc:CityName>" & _belge.SevkIl & "</cbc:CityName>")
+        _rowFile.Add("<cbc:CitySubdivisionName>" & XmlMetin(_belge.SevkIlce) & "</cbc:CitySubdivisionName>")
+        _rowFile.Add("<cbc:CityName>" & XmlMetin(_belge.SevkIl) & "</cbc:CityName>")
         _rowFile.Add("<cbc:PostalZone>" & _belge.SevkPostaKodu & "</cbc:PostalZone>")
         _rowFile.Add("<cac:Country>")
         _rowFile.Add("<cbc:Name>Türkiye</cbc:Name>")
@@ -195,13 +195,13 @@ Partial Public Class Xml
             _rowFile.Add("<cbc:ID schemeID='" & (If(kargoCarisi.VergiNumarasi.Length = 11, "TCKN", "VKN")) & "'>" & kargoCarisi.VergiNumarasi & "</cbc:ID>")
             _rowFile.Add("</cac:PartyIdentification>")
             _rowFile.Add("<cac:PartyName>")
-            _rowFile.Add("<cbc:Name>" & kargoCarisi.Ad & "</cbc:Name>")
+            _rowFile.Add("<cbc:Name>" & XmlMetin(kargoCarisi.Ad) & "</cbc:Name>")
             _rowFile.Add("</cac:PartyName>")
             _rowFile.Add("<cac:PostalAddress>")
-            _rowFile.Add("<cbc:CitySubdivisionName>" & kargoCarisi.Ilce & "</cbc:CitySubdivisionName>")
-            _rowFile.Add("<cbc:CityName>" & kargoCarisi.Il & "</cbc:CityName>")
+            _rowFile.Add("<cbc:CitySubdivisionName>" & XmlMetin(kargoCarisi.Ilce) & "</cbc:CitySubdivisionName>")
+            _rowFile.Add("<cbc:CityName>" & XmlMetin(kargoCarisi.Il) & "</cbc:CityName>")
             _rowFile.Add("<cac:Country>")
-            _rowFile.Add("<cbc:Name>" & kargoCarisi.Ulke & "</cbc:Name>")
+            _rowFile.Add("<cbc:Name>" & XmlMetin(kargoCarisi.Ulke) & "</cbc:Name>")
             _rowFile.Add("</cac:Country>")
             _rowFile.Add("</cac:PostalAddress>")
             _rowFile.Add("</cac:CarrierParty>")
@@ -320,10 +320,10 @@ Partial Public Class Xml
         ' Signature fragments from the sender are copied verbatim, in list order, right after the
         ' header.
         Me.MustahsilAddSignature()
-        ' A False result returns _xmlDonus without closing CreditNote and without calling
-        ' DosyaOlustur.
+        ' A False result from either party returns _xmlDonus without closing CreditNote and
+        ' without calling DosyaOlustur.
         If Not Me.AddAccountingSupplierParty() Then Return _xmlDonus
-        Me.MustahsilAddAccountingCustomerParty(False)
+        If Not Me.MustahsilAddAccountingCustomerParty(False) Then Return _xmlDonus
         _rowFile.Add("<cac:Delivery/>")
 
         MustahsilAddTaxTotal() ' özel

@@ -144,9 +144,10 @@ Partial Public Class Xml
         End If
         _rowFile.Add("</Invoice>")
         ' Every apostrophe in the buffer becomes a double quote, including ones inside text
-        ' values such as the 501 exemption reason or customer names. This is what turns the
-        ' single-quoted attribute literals into valid attribute quoting, so it must run after
-        ' the last line is added and before DosyaOlustur.
+        ' values such as the 501 exemption reason; the customer's name, passed through XmlMetin,
+        ' holds &apos; instead and keeps it. This is what turns the single-quoted attribute
+        ' literals into valid attribute quoting, so it must run after the last line is added and
+        ' before DosyaOlustur.
         For i = 0 To (_rowFile.Count) - 1
             _rowFile.Item(i) = _rowFile (i).ToString.Replace("'", """")
         Next
@@ -166,7 +167,7 @@ Partial Public Class Xml
         _rowFile.Add("<cbc:CitySubdivisionName></cbc:CitySubdivisionName>")
         _rowFile.Add("<cbc:CityName></cbc:CityName>")
         _rowFile.Add("<cac:Country>")
-        _rowFile.Add("<cbc:Name>" & _belge.Alici.Ulke & "</cbc:Name>")
+        _rowFile.Add("<cbc:Name>" & XmlMetin(_belge.Alici.Ulke) & "</cbc:Name>")
         _rowFile.Add("</cac:Country>")
         _rowFile.Add("</cac:PostalAddress>")
         _rowFile.Add("<cac:Contact>")
@@ -209,8 +210,8 @@ Partial Public Class Xml
         Next i
         If soyadi.IsEmpty Then Throw New UtilityException((_belge.Alici.Adi & "  Müsterisi İSİM bilgisi yetersiz"), "Xml.AddPerson", True)
         _rowFile.Add("<cac:Person>")
-        _rowFile.Add("<cbc:FirstName>" + isim.Trim() + "</cbc:FirstName>")
-        _rowFile.Add("<cbc:FamilyName>" + soyadi.Trim() + "</cbc:FamilyName>")
+        _rowFile.Add("<cbc:FirstName>" + XmlMetin(isim.Trim()) + "</cbc:FirstName>")
+        _rowFile.Add("<cbc:FamilyName>" + XmlMetin(soyadi.Trim()) + "</cbc:FamilyName>")
         _rowFile.Add("<cbc:NationalityID>" & _belge.Alici.Ulke & "</cbc:NationalityID>")
         ' The passport reference is written only when a number is present and the date parses.
         ' Otherwise the Person element has no identity document.
@@ -297,7 +298,7 @@ Partial Public Class Xml
             _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(stok.ToplamKdv).ToString() & "</cbc:TaxAmount>")
             _rowFile.Add("<cac:TaxSubtotal>")
             _rowFile.Add("<cbc:TaxableAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(stok.HesaplananTutar).ToString() & "</cbc:TaxableAmount>")
-            _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & stok.ToplamKdv & "</cbc:TaxAmount>")
+            _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(stok.ToplamKdv) & "</cbc:TaxAmount>")
             _rowFile.Add("<cbc:Percent>" & Conv.CInt_(stok.KdvToptanOran, 0) & "</cbc:Percent>")
             _rowFile.Add("<cac:TaxCategory>")
             ' Every tax-free line carries exemption code 501 with the same reason text,

@@ -40,9 +40,8 @@ Partial Public Class Xml
             _rowFile.Add("<cac:TaxTotal>")
             _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(s.GetTotalTax).ToString() & "</cbc:TaxAmount>")
 
-            ' ToplamKdv is written as it stands, without the YuvarlaSatir rounding applied to the
-            ' other amounts.
-            Dim realTax As Decimal = s.ToplamKdv
+            ' ToplamKdv is rounded with YuvarlaSatir like the other amounts.
+            Dim realTax As Decimal = Aritmetik.GetInstance.YuvarlaSatir(s.ToplamKdv)
 
             _rowFile.Add("<cac:TaxSubtotal>")
 
@@ -145,9 +144,9 @@ Partial Public Class Xml
             AddInvoiceLineStokKodu(s)
             AddInvoiceLineBarkod(s)
             AddInvoiceLineEtiketNo(s)
-            AddSeriNo(s)
             AddTibbiCihaz(s)
             AddYatirimTesvikSatir(s)
+            AddSeriNo(s)
             _rowFile.Add("</cac:Item>")
             _rowFile.Add("<cac:Price>")
             ' PriceAmount uses the row's currency, while the other amounts use the document's
@@ -375,7 +374,7 @@ Partial Public Class Xml
     ''' </summary>
     Private Sub AddLineInvoiceBedelsiz(s As Satir, ByRef satirNo As Integer)
         If s.MiktarBedelsiz = 0 Then Exit Sub
-        Dim bedelsizStr = Aritmetik.GetInstance.YuvarlaSatir(s.MiktarBedelsiz)
+        Dim bedelsizStr = Aritmetik.GetInstance.YuvarlaMiktar(s.MiktarBedelsiz)
 
         satirNo += 1
         _rowFile.Add("<cac:InvoiceLine>")

@@ -24,8 +24,6 @@ Partial Public Class Xml
         'Her bir kdv oranı için satır oluştur
         For Each kdv As Kdv In _belge.Kdvler
 
-            _rowFile.Add("<cac:TaxSubtotal>")
-
             'Sağlık Bakanlığı Eczacılık Dairesi Esasları
             If _belge.Alici.EFaturaTipId = BelgeGonderimSekli.IlacTemin _
                     AndAlso _belge.FisAltTipi.In(18, 21) Then
@@ -33,7 +31,8 @@ Partial Public Class Xml
                 ' Groups lines whose computed VAT is zero but whose stock rate is positive, by
                 ' rate, exemption code and description. The waived VAT is Tutar / 100 * rate, so a
                 ' line with Tutar 200 at rate 10 adds 20. The taxable amount sums HesaplananTutar,
-                ' not Tutar.
+                ' not Tutar. The groups span every line, so each is written once as a whole
+                ' subtotal and the loop over the VAT rows ends after them.
                 Dim tespitteEklenecekOranlar = (From s In _belge.Satirlar
                     Where s.ToplamKdv = 0 AndAlso s.StokVergiOrani > 0 _
                     Group s By s.StokVergiOrani, s.MuhafiyetKodu, s.MuafiyetAciklama _
@@ -45,6 +44,7 @@ Partial Public Class Xml
 
                 For Each r As Object In tespitteEklenecekOranlar
 
+                    _rowFile.Add("<cac:TaxSubtotal>")
                     _rowFile.Add("<cbc:TaxableAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(r.ToplamMatrah).ToString() & "</cbc:TaxableAmount>")
                     _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(r.VazgecilenKdv).ToString() & "</cbc:TaxAmount>")
                     _rowFile.Add("<cbc:CalculationSequenceNumeric>-1</cbc:CalculationSequenceNumeric>")
@@ -56,10 +56,15 @@ Partial Public Class Xml
                         _rowFile.Add("<cbc:TaxExemptionReasonCode>" & XmlMetin(r.MuhafiyetKodu) & "</cbc:TaxExemptionReasonCode>")
                         _rowFile.Add("<cbc:TaxExemptionReason>" & XmlMetin(r.MuafiyetAciklama) & "</cbc:TaxExemptionReason>")
                     End If
+                    AddInvoiceLineTaxScheme()
+                    _rowFile.Add("</cac:TaxCategory>")
+                    _rowFile.Add("</cac:TaxSubtotal>")
 
                 Next
+                Exit For
 
             Else
+                _rowFile.Add("<cac:TaxSubtotal>")
                 _rowFile.Add("<cbc:TaxableAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(Conv.CDec_(kdv.Matrah, 0)) & "</cbc:TaxableAmount>")
                 _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(Conv.CDec_(kdv.Tutar, 0)) & "</cbc:TaxAmount>")
                 _rowFile.Add("<cbc:Percent>" & kdv.KdvOran & "</cbc:Percent>")
@@ -100,8 +105,7 @@ Partial Public Class Xml
 
             End If
 
-            ' Both branches open TaxCategory, so the shared TaxScheme and the closing tags are
-            ' written once here for every VAT row.
+            ' The TaxScheme and the closing tags of each VAT row's subtotal.
             _rowFile.Add("<cac:TaxScheme>")
             _rowFile.Add("<cbc:Name>KDV</cbc:Name>")
             _rowFile.Add("<cbc:TaxTypeCode>0015</cbc:TaxTypeCode>")
@@ -230,10 +234,10 @@ Partial Public Class Xml
             _rowFile.Add("<cbc:PayableRoundingAmount currencyID='" & _belge.DovizAd & "'>" & _
                     _belge.PayableRoundingAmount & "</cbc:PayableRoundingAmount>")
 
-            If _belge.PayableRoundingAmount < 0 Then
-                 _rowFile.Add("<cbc:ChargeTotalAmount  currencyID='" & _belge.DovizAd & "'>" & _
+        ElseIf _belge.PayableRoundingAmount < 0 Then
+            ' A negative rounding is written as a negative charge total.
+            _rowFile.Add("<cbc:ChargeTotalAmount  currencyID='" & _belge.DovizAd & "'>" & _
                     _belge.PayableRoundingAmount & "</cbc:ChargeTotalAmount>")
-            End If
 
         End If
 
@@ -329,7 +333,7 @@ Partial Public Class Xml
             Case 14 : Return "SATIS" 'Fiş Alt Tipi normal satış ise "SATIS" etiketi bas
             Case 15 : Return "KONAKLAMAVERGISI"
             Case 16 : Return "TEVKIFATIADE" 'Tevkifatlı İade Base
-            Case 17 : Return "SATIS" 'Tevkifatlı Base
+            Case 17 : Return "TEVKIFAT" 'Tevkifatlı Base
             Case 18 : Return "ISTISNA" 'Sağlık
             Case 19 : Return "IADE" 'iade
             Case 20 : Return "YTBSATIS" 'özel matrah

@@ -486,9 +486,8 @@ Partial Public Class Xml
             _rowFile.Add("<cac:BuyerCustomerParty>")
             _rowFile.Add("<cac:Party>")
             _rowFile.Add("<cac:PartyIdentification>")
-            ' The scheme is chosen from the buyer's own VergiNo length, while the ID written
-            ' is the payer's number.
-            If _belge.Alici.VergiNo.Length = 11 Then
+            ' The scheme is chosen from the length of the payer's number, the ID written here.
+            If _belge.Alici.OdemeyiYapacakVkn.Length = 11 Then
                 _rowFile.Add("<cbc:ID schemeID='TCKN'>" + XmlMetin(_belge.Alici.OdemeyiYapacakVkn) + "</cbc:ID>")
             Else
                 _rowFile.Add("<cbc:ID schemeID='VKN'>" + XmlMetin(_belge.Alici.OdemeyiYapacakVkn) + "</cbc:ID>")

@@ -64,13 +64,13 @@ Partial Public Class Xml
         _rowFile.Add("<cbc:ID schemeID='MASA_NO'>" & belge.GetMasaName() & ".</cbc:ID>")
         _rowFile.Add("</cac:PartyIdentification>")
         _rowFile.Add("<cac:PartyName>")
-        _rowFile.Add("<cbc:Name>" & _gonderici.Ad & "</cbc:Name>")
+        _rowFile.Add("<cbc:Name>" & XmlMetin(_gonderici.Ad) & "</cbc:Name>")
         _rowFile.Add("</cac:PartyName>")
         _rowFile.Add("<cac:PostalAddress>")
         _rowFile.Add("<cbc:ID/>")
-        _rowFile.Add("<cbc:StreetName>" & _gonderici.Adres & "</cbc:StreetName>")
-        _rowFile.Add("<cbc:CitySubdivisionName>" & _gonderici.Ilce & "</cbc:CitySubdivisionName>")
-        _rowFile.Add("<cbc:CityName>" & _gonderici.Il & "</cbc:CityName>")
+        _rowFile.Add("<cbc:StreetName>" & XmlMetin(_gonderici.Adres) & "</cbc:StreetName>")
+        _rowFile.Add("<cbc:CitySubdivisionName>" & XmlMetin(_gonderici.Ilce) & "</cbc:CitySubdivisionName>")
+        _rowFile.Add("<cbc:CityName>" & XmlMetin(_gonderici.Il) & "</cbc:CityName>")
         _rowFile.Add("<cac:Country><cbc:Name>Türkiye</cbc:Name></cac:Country>")
         _rowFile.Add("</cac:PostalAddress>")
         _rowFile.Add("</cac:Party>")
@@ -101,7 +101,7 @@ Partial Public Class Xml
 
             _rowFile.Add("<cac:TaxSubtotal>")
             _rowFile.Add("<cbc:TaxableAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(item.HesaplananTutar).ToString() & "</cbc:TaxableAmount>")
-            _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & item.ToplamKdv.ToString() & "</cbc:TaxAmount>")
+            _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.YuvarlaSatir(item.ToplamKdv).ToString() & "</cbc:TaxAmount>")
             _rowFile.Add("<cbc:CalculationSequenceNumeric>" & counterAdisyon & "</cbc:CalculationSequenceNumeric>")
             _rowFile.Add("<cbc:Percent>" & Sabitler.Conv.CInt_(item.KdvToptanOran, 0) & "</cbc:Percent>")
 
@@ -124,7 +124,8 @@ Partial Public Class Xml
         _rowFile.Add("</CreditNote>")
         ' Every line is written with single-quoted attributes and turned to double quotes here, so
         ' this must run after the closing tag and before DosyaOlustur. A single quote inside a
-        ' data value, such as an address, becomes a double quote as well.
+        ' data value that XmlMetin does not escape, such as the table name, becomes a double
+        ' quote as well.
         For i As Integer = 0 To _rowFile.Count - 1
             _rowFile.Item(i) = _rowFile.Item(i).ToString().Replace("'", Chr(34))
         Next
@@ -225,10 +226,10 @@ Partial Public Class Xml
             _rowFile.Add("<cac:Delivery>")
             _rowFile.Add("<cac:DeliveryAddress>")
             _rowFile.Add("<cbc:ID/>")
-            _rowFile.Add("<cbc:CitySubdivisionName>" & _belge.Alici.Ilce & "</cbc:CitySubdivisionName>")
-            _rowFile.Add("<cbc:CityName>" & _belge.Alici.Il & "</cbc:CityName>")
+            _rowFile.Add("<cbc:CitySubdivisionName>" & XmlMetin(_belge.Alici.Ilce) & "</cbc:CitySubdivisionName>")
+            _rowFile.Add("<cbc:CityName>" & XmlMetin(_belge.Alici.Il) & "</cbc:CityName>")
             _rowFile.Add("<cac:Country>")
-            _rowFile.Add("<cbc:Name>" & _belge.Alici.Ulke & "</cbc:Name>")
+            _rowFile.Add("<cbc:Name>" & XmlMetin(_belge.Alici.Ulke) & "</cbc:Name>")
             _rowFile.Add("</cac:Country>")
             _rowFile.Add("</cac:DeliveryAddress>")
             _rowFile.Add("<cac:DeliveryTerms>")
@@ -326,7 +327,7 @@ Partial Public Class Xml
         If _belge.Arttirim > 0 Then
             _rowFile.Add("<cac:AllowanceCharge>")
             _rowFile.Add("<cbc:ChargeIndicator>true</cbc:ChargeIndicator>")
-            _rowFile.Add("<AllowanceChargeReason>arttırım</AllowanceChargeReason>")
+            _rowFile.Add("<cbc:AllowanceChargeReason>arttırım</cbc:AllowanceChargeReason>")
             _rowFile.Add("<cbc:Amount currencyID='" & _belge.DovizAd & "'>" & Aritmetik.GetInstance.Yuvarla(_belge.Arttirim).ToString() & "</cbc:Amount>")
             _rowFile.Add("</cac:AllowanceCharge>")
         End If
@@ -351,16 +352,16 @@ Partial Public Class Xml
         VergiNumarasi()
 
         _rowFile.Add("<cac:PartyName>")
-        _rowFile.Add("<cbc:Name>" & _belge.Alici.Adi & "</cbc:Name>")
+        _rowFile.Add("<cbc:Name>" & XmlMetin(_belge.Alici.Adi) & "</cbc:Name>")
         _rowFile.Add("</cac:PartyName>")
         _rowFile.Add("<cac:PostalAddress>")
         _rowFile.Add("<cbc:ID/>")
-        _rowFile.Add("<cbc:StreetName>" & _belge.Alici.Adress & "</cbc:StreetName>")
+        _rowFile.Add("<cbc:StreetName>" & XmlMetin(_belge.Alici.Adress) & "</cbc:StreetName>")
         _rowFile.Add("<cbc:BuildingNumber></cbc:BuildingNumber>")
-        _rowFile.Add("<cbc:CitySubdivisionName>" & _belge.Alici.Ilce & "</cbc:CitySubdivisionName>")
-        _rowFile.Add("<cbc:CityName>" & _belge.Alici.Il & "</cbc:CityName>")
+        _rowFile.Add("<cbc:CitySubdivisionName>" & XmlMetin(_belge.Alici.Ilce) & "</cbc:CitySubdivisionName>")
+        _rowFile.Add("<cbc:CityName>" & XmlMetin(_belge.Alici.Il) & "</cbc:CityName>")
         _rowFile.Add("<cac:Country>")
-        _rowFile.Add("<cbc:Name>" & _belge.Alici.Ulke & "</cbc:Name>")
+        _rowFile.Add("<cbc:Name>" & XmlMetin(_belge.Alici.Ulke) & "</cbc:Name>")
         _rowFile.Add("</cac:Country>")
         _rowFile.Add("</cac:PostalAddress>")
         _rowFile.Add("<cac:PartyTaxScheme>")
@@ -372,7 +373,7 @@ Partial Public Class Xml
 
 
         _rowFile.Add("<cac:PartyLegalEntity>")
-        _rowFile.Add("<cbc:RegistrationName>" & _belge.Alici.Adi & "</cbc:RegistrationName>")
+        _rowFile.Add("<cbc:RegistrationName>" & XmlMetin(_belge.Alici.Adi) & "</cbc:RegistrationName>")
         _rowFile.Add("<cbc:CompanyID>" & _belge.Alici.VergiNo & "</cbc:CompanyID>")
 
         _rowFile.Add("<cac:CorporateRegistrationScheme>")
@@ -478,13 +479,13 @@ Partial Public Class Xml
         _rowFile.Add("<cbc:ID schemeID='" & If(_gonderici.VergiNumarasi.Length = 10, "VKN", "TCKN") & "'>" & _gonderici.VergiNumarasi & "</cbc:ID>")
         _rowFile.Add("</cac:PartyIdentification>")
         _rowFile.Add("<cac:PartyName>")
-        _rowFile.Add("<cbc:Name>" & _gonderici.Ad & "</cbc:Name>")
+        _rowFile.Add("<cbc:Name>" & XmlMetin(_gonderici.Ad) & "</cbc:Name>")
         _rowFile.Add("</cac:PartyName>")
         _rowFile.Add("<cac:PostalAddress>")
-        _rowFile.Add("<cbc:StreetName>" & _gonderici.Adres & "</cbc:StreetName>")
+        _rowFile.Add("<cbc:StreetName>" & XmlMetin(_gonderici.Adres) & "</cbc:StreetName>")
         _rowFile.Add("<cbc:BuildingNumber></cbc:BuildingNumber>")
-        _rowFile.Add("<cbc:CitySubdivisionName>" & _gonderici.Ilce & "</cbc:CitySubdivisionName>")
-        _rowFile.Add("<cbc:CityName>" & _gonderici.Il & "</cbc:CityName>")
+        _rowFile.Add("<cbc:CitySubdivisionName>" & XmlMetin(_gonderici.Ilce) & "</cbc:CitySubdivisionName>")
+        _rowFile.Add("<cbc:CityName>" & XmlMetin(_gonderici.Il) & "</cbc:CityName>")
         _rowFile.Add("<cac:Country>")
         _rowFile.Add("<cbc:IdentificationCode>TR</cbc:IdentificationCode>")
         _rowFile.Add("<cbc:Name>Türkiye</cbc:Name>")

@@ -87,6 +87,73 @@ Public Class EBelgeTests
         Assert.Contains("#Yalnız:üç yüz TRY#", doc.InnerXml)
     End Sub
 
+    ''' <summary>Names and addresses holding XML's own characters come back as they were given.</summary>
+    <Fact>
+    Public Sub AdVeAdresXmlIsaretleriyleOlduguGibiYazilir()
+        Const ad = "Deniz & Kırtasiye <Ltd> O'Brien", adres = "Atatürk Cad. No:5 & 7"
+        _gonderici.Ad = "Örnek & Gıda"
+        Dim belge = Function(tip As Integer)
+                        Dim fis = EBelgeVerisi.FisEkle(tip)
+                        Execute("UPDATE CARI SET AD = @p1, ADRES = @p2 WHERE ID = 700000 + @p0", fis, ad, adres)
+                        Execute("UPDATE FIS SET ASIL_SATICI_CARISI = 700000 + ID WHERE ID = @p0", fis)
+                        Return fis
+                    End Function
+        Dim doc = Oku(New Xml(belge(5), "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlFatura(), EBelgeConsts.GetInstance.KlasorFatura)
+        Assert.Equal(ad & "|" & adres & "|" & ad, Deger(doc, "//cac:BuyerCustomerParty//cac:PartyName/cbc:Name|//cac:BuyerCustomerParty//cbc:StreetName|//cac:BuyerCustomerParty//cbc:RegistrationName"))
+        doc = Oku(New Xml(belge(6), "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlFatura(), EBelgeConsts.GetInstance.KlasorFatura)
+        Assert.Equal("Deniz & Kırtasiye <Ltd>|O'Brien", Deger(doc, "//cac:BuyerCustomerParty//cac:Person/cbc:FirstName|//cac:BuyerCustomerParty//cac:Person/cbc:FamilyName"))
+        doc = Oku(New Xml(belge(0), "ABC", Enumlar.BelgeOlusturmaTipi.ADISYON, _gonderici).GetXmlAdisyon(), EBelgeConsts.GetInstance.KlasorAdisyon)
+        Assert.Equal(_gonderici.Ad, Deger(doc, "//cac:SellerSupplierParty//cac:PartyName/cbc:Name"))
+        doc = Oku(New Xml(belge(1), "ABC", Enumlar.BelgeOlusturmaTipi.IRSALIYE, _gonderici).IrsaliyeGetXml(), EBelgeConsts.GetInstance.KlasorIrsaliye)
+        Assert.Equal(_gonderici.Ad & "|" & ad & "|" & adres, Deger(doc, "//cac:DespatchSupplierParty//cac:PartyName/cbc:Name|//cac:SellerSupplierParty//cac:PartyName/cbc:Name|//cac:SellerSupplierParty//cbc:StreetName"))
+    End Sub
+
+    ''' <summary>Header amounts, types and parties that follow from the receipt's totals, sub-type and buyer.</summary>
+    <Fact>
+    Public Sub FaturaTutarTurVeTaraflariFiseUyar()
+        Dim fatura = Function(id As Long) Oku(New Xml(id, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlFatura(), EBelgeConsts.GetInstance.KlasorFatura)
+
+        ' The export's charge reason is a cbc element.
+        Dim fis = EBelgeVerisi.FisEkle(5)
+        Execute("UPDATE FIS SET ARTTIRIM = 20, GENELTOPLAM = 320 WHERE ID = @p0", fis)
+        Assert.Equal("arttırım", Deger(fatura(fis), "/*/cac:AllowanceCharge/cbc:AllowanceChargeReason"))
+
+        ' A negative rounding is written.
+        fis = EBelgeVerisi.FisEkle(1)
+        Execute("UPDATE FIS SET YUVARLAMA = -0.3, GENELTOPLAM = 299.7 WHERE ID = @p0", fis)
+        Assert.Equal("-0.30|299.70", Deger(fatura(fis), "//cac:LegalMonetaryTotal/cbc:ChargeTotalAmount|//cac:LegalMonetaryTotal/cbc:PayableAmount"))
+
+        ' Sub-type 17 with withholding is a TEVKIFAT invoice.
+        fis = EBelgeVerisi.FisEkle(1)
+        Execute("UPDATE FIS SET FIS_ALT_TIPI = 17, TEFKIFAT_TOPLAM = 25 WHERE ID = @p0", fis)
+        Execute("UPDATE FIS_DETAY SET TOPLAM_TEVKIF = TOPLAM_KDV / 2, TEVKIF = 50, TEVKIFAT_KODU = '602', TEVKIFAT_LISTE_ADI = 'Etüt' WHERE FIS = @p0", fis)
+        Assert.Equal("TEVKIFAT|25.00", Deger(fatura(fis), "/*/cbc:InvoiceTypeCode|/*/cac:WithholdingTaxTotal/cbc:TaxAmount"))
+
+        ' A public payer's 10-digit number is a VKN, though the buyer's is a TCKN.
+        fis = EBelgeVerisi.FisEkle(3)
+        Execute("UPDATE CARI SET VERGI_NUMARASI = '10000000146', ODEMEYI_YAPACAK_VKN = @p1, ODEMEYI_YAPACAK_KURUM = 'Ankara Valiliği' WHERE ID = 700000 + @p0", fis, EBelgeVerisi.Vkn)
+        Assert.Equal("TCKN|VKN", Deger(fatura(fis), "//cac:AccountingCustomerParty//cac:PartyIdentification/cbc:ID/@schemeID|//cac:BuyerCustomerParty//cac:PartyIdentification/cbc:ID/@schemeID"))
+
+        ' Medicine supply at sub-type 18: one subtotal for each waived rate, none when nothing is waived.
+        fis = EBelgeVerisi.FisEkle(11)
+        Execute("UPDATE FIS SET FIS_ALT_TIPI = 18, KDV_TOPLAM = 0, GENELTOPLAM = 250 WHERE ID = @p0", fis)
+        Execute("UPDATE FIS_DETAY SET TOPLAM_KDV = 0, KDV_TOPTAN = 0, MUHAFIYET_KODU = '339', STOK_VERGI = 40 / MIKTAR_FIS WHERE FIS = @p0", fis)
+        Assert.Equal("40.00|20|4.00|8", Deger(fatura(fis), "/*/cac:TaxTotal/cac:TaxSubtotal/cbc:TaxAmount|/*/cac:TaxTotal/cac:TaxSubtotal/cbc:Percent"))
+        Execute("UPDATE FIS_DETAY SET STOK_VERGI = 0 WHERE FIS = @p0", fis)
+        Assert.Equal("", Deger(fatura(fis), "/*/cac:TaxTotal/cac:TaxSubtotal"))
+    End Sub
+
+    ''' <summary>A medical device's serials come last in its item, after its identifications.</summary>
+    <Fact>
+    Public Sub TibbiCihazSeriNolariKalemSonundaYazilir()
+        Dim fis = EBelgeVerisi.FisEkle(9)
+        Execute("UPDATE FIS_DETAY SET EST = 'TIBBICIHAZ', UTS = 'U1' WHERE FIS = @p0", fis)
+        Execute("INSERT INTO E_FATURA_SERI_NOLAR (""@FIS"", ""@FIS_DETAY"", SERI_NO) SELECT FIS, ID, 'S' || ID FROM FIS_DETAY WHERE FIS = @p0", fis)
+        Dim doc = Oku(New Xml(fis, "ABC", Enumlar.BelgeOlusturmaTipi.FATURA, _gonderici).GetXmlFatura(), EBelgeConsts.GetInstance.KlasorFatura)
+        Dim adlar = doc.GetElementsByTagName("cac:Item")(0).ChildNodes.Cast(Of XmlNode).Select(Function(n) n.LocalName).ToList()
+        Assert.Equal({"AdditionalItemIdentification", "CommodityClassification", "ItemInstance"}, adlar.Skip(adlar.IndexOf("AdditionalItemIdentification")).Distinct())
+    End Sub
+
     <Theory>
     <InlineData(11, "ELEKTRONIK", "")>
     <InlineData(4, "KAGIT", "")>
