@@ -11,8 +11,8 @@ Public Class BrimezoSend
     ''' A Nothing or empty list returns a failed result without logging in or posting.
     ''' </summary>
     Public Shared Async Function SendProduct(body As List(Of BrimezoUrun)) As Task(Of ResultBrimezo)
-        ' This reads Login.api before Executex calls Init, and outside Executex's Try.
-        Dim url As String = $"https://{BiLogin.GetInstance.Login.api}/api/satis/urunkart"
+        ' Executex puts the host from the login in front of the path once Init has run.
+        Dim url As String = "/api/satis/urunkart"
         If IsNothing(body) OrElse body.Count.Equals(0) Then Return New ResultBrimezo("Liste bos Send product")
         ' Null properties are left out of the JSON rather than sent as null.
         Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeObject(body, Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
@@ -21,7 +21,7 @@ Public Class BrimezoSend
     End Function
 
     Public Shared Async Function SendStock(body As List(Of BrimezoStokMiktar)) As Task(Of ResultBrimezo)
-        Dim url As String = $"https://{BiLogin.GetInstance.Login.api}/api/satis/rafmiktar"
+        Dim url As String = "/api/satis/rafmiktar"
         If IsNothing(body) OrElse body.Count.Equals(0) Then Return New ResultBrimezo("Liste Bos SendStock")
         Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeObject(body, Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
         Dim tsk = Await Executex(url, jsonText)
@@ -41,6 +41,7 @@ Public Class BrimezoSend
             If Not BiLogin.GetInstance.IsError.ExEmpty Then Return New ResultBrimezo(BiLogin.GetInstance.IsError)
             If IsNothing(BiLogin.GetInstance.Login) Then Return New ResultBrimezo("IS Null BiLogin.GetInstance.Login")
             If Not BiLogin.GetInstance.Login.token.ExNotEmpty Then Return New ResultBrimezo("IS Null BiLogin.GetInstance.Login.token")
+            url = $"https://{BiLogin.GetInstance.Login.api}{url}"
             ' With no media type given, the JSON body goes out labelled text/plain.
             Dim content As HttpContent = New StringContent(jsonText, Encoding.UTF8)
             ' Cookie handling is off so the hand-set Cookie header below is actually sent.

@@ -40,7 +40,7 @@ Public Class BiLogin
 
             If IsNothing(Login) = False Then
 
-                If Login.changedAt < Date.Now Then Exit Function
+                If Login.until > Date.Now Then Exit Function
 
             End If
 

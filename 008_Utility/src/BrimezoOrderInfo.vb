@@ -98,6 +98,10 @@ Public Class BrimezoOrderInfo
                             ' Products is replaced only when deserialization succeeds. A body that
                             ' is not a product list throws and ends in the catch.
                             Products = JsonConvert.DeserializeObject(Of List(Of OrderRow))(reponse)
+                            If Not GetOrderRespons.IsSuccessStatusCode OrElse IsNothing(Products) Then
+                                LogFile.GetInstance.Log("BrimezoOrderModel : " & reponse, GetOrderRespons.StatusCode.ToString)
+                                Return False
+                            End If
 
                         End Using
                         Return True

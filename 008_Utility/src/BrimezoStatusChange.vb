@@ -38,25 +38,25 @@ Public Class BrimezoStatus
         Dim _url As String = String.Empty
 
         If status = Enumlar.BrimezoStatus.ONAYLANDI Then
-            _url = "https://" & BiLogin.GetInstance.Login.api & "/api/pos/kabul"
+            _url = "/api/pos/kabul"
             _posModel = New StatusModel() With {.id = id, .storeId = LoginModel.GetInstance.LoginInfo.s}
 
         ElseIf status = Enumlar.BrimezoStatus.HAZIRLANIYOR Then
-            _url = "https://" & BiLogin.GetInstance.Login.api & "/api/pos/basla"
+            _url = "/api/pos/basla"
         ElseIf status = Enumlar.BrimezoStatus.YOLDA Then
-            _url = "https://" & BiLogin.GetInstance.Login.api & "/api/pos/teslimatbasla"
+            _url = "/api/pos/teslimatbasla"
             ' Swaps in the subclass so the JSON also carries carrierId and carrierName. When the
             ' optional arguments are omitted, 0 and "" are sent as they are.
             _posModel = New StatusModelYolda() With {.carrierName = paketciAd, .id = _posModel.id,
                                                      .storeId = _posModel.storeId, .carrierId = paketciId}
         ElseIf status = Enumlar.BrimezoStatus.TESLIM_EDILDI Then
-            _url = "https://" & BiLogin.GetInstance.Login.api & "/api/pos/teslimedildi"
+            _url = "/api/pos/teslimedildi"
         ElseIf status = Enumlar.BrimezoStatus.REDDEDILDI Then
-            _url = "https://" & BiLogin.GetInstance.Login.api & "/api/siparis/reddet"
+            _url = "/api/siparis/reddet"
             ' Only a rejection sets notes. Every other status serializes notes as null.
             _posModel.notes = redSebebi
         ElseIf status = Enumlar.BrimezoStatus.IPTAL_EDILDI Then
-            _url = "https://" & BiLogin.GetInstance.Login.api & "/api/pos/teslimatsorun"
+            _url = "/api/pos/teslimatsorun"
             ' Reports a delivery problem. The subclass always sends the same problem value, and
             ' nothing here changes it.
             _posModel = New StatusModelIptal() With {.id = _posModel.id, .storeId = _posModel.storeId}
@@ -83,6 +83,7 @@ Public Class BrimezoStatus
                 If Not IsNothing(BiLogin.GetInstance.Login) Then
                     If BiLogin.GetInstance.Login.token.ExNotEmpty Then
 
+                        url = "https://" & BiLogin.GetInstance.Login.api & url
                         Dim sJSON As String = JsonConvert.SerializeObject(body)
                         ' With no media type given, StringContent labels the JSON body as
                         ' text/plain in UTF-8.

@@ -35,6 +35,10 @@ Public Class OrdersBrimezo
                         ' deserialization throws.
                         currentJson = dataString
                         Siparisler = JsonConvert.DeserializeObject(Of List(Of BrimezoOrderInfo))(currentJson)
+                        If Not dataResponse.IsSuccessStatusCode OrElse IsNothing(Siparisler) Then
+                            LogFile.GetInstance.Log("OrdersBrimezo : " & currentJson, dataResponse.StatusCode.ToString)
+                            Return False
+                        End If
                     End Using
                     Return True
                 Else

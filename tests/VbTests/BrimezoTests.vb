@@ -62,8 +62,27 @@ Public Class BrimezoTests
             BiLogin.GetInstance.Login = Nothing
             Assert.False(Await New OrdersBrimezo().GetOrders())
             Assert.Null(BiLogin.GetInstance.Login)
+            Assert.False((Await BrimezoSend.SendStock(New List(Of BrimezoStokMiktar) From {New BrimezoStokMiktar With {.Barkod = "8690000000031"}})).Status)
         Finally
             Bilgi.p = parola
+            BiLogin.GetInstance.Login = Nothing
+        End Try
+    End Function
+
+    <Fact>
+    Public Async Function AnExpiredLoginIsRenewedAndAnErrorAnswerIsNoList() As Task
+        Dim id = SiparisVer()
+        Try
+            Await BiLogin.GetInstance.Init()
+            BiLogin.GetInstance.Login.until = Date.Now.AddMinutes(-1)
+            BiLogin.GetInstance.Login.token = "brimezo_oturum=eski;"
+            Assert.True(Await New OrdersBrimezo().GetOrders())
+
+            ' A 404 with an empty body is neither an order list nor an order's lines.
+            BiLogin.GetInstance.Login.api = Bilgi.u & "/yok"
+            Assert.False(Await New OrdersBrimezo().GetOrders())
+            Assert.False(Await (New BrimezoOrderInfo With {.orderId = id}).GetRows())
+        Finally
             BiLogin.GetInstance.Login = Nothing
         End Try
     End Function
@@ -108,5 +127,15 @@ Public Class BrimezoTests
 
         Assert.False((Await BrimezoSend.SendProduct(New List(Of BrimezoUrun))).Status)
         Assert.False((Await BrimezoSend.SendStock(Nothing)).Status)
+
+        ' With no login held, each call logs in first.
+        BiLogin.GetInstance.Login = Nothing
+        Assert.True((Await BrimezoSend.SendProduct(New List(Of BrimezoUrun) From {New BrimezoUrun With {.Barkod = "8690000000048", .Adi = "Baklava"}})).Status)
+        BiLogin.GetInstance.Login = Nothing
+        Assert.True((Await BrimezoSend.SendStock(New List(Of BrimezoStokMiktar) From {New BrimezoStokMiktar With {.Barkod = "8690000000048", .Miktar = 3}})).Status)
+        Dim id = SiparisVer()
+        BiLogin.GetInstance.Login = Nothing
+        Await BrimezoStatus.GetInstance.SetStatus(id, Enumlar.BrimezoStatus.ONAYLANDI)
+        Assert.Equal(2, Site("/api/siparis/" & id).Value(Of Integer)("status"))
     End Function
 End Class
