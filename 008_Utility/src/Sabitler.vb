@@ -41,7 +41,7 @@ Public Module Sabitler
 
         ' Or evaluates both sides, so a Nothing tc still reaches tc.Length; callers must pass a
         ' string.
-        If Not IsNumeric(tc) Or tc.Length <> 11 Then Return False
+        If tc Like "*[!0-9]*" Or tc.Length <> 11 Then Return False
         Dim sn As Long, sd As Long, o1 As Long, o2 As Long, o3 As Long, o4 As Long, o5 As Long, o6 As Long
         Dim o7 As Long, o8 As Long, o9 As Long, do1 As Long, do2 As Long
 
@@ -49,6 +49,7 @@ Public Module Sabitler
         sd = Long.Parse(Left(tc, 9))
 
         o1 = Long.Parse(Mid(tc, 1, 1))
+        If o1 = 0 Then Return False
         o2 = Long.Parse(Mid(tc, 2, 1))
         o3 = Long.Parse(Mid(tc, 3, 1))
         o4 = Long.Parse(Mid(tc, 4, 1))
@@ -74,7 +75,7 @@ Public Module Sabitler
 
         Dim t As Integer
 
-        If Not IsNumeric(vn) Or vn.Length <> 10 Then Return False
+        If vn Like "*[!0-9]*" Or vn.Length <> 10 Then Return False
         If vn.Length = 10 Then
             ' Each of the first nine digits is shifted by 9 down to 1 according to its position,
             ' wrapping at 10.

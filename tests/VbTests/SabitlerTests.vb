@@ -17,6 +17,9 @@ Public Class SabitlerTests
     <InlineData("10000000147", False)>
     <InlineData("1000000014", False)>
     <InlineData("1000000014a", False)>
+    <InlineData("+1000000014", False)>
+    <InlineData("1000000014.", False)>
+    <InlineData("00000000000", False)>
     Public Sub TcknCheckDigits(tc As String, gecerli As Boolean)
         Assert.Equal(gecerli, Sabitler.Tcn(tc))
     End Sub
@@ -26,6 +29,7 @@ Public Class SabitlerTests
     <InlineData("1234567891", False)>
     <InlineData("123456789", False)>
     <InlineData("12345678A0", False)>
+    <InlineData("+000000001", False)>
     Public Sub VknCheckDigit(vn As String, gecerli As Boolean)
         Assert.Equal(gecerli, Sabitler.Vkn(vn))
     End Sub
