@@ -73,14 +73,14 @@ Public Class Taksitci
     End Function
     ''' <summary>
     ''' Builds a day.month.year string that is converted to Date with the current culture, so
-    ''' day-first parsing is assumed. Only February is capped, at 28 even in leap years. A
-    ''' taksitGunu of 31 in a 30-day month gives a string that does not convert.
+    ''' day-first parsing is assumed. February is capped at 28 even in leap years, and other months
+    ''' at their last day, so a taksitGunu of 31 gives the 30th in a 30-day month.
     ''' </summary>
     Private Function TaksitTarihiCheck(taksitTarihi As Date, taksitGunu As Integer) As Date
         If taksitTarihi.Month = 2 AndAlso taksitGunu > 28 Then
             Return "28." & taksitTarihi.Month.ToString.PadLeft(2, "0"c) & "." & taksitTarihi.Year
         End If
-        Return taksitGunu.ToString.PadLeft(2, "0"c) & "." & taksitTarihi.Month.ToString.PadLeft(2, "0"c) & "." & taksitTarihi.Year
+        Return Math.Min(taksitGunu, Date.DaysInMonth(taksitTarihi.Year, taksitTarihi.Month)).ToString.PadLeft(2, "0"c) & "." & taksitTarihi.Month.ToString.PadLeft(2, "0"c) & "." & taksitTarihi.Year
     End Function
     Public Function TaksitCari(parametre As TaksitCariParametre) As List(Of TaksitValue)
         Dim sonuc As New List(Of TaksitValue)
@@ -140,14 +140,14 @@ Public Class Taksitci
 
     ''' <summary>
     ''' The gap between tutar and the rounded shares goes to the last instalment, whether it is
-    ''' positive or negative. Example: if 100 over 3 rounds to 33.33, the last becomes 33.34. The
-    ''' list must hold an item whenever a gap remains.
+    ''' positive or negative. Example: if 100 over 3 rounds to 33.33, the last becomes 33.34. An
+    ''' empty list stays empty.
     ''' </summary>
     Private Sub TaksitArtaniniEke(tutar As Decimal, taksitler As List(Of TaksitValue))
         For Each i In taksitler
             tutar -= i.Tutar
         Next
-        If tutar = 0 Then Exit Sub
+        If tutar = 0 OrElse taksitler.Count = 0 Then Exit Sub
         If _kalanTaksidiSonaEkle Then
             taksitler(taksitler.Count - 1).Tutar += tutar
         Else
@@ -293,9 +293,9 @@ Public Class Taksitci
 
             Dim sql As String
             If gecisSekli = 2 Then
-                sql = "SELECT TOP " & (gecisGunu) & " GUNAY From S_TATILMI  WHERE (GUNAY >" & Conv.CDateToString_(baslangigTarihi.ToString()) & ") And TATILMI=0"
+                sql = "SELECT TOP " & (gecisGunu) & " GUNAY From S_TATILMI  WHERE (GUNAY >" & Conv.CDateToString_(baslangigTarihi.ToString()) & ") And TATILMI=0 ORDER BY GUNAY"
             Else
-                sql = "SELECT TOP " & (gecisGunu) & " GUNAY From S_TATILMI  WHERE (GUNAY >" & Conv.CDateToString_(baslangigTarihi.ToString()) & ")"
+                sql = "SELECT TOP " & (gecisGunu) & " GUNAY From S_TATILMI  WHERE (GUNAY >" & Conv.CDateToString_(baslangigTarihi.ToString()) & ") ORDER BY GUNAY"
             End If
             Return Conv.StringToDate(_dbl.GetStringLastRow(sql).Value)
         End Using
@@ -334,7 +334,7 @@ Public Class Taksitci
             If baslangigTarihi.Day >= KesimGunu Then
                 ' AddMonths(1) moves January to February, so the day is capped at 28 first.
                 If ay = 1 And SonOdemeGunu > 28 Then SonOdemeGunu = 28
-                Dim tarih As Date = CDate(SonOdemeGunu & "." & ay & "." & yil).AddMonths(1)
+                Dim tarih As Date = CDate("1." & ay & "." & yil).AddMonths(1).AddDays(SonOdemeGunu - 1)
                 If sonOdemeSonGun = 31 Then
                     tarih = tarih.AddDays(1)
                 End If

@@ -122,14 +122,15 @@ Public Module Util
     End Function
 
     ''' <summary>
-    ''' Only February is clamped, and always to day 28 whatever the year: month 2, day 30, year 2024
-    ''' gives 28.02.2024. The text becomes a date through the current culture.
+    ''' February is clamped always to day 28 whatever the year: month 2, day 30, year 2024 gives
+    ''' 28.02.2024. Other months are clamped to their last day. The text becomes a date through the
+    ''' current culture.
     ''' </summary>
     Public Function GetTaksitTarihi(ay As Integer, yil As Integer, taksitGunu As Integer) As DateTime
         If ay = 2 AndAlso taksitGunu > 28 Then
             Return "28." & ay.ToString.PadLeft(2, "0") & "." & yil
         Else
-            Return taksitGunu.ToString.PadLeft(2, "0") & "." & ay.ToString.PadLeft(2, "0") & "." & yil
+            Return Math.Min(taksitGunu, Date.DaysInMonth(yil, ay)).ToString.PadLeft(2, "0") & "." & ay.ToString.PadLeft(2, "0") & "." & yil
         End If
     End Function
 

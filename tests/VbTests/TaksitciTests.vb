@@ -36,6 +36,16 @@ Public Class TaksitciTests
         Assert.Equal(33.34D, yeniden(2).Tutar)
     End Sub
 
+    <Fact>
+    Public Sub TaksitCariDay31AndPlansWithNoInstalments()
+        Dim taksitler = Taksitci.GetInstance.TaksitCari(New TaksitCariParametre With {
+            .Periyot = "AY", .Sayi = 3, .Tutar = 100D, .Gunu = 31, .BaslangigTarihi = #3/10/2024#, .FisTarihi = #3/10/2024#})
+        Assert.Equal("31.03.2024 30.04.2024 31.05.2024", Dates(taksitler))
+
+        Assert.Empty(Taksitci.GetInstance.TaksitCari(New TaksitCariParametre With {.Periyot = "HAFTA", .Sayi = 3, .Tutar = 100D}))
+        Assert.Empty(Taksitci.GetInstance.TaksitCari(New TaksitCariParametre With {.Periyot = "AY", .Sayi = 0, .Tutar = 100D, .BaslangigTarihi = #3/10/2024#}))
+    End Sub
+
     <Theory>
     <InlineData(1, "03.03.2024 05.03.2024", "03.03.2024")>
     <InlineData(2, "05.03.2024 07.03.2024", "05.03.2024")>
@@ -63,5 +73,14 @@ Public Class TaksitciTests
 
         Assert.Equal(expected, Dates(Taksitci.GetInstance.TaksitKrediKarti(2, 931L, #3/15/2024#, 0, 100D)))
         Assert.Equal(CDate(vade), Taksitci.GetInstance.GetKrediKartiVadesi(931L, #3/15/2024#))
+    End Sub
+
+    <Fact>
+    Public Sub KrediKartiVadesiAfterAFebruaryStatement()
+        TestDatabase.Execute("DELETE FROM BANKA_KART WHERE ID = @p0", 932L)
+        TestDatabase.Execute("INSERT INTO BANKA_KART (ID, KESIM_GUNU, SON_ODEME_GUNU) VALUES (@p0, @p1, @p2)", 932L, 10, 30)
+
+        Assert.Equal(#3/30/2024#, Taksitci.GetInstance.GetKrediKartiVadesi(932L, #2/15/2024#))
+        Assert.Equal(#2/28/2024#, Taksitci.GetInstance.GetKrediKartiVadesi(932L, #1/15/2024#))
     End Sub
 End Class

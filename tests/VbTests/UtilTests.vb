@@ -45,6 +45,7 @@ Public Class UtilTests
     <Fact>
     Public Sub DateRules()
         Assert.Equal(#3/31/2024#, Util.GetTaksitTarihi(3, 2024, 31))
+        Assert.Equal(#4/30/2024#, Util.GetTaksitTarihi(4, 2024, 31))
         Assert.Equal(#3/15/2024 10:30 AM#, Util.DateTimeParse("15.03.2024 10:30"))
         ' Both fall back to now; "yok" goes through text, so to the second.
         Dim once = Date.Now.AddSeconds(-1)
