@@ -50,7 +50,7 @@ Public Class CastConvert
     Public Function CBool_(gelen As Object, Optional defaultDeger As Boolean = False) As Boolean
         If IsNothing(gelen) = False Then
 
-            If IsNumeric(gelen) = True AndAlso (CInt(gelen) = 0 Or CInt(gelen) = 1) Then
+            If IsNumeric(gelen) = True AndAlso (Math.Round(CDbl(gelen)) = 0 Or Math.Round(CDbl(gelen)) = 1) Then
                 Return CBool(gelen)
             ElseIf UCase(gelen.ToString) = UCase("False") Then
                 Return False

@@ -111,12 +111,15 @@ Public Class LogFile
         Dim logFilePath As String = Util.GetPath("Log\" & Sabitler.ErrorFileHarfi & Sabitler.Conv.CDateToString_(DateTime.Now.ToString) & ".txt")
         ' FileMode.Append creates a missing file and writes at its end, so earlier entries are
         ' kept.
-        Using fs = New FileStream(logFilePath, FileMode.Append, FileAccess.Write)
-            Using sw = New StreamWriter(fs)
-                sw.Write(msg.ToString())
-                ' A separator line follows every entry.
-                sw.Write("================================================" & vbCrLf)
+        ' One writer at a time, so an entry from another thread does not find the file open.
+        SyncLock [Lock]
+            Using fs = New FileStream(logFilePath, FileMode.Append, FileAccess.Write)
+                Using sw = New StreamWriter(fs)
+                    sw.Write(msg.ToString())
+                    ' A separator line follows every entry.
+                    sw.Write("================================================" & vbCrLf)
+                End Using
             End Using
-        End Using
+        End SyncLock
     End Sub
 End Class
