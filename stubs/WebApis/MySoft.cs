@@ -1,5 +1,5 @@
 // Stands in for the MySoft e-document API on its test host (edocumentapitest.mysoft.com.tr), as called by
-// 007_EFaturaUtil HttpMySoft: password sign-in, sending e-invoices, e-archive invoices, despatch and receipt
+// EFaturaUtil HttpMySoft: password sign-in, sending e-invoices, e-archive invoices, despatch and receipt
 // advices (UBL in a base64 zip holding file.xml), their status, PDF and UBL downloads, the incoming invoice
 // and outgoing despatch lists, accepting and denying incoming invoices, and the GIB account list.
 // Accounts come from the "MySoft" settings section; documents are kept in memory. Incoming documents are

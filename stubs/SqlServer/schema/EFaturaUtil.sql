@@ -1,5 +1,5 @@
 -- The accounting database's tables, columns and procedures that 007 EFaturaUtil reads for its
--- e-documents, as the SQL Server stand-in builds them at its start (see 008_Utility.sql for the rules).
+-- e-documents, as the SQL Server stand-in builds them at its start (see Utility.sql for the rules).
 -- A procedure is a table, or a view over the receipt's tables, whose "@" columns are its parameters.
 
 CREATE TABLE EBELGE (ID INTEGER PRIMARY KEY, LOKASYON BIGINT NOT NULL DEFAULT 0, PARENT BIGINT NOT NULL DEFAULT 0,
