@@ -77,20 +77,20 @@ namespace EvdeRa
                         // even if it names no enum member.
                         if (paymentTypeEx == 0x10000000000000)
                         {
-                            _paymentType = (PaymentType)PaymentType.PAYMENTTYPE_CREDITCARD;
+                            _paymentType = PaymentType.PAYMENTTYPE_CREDITCARD;
                         }
                         else if (paymentTypeEx == 0x20000000000000)
                         {
-                            _paymentType = (PaymentType)PaymentType.PAYMENTTYPE_CREDITCARD;
+                            _paymentType = PaymentType.PAYMENTTYPE_CREDITCARD;
                         }
 
                         else if (paymentTypeEx == 0x40000000000000)
                         {
-                            _paymentType = (PaymentType)PaymentType.PAYMENTTYPE_CREDITCARD;
+                            _paymentType = PaymentType.PAYMENTTYPE_CREDITCARD;
                         }
                         else if (paymentTypeEx == 0x80000000000000)
                         {
-                            _paymentType = (PaymentType)PaymentType.PAYMENTTYPE_OTHER;
+                            _paymentType = PaymentType.PAYMENTTYPE_OTHER;
                         }
                         else
                         {
