@@ -68,7 +68,7 @@ namespace EvdeRa
         {
             get
             {
-                if (_paymentType == 0)
+                if (_paymentType == PaymentType.PAYMENTTYPE_EX)
                 {
                     if (paymentTypeEx != 0)
                     {
