@@ -113,15 +113,15 @@ namespace Hareketler
         public void SetBankalar(Bankalar.Root bankalar)
         {
             _bankalar = bankalar;
-            foreach (var b in data)
+            foreach (var hareket in data)
             {
                 if (_bankalar != null && _bankalar.data != null)
                 {
-                    foreach (var d in _bankalar.data)
+                    foreach (var banka in _bankalar.data)
                     {
-                        if (b.solnonex_bank_id == d.id)
+                        if (hareket.solnonex_bank_id == banka.id)
                         {
-                            b.Banka = d;
+                            hareket.Banka = banka;
                         }
 
                     }
