@@ -74,9 +74,9 @@ namespace Solnonex
                 var responseString = response.Content;
                 if (response.StatusCode != HttpStatusCode.OK)
                 {
-                    var s = _getErrorMessage(response, responseString);
-                    Log.GetInstance.Log(ref s);
-                    LoginInfo = LoginInfo.Fail(s);
+                    var message = _getErrorMessage(response, responseString);
+                    Log.GetInstance.Log(ref message);
+                    LoginInfo = LoginInfo.Fail(message);
                 }
                 else
                 {
@@ -85,9 +85,9 @@ namespace Solnonex
             }
             catch (Exception ex)
             {
-                var s2 = ex.Message;
-                Log.GetInstance.Log(ref s2);
-                LoginInfo = LoginInfo.Fail(s2);
+                var message = ex.Message;
+                Log.GetInstance.Log(ref message);
+                LoginInfo = LoginInfo.Fail(message);
             }
         }
 
@@ -138,8 +138,8 @@ namespace Solnonex
                 var responseString = response.Content;
                 if (response.StatusCode != HttpStatusCode.OK)
                 {
-                    var s = _getErrorMessage(response, responseString);
-                    Log.GetInstance.Log(ref s);
+                    var message = _getErrorMessage(response, responseString);
+                    Log.GetInstance.Log(ref message);
                     return default(T);
                 }
 
@@ -149,8 +149,8 @@ namespace Solnonex
             {
 
 
-                var s = ex.Message;
-                Log.GetInstance.Log(ref s);
+                var message = ex.Message;
+                Log.GetInstance.Log(ref message);
                 return default(T);
             }
         }
