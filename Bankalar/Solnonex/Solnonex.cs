@@ -64,7 +64,7 @@ namespace Solnonex
         {
             try
             {
-                var client = new RestClient(@UserInfo.BasePath + "ws/login");
+                var client = new RestClient(UserInfo.BasePath + "ws/login");
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("Content-Type", "application/x-www-form-urlencoded");
                 request.AddParameter("username", UserInfo.UserName);
@@ -126,7 +126,7 @@ namespace Solnonex
                 }
 
 
-                var client = new RestClient(@UserInfo.BasePath + path);
+                var client = new RestClient(UserInfo.BasePath + path);
                 var request = new RestRequest(Method.POST);
                 request.AddHeader("Content-Type", "application/json");
                 // The token is sent as it is, with no scheme prefix.
