@@ -107,13 +107,13 @@ Public Module Extensions
 
         ' 4. TR ile başlıyorsa sil
         If temizPlaka.StartsWith("TR") Then
-            Dim cikolenustu As String = temizPlaka.Substring(2)
+            Dim trsizPlaka As String = temizPlaka.Substring(2)
             ' Province code 01 to 81, then 1 to 3 letters from A to Z except Q, W and X, then 2 to
             ' 4 digits.
             Dim trPlateRegex As String = "^(0[1-9]|[1-7][0-9]|8[01])[A-PR-VYZ]{1,3}\d{2,4}$"
 
-            If Regex.IsMatch(cikolenustu, trPlateRegex) Then
-                temizPlaka = cikolenustu
+            If Regex.IsMatch(trsizPlaka, trPlateRegex) Then
+                temizPlaka = trsizPlaka
             End If
         End If
 
