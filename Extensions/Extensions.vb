@@ -163,17 +163,17 @@ Public Module Extensions
             resultBarkod = cleaned
             Return resultBarkod
         End If
-        Dim bitecek As Integer
+        Dim targetLength As Integer
         ' Up to 7 digits are right-padded with zeros to a 7-digit EAN-8 body, and 9 to 12 digits
         ' to a 12-digit EAN-13 body; longer input is cut to its first 12 digits. Input with no digits at all becomes "0000000" and ends as
         ' "00000000".
         If cleaned.Length <= 8 Then
-            bitecek = 8
+            targetLength = 8
             ' If length is less than 7, pad the codes to 7 digits
             If cleaned.Length < 7 Then cleaned = cleaned.PadRight(7, "0")
 
         Else
-            bitecek = 13
+            targetLength = 13
             ' If length is less than 12, pad the codes to 12 digits
             If cleaned.Length < 12 Then cleaned = cleaned.PadRight(12, "0")
 
@@ -186,28 +186,28 @@ Public Module Extensions
         Dim sum As Long = 0
         Dim oddWeight As Long
         Dim evenWeight As Long
-        Dim enbabasakiRakam As Boolean
+        Dim useOddWeight As Boolean
 
         ' Digits are walked from the right. In both formats the rightmost body digit gets weight
         ' 3, and the weights then alternate 1 and 3. EAN-13 "400638133393" sums to 89, and EAN-8
         ' "7351353" sums to 63.
-        If bitecek = 8 Then
+        If targetLength = 8 Then
             ' Digit weights and count check for EAN-8
             If cleaned.Length <> 7 Then Throw New Exception("Bos olamaz")
             oddWeight = 3
             evenWeight = 1
-            enbabasakiRakam = True
-        ElseIf bitecek = 13 Then
+            useOddWeight = True
+        ElseIf targetLength = 13 Then
             ' Digit weights and count check for EAN-13
             If cleaned.Length <> 12 Then Throw New Exception("Bos olamaz")
             oddWeight = 1
             evenWeight = 3
-            enbabasakiRakam = False
+            useOddWeight = False
         Else
             Throw New Exception
         End If
 
-        Dim basakiRakam As Long
+        Dim remainder As Long
 
         ' Char.IsDigit also accepts non-ASCII Unicode digits, which Long.TryParse rejects, so such
         ' input throws here.
@@ -216,16 +216,16 @@ Public Module Extensions
             For Each digit In cleaned.Reverse
                 Dim digitAsNumber As Long = 0
 
-                If enbabasakiRakam Then
+                If useOddWeight Then
                     digitAsNumber = Long.Parse(digit)
                     sum += digitAsNumber * oddWeight
                 Else
                     digitAsNumber = Long.Parse(digit)
                     sum += digitAsNumber * evenWeight
                 End If
-                enbabasakiRakam = Not enbabasakiRakam
+                useOddWeight = Not useOddWeight
             Next
-            basakiRakam = sum Mod 10
+            remainder = sum Mod 10
         Else
             Throw New Exception
         End If
@@ -233,10 +233,10 @@ Public Module Extensions
 
         ' The check digit is (10 - sum Mod 10) Mod 10. A sum of 89 gives 1, so "4006381333931",
         ' and 63 gives 7, so "73513537".
-        If basakiRakam = 0 Then
+        If remainder = 0 Then
             resultBarkod = cleaned & "0"
         Else
-            resultBarkod = cleaned & CStr(10 - basakiRakam)
+            resultBarkod = cleaned & CStr(10 - remainder)
         End If
 
         Return resultBarkod
