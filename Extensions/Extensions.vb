@@ -795,8 +795,7 @@ Public Module Extensions
                                                     End Function)
         ' JavaScriptSerializer throws when the output exceeds MaxJsonLength, which defaults to
         ' 2,097,152 characters. Dates are written as "\/Date(milliseconds)\/".
-        Dim lstSiraYeri As String = serializer.Serialize(rows)
-        Return lstSiraYeri
+        Return serializer.Serialize(rows)
     End Function
 
 End Module
