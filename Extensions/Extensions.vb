@@ -49,12 +49,12 @@ Public Module Extensions
         ' Only the part before the first underscore is kept and trimmed, so "kod1_ad1" gives
         ' "kod1". A value with no underscore comes back untrimmed.
         If Not value.Contains("_") Then
-            Return value.ToString
+            Return value
         End If
 
         ' kod1_ad1
 
-        Return Split(value, "_")(0).Trim.ToString
+        Return Split(value, "_")(0).Trim
     End Function
     <Extension()>
     Public Function ExToArrayList(value As String) As List(Of String)
@@ -147,7 +147,7 @@ Public Module Extensions
     Public Function SetCheckDigitBarkod(value As String) As String
         If ExEmpty(value) Then Throw New Exception("Bos olamaz")
 
-        Dim str As String = value.ToString
+        Dim str As String = value
 
         ' Step 1: Remove control characters and keep only digits
         Dim cleaned As String = New String((From c As Char In str Where Not Char.IsControl(c)).ToArray)
