@@ -160,8 +160,7 @@ Public Module Extensions
         ' Lengths 8 and 13 are returned as they are, without checking that their last digit is a
         ' valid check digit.
         If [In](cleaned.Length, {8, 13}) Then
-            resultBarkod = cleaned
-            Return resultBarkod
+            Return cleaned
         End If
         Dim targetLength As Integer
         ' Up to 7 digits are right-padded with zeros to a 7-digit EAN-8 body, and 9 to 12 digits
