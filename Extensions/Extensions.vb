@@ -49,12 +49,12 @@ Public Module Extensions
         ' Only the part before the first underscore is kept and trimmed, so "kod1_ad1" gives
         ' "kod1". A value with no underscore comes back untrimmed.
         If Not value.Contains("_") Then
-            Return value.ToString
+            Return value
         End If
 
         ' kod1_ad1
 
-        Return Split(value, "_")(0).Trim.ToString
+        Return Split(value, "_")(0).Trim
     End Function
     <Extension()>
     Public Function ExToArrayList(value As String) As List(Of String)
@@ -107,13 +107,13 @@ Public Module Extensions
 
         ' 4. TR ile başlıyorsa sil
         If temizPlaka.StartsWith("TR") Then
-            Dim cikolenustu As String = temizPlaka.Substring(2)
+            Dim trsizPlaka As String = temizPlaka.Substring(2)
             ' Province code 01 to 81, then 1 to 3 letters from A to Z except Q, W and X, then 2 to
             ' 4 digits.
             Dim trPlateRegex As String = "^(0[1-9]|[1-7][0-9]|8[01])[A-PR-VYZ]{1,3}\d{2,4}$"
 
-            If Regex.IsMatch(cikolenustu, trPlateRegex) Then
-                temizPlaka = cikolenustu
+            If Regex.IsMatch(trsizPlaka, trPlateRegex) Then
+                temizPlaka = trsizPlaka
             End If
         End If
 
@@ -147,7 +147,7 @@ Public Module Extensions
     Public Function SetCheckDigitBarkod(value As String) As String
         If ExEmpty(value) Then Throw New Exception("Bos olamaz")
 
-        Dim str As String = value.ToString
+        Dim str As String = value
 
         ' Step 1: Remove control characters and keep only digits
         Dim cleaned As String = New String((From c As Char In str Where Not Char.IsControl(c)).ToArray)
@@ -160,20 +160,19 @@ Public Module Extensions
         ' Lengths 8 and 13 are returned as they are, without checking that their last digit is a
         ' valid check digit.
         If [In](cleaned.Length, {8, 13}) Then
-            resultBarkod = cleaned
-            Return resultBarkod
+            Return cleaned
         End If
-        Dim bitecek As Integer
+        Dim targetLength As Integer
         ' Up to 7 digits are right-padded with zeros to a 7-digit EAN-8 body, and 9 to 12 digits
         ' to a 12-digit EAN-13 body; longer input is cut to its first 12 digits. Input with no digits at all becomes "0000000" and ends as
         ' "00000000".
         If cleaned.Length <= 8 Then
-            bitecek = 8
+            targetLength = 8
             ' If length is less than 7, pad the codes to 7 digits
             If cleaned.Length < 7 Then cleaned = cleaned.PadRight(7, "0")
 
         Else
-            bitecek = 13
+            targetLength = 13
             ' If length is less than 12, pad the codes to 12 digits
             If cleaned.Length < 12 Then cleaned = cleaned.PadRight(12, "0")
 
@@ -186,28 +185,28 @@ Public Module Extensions
         Dim sum As Long = 0
         Dim oddWeight As Long
         Dim evenWeight As Long
-        Dim enbabasakiRakam As Boolean
+        Dim useOddWeight As Boolean
 
         ' Digits are walked from the right. In both formats the rightmost body digit gets weight
         ' 3, and the weights then alternate 1 and 3. EAN-13 "400638133393" sums to 89, and EAN-8
         ' "7351353" sums to 63.
-        If bitecek = 8 Then
+        If targetLength = 8 Then
             ' Digit weights and count check for EAN-8
             If cleaned.Length <> 7 Then Throw New Exception("Bos olamaz")
             oddWeight = 3
             evenWeight = 1
-            enbabasakiRakam = True
-        ElseIf bitecek = 13 Then
+            useOddWeight = True
+        ElseIf targetLength = 13 Then
             ' Digit weights and count check for EAN-13
             If cleaned.Length <> 12 Then Throw New Exception("Bos olamaz")
             oddWeight = 1
             evenWeight = 3
-            enbabasakiRakam = False
+            useOddWeight = False
         Else
             Throw New Exception
         End If
 
-        Dim basakiRakam As Long
+        Dim remainder As Long
 
         ' Char.IsDigit also accepts non-ASCII Unicode digits, which Long.TryParse rejects, so such
         ' input throws here.
@@ -216,16 +215,16 @@ Public Module Extensions
             For Each digit In cleaned.Reverse
                 Dim digitAsNumber As Long = 0
 
-                If enbabasakiRakam Then
+                If useOddWeight Then
                     digitAsNumber = Long.Parse(digit)
                     sum += digitAsNumber * oddWeight
                 Else
                     digitAsNumber = Long.Parse(digit)
                     sum += digitAsNumber * evenWeight
                 End If
-                enbabasakiRakam = Not enbabasakiRakam
+                useOddWeight = Not useOddWeight
             Next
-            basakiRakam = sum Mod 10
+            remainder = sum Mod 10
         Else
             Throw New Exception
         End If
@@ -233,10 +232,10 @@ Public Module Extensions
 
         ' The check digit is (10 - sum Mod 10) Mod 10. A sum of 89 gives 1, so "4006381333931",
         ' and 63 gives 7, so "73513537".
-        If basakiRakam = 0 Then
+        If remainder = 0 Then
             resultBarkod = cleaned & "0"
         Else
-            resultBarkod = cleaned & CStr(10 - basakiRakam)
+            resultBarkod = cleaned & CStr(10 - remainder)
         End If
 
         Return resultBarkod
@@ -795,8 +794,7 @@ Public Module Extensions
                                                     End Function)
         ' JavaScriptSerializer throws when the output exceeds MaxJsonLength, which defaults to
         ' 2,097,152 characters. Dates are written as "\/Date(milliseconds)\/".
-        Dim lstSiraYeri As String = serializer.Serialize(rows)
-        Return lstSiraYeri
+        Return serializer.Serialize(rows)
     End Function
 
 End Module
