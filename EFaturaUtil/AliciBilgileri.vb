@@ -138,12 +138,12 @@ Public Class AliciBilgileri
             Adress = fis.Adres
             Ilce = String.Empty
             Il = String.Empty
-            Dim x = fis.Adres.Split("/")
-            Dim c = x.Length
-            If c > 2 Then
-                Il = x(c - 1).Trim()
-                Ilce = x(c - 2).Trim()
-                Adress = String.Join("/", x, 0, c - 2).Trim()
+            Dim parcalar = fis.Adres.Split("/")
+            Dim parcaSayisi = parcalar.Length
+            If parcaSayisi > 2 Then
+                Il = parcalar(parcaSayisi - 1).Trim()
+                Ilce = parcalar(parcaSayisi - 2).Trim()
+                Adress = String.Join("/", parcalar, 0, parcaSayisi - 2).Trim()
             End If
         End If
 
