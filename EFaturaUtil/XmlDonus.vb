@@ -17,26 +17,26 @@ Public Class XmlDonus
     Public BelgeNo As String
 
 
-    Private ReadOnly _xml As String = ".xml"
+    Private ReadOnly _dosyaUzantisi As String = ".xml"
     ''' <summary>
     ''' FATURA, IADE_FATURA and TEVKIFAT share the invoice folder. The file is named only by FisId,
     ''' so two documents with the same FisId in one folder overwrite each other.
     ''' </summary>
     Private Function GetFileFullPath() As String
         If EBelgeTipi = Utility.Enumlar.BelgeTipi.FATURA Then
-            Return Path.Combine(EBelgeConsts.GetInstance.KlasorFatura, FisId & _xml)
+            Return Path.Combine(EBelgeConsts.GetInstance.KlasorFatura, FisId & _dosyaUzantisi)
         ElseIf EBelgeTipi = Utility.Enumlar.BelgeTipi.IADE_FATURA Then
-            Return Path.Combine(EBelgeConsts.GetInstance.KlasorFatura, FisId & _xml)
+            Return Path.Combine(EBelgeConsts.GetInstance.KlasorFatura, FisId & _dosyaUzantisi)
         ElseIf EBelgeTipi = Utility.Enumlar.BelgeTipi.TEVKIFAT Then
-            Return Path.Combine(EBelgeConsts.GetInstance.KlasorFatura, FisId & _xml)
+            Return Path.Combine(EBelgeConsts.GetInstance.KlasorFatura, FisId & _dosyaUzantisi)
         ElseIf EBelgeTipi = Utility.Enumlar.BelgeTipi.E_ARSIV_FATURA Then
-            Return Path.Combine(EBelgeConsts.GetInstance.KlasorArsiv, FisId & _xml)
+            Return Path.Combine(EBelgeConsts.GetInstance.KlasorArsiv, FisId & _dosyaUzantisi)
         ElseIf EBelgeTipi = Utility.Enumlar.BelgeTipi.E_IRSALIYE Then
-            Return Path.Combine(EBelgeConsts.GetInstance.KlasorIrsaliye, FisId & _xml)
+            Return Path.Combine(EBelgeConsts.GetInstance.KlasorIrsaliye, FisId & _dosyaUzantisi)
         ElseIf EBelgeTipi = Utility.Enumlar.BelgeTipi.E_MUSTAHSIL Then
-            Return Path.Combine(EBelgeConsts.GetInstance.KlasorMustahsil, FisId & _xml)
+            Return Path.Combine(EBelgeConsts.GetInstance.KlasorMustahsil, FisId & _dosyaUzantisi)
         ElseIf EBelgeTipi = Utility.Enumlar.BelgeTipi.E_ADISYON Then
-            Return Path.Combine(EBelgeConsts.GetInstance.KlasorAdisyon, FisId & _xml)
+            Return Path.Combine(EBelgeConsts.GetInstance.KlasorAdisyon, FisId & _dosyaUzantisi)
         End If
         ' Types with no folder give an empty path, which makes DosyaOlustur write nothing.
         Return String.Empty
@@ -45,10 +45,10 @@ Public Class XmlDonus
     ''' Writes the lines to the type's folder and reads the file back into Xml. For a type with no
     ''' folder, Xml becomes Nothing and no file is touched.
     ''' </summary>
-    Friend Sub DosyaOlustur(rowArray As List(Of String))
+    Friend Sub DosyaOlustur(satirlar As List(Of String))
         Dim filePath = GetFileFullPath()
         If filePath.NotEmpty Then
-            File.WriteAllLines(filePath, rowArray)
+            File.WriteAllLines(filePath, satirlar)
             ' Xml holds the file contents as stored, including the line terminator WriteAllLines
             ' appends after every line.
             Dim bytes = File.ReadAllBytes(filePath)
