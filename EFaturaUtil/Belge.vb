@@ -794,13 +794,13 @@ Public Class Belge
                     If otvTutari > 0 Then
                         Dim otvAdi As String = r.Item("STOK_OTV_LISTE_AD").ToString
                         Dim otvKodu As String = r.Item("STOK_OTV_LISTE_KOD").ToString
-                        Dim otvKdvOran As Decimal = Sabitler.Conv.CDec_(r.Item("OTV_ORAN"))
+                        Dim otvOran As Decimal = Sabitler.Conv.CDec_(r.Item("OTV_ORAN"))
 
                         Dim otvBilgi As Otv = (From otvs In Otvler
-                                               Where otvs.Ad = otvAdi AndAlso otvs.Kod = otvKodu AndAlso otvs.Oran = otvKdvOran).FirstOrDefault
+                                               Where otvs.Ad = otvAdi AndAlso otvs.Kod = otvKodu AndAlso otvs.Oran = otvOran).FirstOrDefault
 
                         If IsNothing(otvBilgi) Then
-                            otvBilgi = New Otv(otvAdi, otvKodu, otvKdvOran)
+                            otvBilgi = New Otv(otvAdi, otvKodu, otvOran)
                             Otvler.Add(otvBilgi)
                         End If
 
@@ -819,26 +819,26 @@ Public Class Belge
 
                 '// stopaj --  stopaj --  stopaj --  stopaj --  stopaj 
                 If Me.SatirStopjToplam > 0 Then
-                    Dim stopjToplam As Decimal = Aritmetik.GetInstance.Yuvarla(Sabitler.Conv.CDec_(r.Item("TOPLAM_SATIR_STOPAJ")))
+                    Dim stopajToplam As Decimal = Aritmetik.GetInstance.Yuvarla(Sabitler.Conv.CDec_(r.Item("TOPLAM_SATIR_STOPAJ")))
 
-                    If stopjToplam > 0 Then
+                    If stopajToplam > 0 Then
                         Dim stopajAdi As String = r.Item("STOK_OTV_LISTE_AD").ToString
                         Dim stopajKodu As String = r.Item("STOK_OTV_LISTE_KOD").ToString
-                        Dim stpOran As Decimal = Sabitler.Conv.CDec_(r.Item("OTV_ORAN"))
+                        Dim stopajOrani As Decimal = Sabitler.Conv.CDec_(r.Item("OTV_ORAN"))
 
-                        Dim stpaj As Otv = (From stp In SatirStopajlar Where stp.Ad = stopajAdi AndAlso stp.Kod = stopajKodu AndAlso stp.Oran = stpOran).FirstOrDefault
+                        Dim stopajBilgi As Otv = (From stp In SatirStopajlar Where stp.Ad = stopajAdi AndAlso stp.Kod = stopajKodu AndAlso stp.Oran = stopajOrani).FirstOrDefault
 
-                        If IsNothing(stpaj) Then
-                            stpaj = New Otv(stopajAdi, stopajKodu, stpOran)
-                            SatirStopajlar.Add(stpaj)
+                        If IsNothing(stopajBilgi) Then
+                            stopajBilgi = New Otv(stopajAdi, stopajKodu, stopajOrani)
+                            SatirStopajlar.Add(stopajBilgi)
                         End If
 
 
-                        stpaj.Matrah += Aritmetik.GetInstance.Yuvarla(Sabitler.Conv.CDec_(r.Item("TOPLAM_KDV_MATRAHI")))
+                        stopajBilgi.Matrah += Aritmetik.GetInstance.Yuvarla(Sabitler.Conv.CDec_(r.Item("TOPLAM_KDV_MATRAHI")))
                         If Sabitler.Conv.CBool_(r.Item("KDV_MATRAHINA_DAHILMI")) = True Then
-                            stpaj.Matrah -= Aritmetik.GetInstance.Yuvarla(Sabitler.Conv.CDec_(r.Item("TOPLAM_OTV")))
+                            stopajBilgi.Matrah -= Aritmetik.GetInstance.Yuvarla(Sabitler.Conv.CDec_(r.Item("TOPLAM_OTV")))
                         End If
-                        stpaj.Tutar += stopjToplam
+                        stopajBilgi.Tutar += stopajToplam
 
                     End If
                 End If
