@@ -20,7 +20,7 @@ Public Class AltBelgeler
     Public Sub New(fisId As Int64, info As GondericiInfo)
         ' Starts with the invoice id, and each listed delivery note's id is appended, e.g.
         ' "100,205,206". Orders are then found for the invoice and its delivery notes.
-        Dim tIds As String = fisId.ToString()
+        Dim fisIdleri As String = fisId.ToString()
         If Not info.IrsaliyelerBelgeIleGitmez Then
             Dim dt = Utility.DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_IRSALIYE_BILGILERI @ID=" & fisId).Value
             If dt.Rows.Count > 0 Then
@@ -29,7 +29,7 @@ Public Class AltBelgeler
                     ' Rows without a document number are skipped and their ids are not added to
                     ' the order lookup.
                     If irsaliyeNO.NotEmpty() Then
-                        tIds &= "," & dr("ID").ToString()
+                        fisIdleri &= "," & dr("ID").ToString()
                         IrsaliyeList.Add(New Irsaliye() With {.BelgeNo = irsaliyeNO, .Tarih = dr("FIS_TARIHI")})
                     End If
                 Next
@@ -38,12 +38,12 @@ Public Class AltBelgeler
         End If
 
         If Not info.SiparislerBelgeIleGitmez Then
-            Dim dt = Utility.DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_SIPARIS_BILGILERI @ID='" & tIds & "'").Value
+            Dim dt = Utility.DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_SIPARIS_BILGILERI @ID='" & fisIdleri & "'").Value
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
-                    Dim NO As String = dr("BELGENO").ToString()
-                    If NO.NotEmpty() Then
-                        SiparisList.Add(New Siparis() With {.BelgeNo = NO, .Tarih = dr("FIS_TARIHI")})
+                    Dim siparisNo As String = dr("BELGENO").ToString()
+                    If siparisNo.NotEmpty() Then
+                        SiparisList.Add(New Siparis() With {.BelgeNo = siparisNo, .Tarih = dr("FIS_TARIHI")})
                     End If
                 Next
             End If
