@@ -343,8 +343,8 @@ Public Class Belge
                 YatrimTesvikTarih = Sabitler.Conv.CDate_(.Item("YTB_TARIH"))
                 _eFaturaTipId = Sabitler.Conv.CInt_(.Item("E_FATURA_TIPI"))
 
-                Using da = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
-                    For Each row As DataRow In da.Rows
+                Using dtDetay = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
+                    For Each row As DataRow In dtDetay.Rows
                         Me.Satirlar.Add(New Satir(row, Me))
                     Next
 
@@ -454,8 +454,8 @@ Public Class Belge
                 _sgkDonemBaslangic = Sabitler.Conv.CDate_(.Item("SGK_DONEM_BASLANGIC"))
                 _sgkDonemBitis = Sabitler.Conv.CDate_(.Item("SGK_DONEM_BITIS"))
 
-                Using da = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
-                    For Each row As DataRow In da.Rows
+                Using dtDetay = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
+                    For Each row As DataRow In dtDetay.Rows
                         Me.Satirlar.Add(New Satir(row, Me))
                     Next
 
@@ -549,8 +549,8 @@ Public Class Belge
                 AsilSaticiCarisi = Sabitler.Conv.Clng_(.Item("ASIL_SATICI_CARISI"))
                 SevkNedeni = .Item("SEVK_NEDENI").ToString
 
-                Using da = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
-                    For Each row As DataRow In da.Rows
+                Using dtDetay = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
+                    For Each row As DataRow In dtDetay.Rows
                         Me.Satirlar.Add(New Satir(row, Me))
                     Next
 
@@ -682,8 +682,8 @@ Public Class Belge
                 _fisBasimTipi = Sabitler.Conv.CInt_(.Item("FIS_BASIM_TIPI"))
                 FisAltTipi = Sabitler.Conv.Clng_(.Item("FIS_ALT_TIPI").ToString)
 
-                Using da = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
-                    For Each row As DataRow In da.Rows
+                Using dtDetay = DataLayer.GetInstance.GetDataTable("EXEC E_FATURA_FIS_DETAY @ID=" & CStr(fis)).Value
+                    For Each row As DataRow In dtDetay.Rows
                         Me.Satirlar.Add(New Satir(row, Me))
                     Next
 
