@@ -136,7 +136,7 @@ Public Class IrsaliyeCevap
 
         ' These calls fix the child order under ReceiptAdvice: recipient, sender, receipt info,
         ' despatch reference, then lines.
-        AddReceiptAdvice(xml, eReceiptAdvice)
+        AddReceipentInfo(xml, eReceiptAdvice)
         AddSenderInfo(xml, eReceiptAdvice)
         AddReceiptInfo(xml, eReceiptAdvice)
         AddDespatchDocumentReference(xml, eReceiptAdvice)
@@ -149,27 +149,27 @@ Public Class IrsaliyeCevap
     ''' DeliveredQuantity, the unit and the item name come from the despatch; the other four
     ''' quantities come from the answer.
     ''' </summary>
-    Private Sub AddReceiptLines(xml As XmlDocument, eReceiptAdvice As XmlElement, cevapList As IrsaliyeInfo)
+    Private Sub AddReceiptLines(xml As XmlDocument, eReceiptAdvice As XmlElement, cevap As IrsaliyeInfo)
         Dim ReceiptLines As XmlElement = xml.CreateElement("ReceiptLines")
         eReceiptAdvice.AppendChild(ReceiptLines)
-        For Each satir As IrsaliyeSatir In cevapList.Lines
+        For Each satir As IrsaliyeSatir In cevap.Lines
             ' Takes the first despatch line with this ID. CevapKontrol has already rejected IDs
-            ' with no match, which keeps ftr from being Nothing.
-            Dim ftr = (From x In Satirlar Where x.Id = satir.LineId).ElementAtOrDefault(0)
+            ' with no match, which keeps eslesenSatir from being Nothing.
+            Dim eslesenSatir = (From x In Satirlar Where x.Id = satir.LineId).ElementAtOrDefault(0)
             Dim Line As XmlElement = xml.CreateElement("Line")
             ReceiptLines.AppendChild(Line)
             Dim lineId As XmlElement = xml.CreateElement("ID")
             lineId.InnerText = satir.LineId
             Line.AppendChild(lineId)
-            addQuantity("DeliveredQuantity", Line, xml, ftr.BirimAd, ftr.Miktar)
-            addQuantity("OversupplyQuantity", Line, xml, ftr.BirimAd, satir.FazlaGonderilen)
-            addQuantity("ReceivedQuantity", Line, xml, ftr.BirimAd, satir.KabulEdilen)
-            addQuantity("RejectedQuantity", Line, xml, ftr.BirimAd, satir.Rededilen)
-            addQuantity("ShortQuantity", Line, xml, ftr.BirimAd, satir.EksikGonderilen)
+            addQuantity("DeliveredQuantity", Line, xml, eslesenSatir.BirimAd, eslesenSatir.Miktar)
+            addQuantity("OversupplyQuantity", Line, xml, eslesenSatir.BirimAd, satir.FazlaGonderilen)
+            addQuantity("ReceivedQuantity", Line, xml, eslesenSatir.BirimAd, satir.KabulEdilen)
+            addQuantity("RejectedQuantity", Line, xml, eslesenSatir.BirimAd, satir.Rededilen)
+            addQuantity("ShortQuantity", Line, xml, eslesenSatir.BirimAd, satir.EksikGonderilen)
             Dim Item As XmlElement = xml.CreateElement("Item")
             Line.AppendChild(Item)
             Dim name As XmlElement = xml.CreateElement("Name")
-            name.InnerText = ftr.Ad
+            name.InnerText = eslesenSatir.Ad
             Item.AppendChild(name)
         Next
     End Sub
@@ -178,16 +178,16 @@ Public Class IrsaliyeCevap
     ''' Each quantity becomes an element named by ad, holding unitCode and Quantity child elements.
     ''' </summary>
     Private Sub addQuantity(ad As String, eLine As XmlElement, xml As XmlDocument, birimAd As String, miktar As Decimal)
-        Dim OversupplyQuantity As XmlElement = xml.CreateElement(ad)
-        eLine.AppendChild(OversupplyQuantity)
+        Dim eQuantity As XmlElement = xml.CreateElement(ad)
+        eLine.AppendChild(eQuantity)
         Dim unitCode As XmlElement = xml.CreateElement("unitCode")
         Dim Quantity As XmlElement = xml.CreateElement("Quantity")
 
         unitCode.InnerText = birimAd
         Quantity.InnerText = miktar.ToString(Globalization.CultureInfo.InvariantCulture)
 
-        OversupplyQuantity.AppendChild(unitCode)
-        OversupplyQuantity.AppendChild(Quantity)
+        eQuantity.AppendChild(unitCode)
+        eQuantity.AppendChild(Quantity)
     End Sub
 
     Private Sub AddDespatchDocumentReference(xml As XmlDocument, eReceiptAdvice As XmlElement)
@@ -274,21 +274,21 @@ Public Class IrsaliyeCevap
     ''' Writes the ReceipentInfo block from Alici, the despatch's delivery customer, with the same
     ''' layout as the sender block.
     ''' </summary>
-    Private Sub AddReceiptAdvice(xml As XmlDocument, eReceiptAdvice As XmlElement)
-        Dim RReceipentInfo As XmlElement = xml.CreateElement("ReceipentInfo")
-        eReceiptAdvice.AppendChild(RReceipentInfo)
-        AddIdentifications(xml, RReceipentInfo, Alici)
+    Private Sub AddReceipentInfo(xml As XmlDocument, eReceiptAdvice As XmlElement)
+        Dim ReceipentInfo As XmlElement = xml.CreateElement("ReceipentInfo")
+        eReceiptAdvice.AppendChild(ReceipentInfo)
+        AddIdentifications(xml, ReceipentInfo, Alici)
         Dim PartyName As XmlElement = xml.CreateElement("PartyName")
         PartyName.InnerText = Alici.Ad
-        RReceipentInfo.AppendChild(PartyName)
-        AddAddress(xml, RReceipentInfo, Alici)
+        ReceipentInfo.AppendChild(PartyName)
+        AddAddress(xml, ReceipentInfo, Alici)
 
 
         Dim CommunicationChannels As XmlElement = xml.CreateElement("CommunicationChannels")
-        RReceipentInfo.AppendChild(CommunicationChannels)
+        ReceipentInfo.AppendChild(CommunicationChannels)
 
         Dim PartyTaxScheme As XmlElement = xml.CreateElement("PartyTaxScheme")
-        RReceipentInfo.AppendChild(PartyTaxScheme)
+        ReceipentInfo.AppendChild(PartyTaxScheme)
 
         Dim PartyTaxScheme_TaxScheme_Name As XmlElement = xml.CreateElement("Name")
         PartyTaxScheme.AppendChild(PartyTaxScheme_TaxScheme_Name)
@@ -299,7 +299,7 @@ Public Class IrsaliyeCevap
     ''' All five address elements are always written in this order. Street and building values
     ''' parsed as absent become empty elements.
     ''' </summary>
-    Private Sub AddAddress(xml As XmlDocument, element As XmlElement, hsp As XmlCariInfo)
+    Private Sub AddAddress(xml As XmlDocument, element As XmlElement, cari As XmlCariInfo)
         Dim Address As XmlElement = xml.CreateElement("Address")
         element.AppendChild(Address)
         Dim Country As XmlElement = xml.CreateElement("Country")
@@ -313,14 +313,14 @@ Public Class IrsaliyeCevap
         Address.AppendChild(StreetName)
         Address.AppendChild(BuildingName)
 
-        Country.InnerText = hsp.Ulke
-        CityName.InnerText = hsp.Il
-        CitySubdivisionName.InnerText = hsp.Ilce
-        StreetName.InnerText = hsp.SokakAdi
-        BuildingName.InnerText = hsp.BinaAdi
+        Country.InnerText = cari.Ulke
+        CityName.InnerText = cari.Il
+        CitySubdivisionName.InnerText = cari.Ilce
+        StreetName.InnerText = cari.SokakAdi
+        BuildingName.InnerText = cari.BinaAdi
     End Sub
 
-    Private Sub AddIdentifications(xml As XmlDocument, element As XmlElement, hsp As XmlCariInfo)
+    Private Sub AddIdentifications(xml As XmlDocument, element As XmlElement, cari As XmlCariInfo)
         Dim Identifications As XmlElement = xml.CreateElement("Identifications")
         element.AppendChild(Identifications)
         Dim Identification As XmlElement = xml.CreateElement("Identification")
@@ -329,8 +329,8 @@ Public Class IrsaliyeCevap
         Dim value As XmlElement = xml.CreateElement("Value")
         ' An ID that is 11 characters after trimming is labelled TCKN; any other length, for
         ' example 10, is labelled VKN. The value itself is written untrimmed.
-        attribute.InnerText = If(hsp.VergiNo.Trim.Length = 11, "TCKN", "VKN")
-        value.InnerText = hsp.VergiNo
+        attribute.InnerText = If(cari.VergiNo.Trim.Length = 11, "TCKN", "VKN")
+        value.InnerText = cari.VergiNo
         Identification.AppendChild(attribute)
         Identification.AppendChild(value)
     End Sub
@@ -340,15 +340,15 @@ Public Class IrsaliyeCevap
     ''' found. The count mismatch is reported while the lines are still checked. sira is the 1-based
     ''' position in the answer, not the LineId.
     ''' </summary>
-    Private Function CevapKontrol(cevapList As IrsaliyeInfo) As String
+    Private Function CevapKontrol(cevap As IrsaliyeInfo) As String
         Dim hata As String = String.Empty
         ' Satirlar must not be Nothing here.
-        If cevapList.Lines.Count <> Satirlar.Count Then
-            hata &= "Satır Sayısı Aynı Değil. Fiş : " & Satirlar.Count.ToString() & " / Cevap : " & cevapList.Lines.Count.ToString & vbNewLine
+        If cevap.Lines.Count <> Satirlar.Count Then
+            hata &= "Satır Sayısı Aynı Değil. Fiş : " & Satirlar.Count.ToString() & " / Cevap : " & cevap.Lines.Count.ToString & vbNewLine
         End If
 
         Dim sira As Integer
-        For Each satir In cevapList.Lines
+        For Each satir In cevap.Lines
             sira += 1
             If satir.LineId = "" Then
                 hata &= sira.ToString & ".satır id boş" & vbNewLine
