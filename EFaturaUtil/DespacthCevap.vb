@@ -107,7 +107,7 @@ Public Class DespacthCevap
                 ' KotrolSatirId. A DeliveredQuantity without a unitCode attribute throws here.
                 Dim m As New EslestirmeSatir With {.Id = n.SelectSingleNode("cbc:ID", nsmgr).InnerText,
                                                 .KotrolSatirId = n.SelectSingleNode("cbc:ID", nsmgr).InnerText,
-                                  .BirimAd = n.SelectSingleNode("cbc:DeliveredQuantity", nsmgr).Attributes("unitCode").Value.ToString,
+                                  .BirimAd = n.SelectSingleNode("cbc:DeliveredQuantity", nsmgr).Attributes("unitCode").Value,
                                   .Miktar = Decimal.Parse(n.SelectSingleNode("cbc:DeliveredQuantity", nsmgr).InnerText, Globalization.CultureInfo.InvariantCulture)}
                 Dim ItemNode = n.SelectSingleNode("cac:Item", nsmgr)
                 m.Ad = ItemNode.SelectSingleNode("cbc:Name", nsmgr).InnerText

@@ -145,7 +145,7 @@ Public Class DespatchSendResult
     ''' </summary>
     Public Function IsSucces() As Boolean
         If IsNothing(status) Then Return False
-        Return status.ToString().ToLower().StartsWith("accepted") AndAlso Not IsNothing(despatchAdviceId) AndAlso despatchAdviceId.Length >= 16
+        Return status.ToLower().StartsWith("accepted") AndAlso Not IsNothing(despatchAdviceId) AndAlso despatchAdviceId.Length >= 16
     End Function
 
     ''' <summary>
@@ -396,6 +396,6 @@ Public Class DespatGetStatusResult
     ''' </summary>
     Public Function IsSucces() As Boolean
         If IsNothing(status) Then Return False
-        Return status.ToString().ToLower = "success"
+        Return status.ToLower = "success"
     End Function
 End Class

@@ -103,7 +103,7 @@ Public Class IrsaliyeCevap
                 nSatir.Id = elm.SelectSingleNode("cbc:ID", nms).InnerText
                 ' The unitCode attribute is required. The code stored here becomes the unit of all
                 ' five quantities in the reply line.
-                nSatir.BirimAd = elm.SelectSingleNode("cbc:DeliveredQuantity", nms).Attributes("unitCode").Value.ToString()
+                nSatir.BirimAd = elm.SelectSingleNode("cbc:DeliveredQuantity", nms).Attributes("unitCode").Value
                 nSatir.Miktar = Decimal.Parse(elm.SelectSingleNode("cbc:DeliveredQuantity", nms).InnerText, Globalization.CultureInfo.InvariantCulture)
                 Dim eItem = elm.SelectSingleNode("cac:Item", nms)
                 nSatir.Ad = eItem.SelectSingleNode("cbc:Name", nms).InnerText
@@ -141,7 +141,7 @@ Public Class IrsaliyeCevap
         AddReceiptInfo(xml, eReceiptAdvice)
         AddDespatchDocumentReference(xml, eReceiptAdvice)
         AddReceiptLines(xml, eReceiptAdvice, irsaliye)
-        Return xml.InnerXml.ToString()
+        Return xml.InnerXml
     End Function
 
     ''' <summary>
