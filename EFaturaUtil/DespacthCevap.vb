@@ -114,10 +114,10 @@ Public Class DespacthCevap
                 Dim ManufacturersItemIdentification = ItemNode.SelectSingleNode("cac:ManufacturersItemIdentification", nsmgr)
                 If IsNothing(ManufacturersItemIdentification) = False Then
                     'Control item group id (urunkodu-barkodu)
-                    Dim Id = ManufacturersItemIdentification.SelectSingleNode("cbc:ID", nsmgr).InnerText
+                    Dim barkod = ManufacturersItemIdentification.SelectSingleNode("cbc:ID", nsmgr).InnerText
                     ' An empty manufacturer ID leaves Barkod unset.
-                    If Id <> "" Then
-                        m.Barkod = Id
+                    If barkod <> "" Then
+                        m.Barkod = barkod
                     End If
                 End If
 
@@ -209,21 +209,21 @@ vbTab & "</cac:DespatchSupplierParty>")
     ''' despatch line by LineId.
     ''' </summary>
     Private Sub AddLine(ByVal row As List(Of String))
-        For Each ks As IrsaliyeSatir In _irsaliye.Lines
-            ' If the IDs repeat, the first match is used. If no parsed line has this LineId, kt is
-            ' Nothing and kt.BirimAd throws. So every LineId must appear among the file's
-            ' DespatchLine IDs.
-            Dim kt = Satirlar.Where(Function(x) x.KotrolSatirId = ks.LineId).ElementAtOrDefault(0)
+        For Each satir As IrsaliyeSatir In _irsaliye.Lines
+            ' If the IDs repeat, the first match is used. If no parsed line has this LineId,
+            ' eslesenSatir is Nothing and eslesenSatir.BirimAd throws. So every LineId must appear
+            ' among the file's DespatchLine IDs.
+            Dim eslesenSatir = Satirlar.Where(Function(x) x.KotrolSatirId = satir.LineId).ElementAtOrDefault(0)
             row.Add("<cac:ReceiptLine>" & vbCrLf &
-vbTab & vbTab & "<cbc:ID>" & XmlText(ks.LineId) & "</cbc:ID>" & vbCrLf &
-vbTab & vbTab & "<cbc:ReceivedQuantity unitCode='" & XmlText(kt.BirimAd) & "'>" & ks.KabulEdilen.ToString(Globalization.CultureInfo.InvariantCulture) & "</cbc:ReceivedQuantity>" & vbCrLf &
-vbTab & vbTab & "<cbc:RejectedQuantity unitCode='" & XmlText(kt.BirimAd) & "'>" & ks.Rededilen.ToString(Globalization.CultureInfo.InvariantCulture) & "</cbc:RejectedQuantity>" & vbCrLf &
-vbTab & vbTab & "<cbc:RejectReason>" & XmlText(ks.RedSebebi) & "</cbc:RejectReason>" & vbCrLf &
+vbTab & vbTab & "<cbc:ID>" & XmlText(satir.LineId) & "</cbc:ID>" & vbCrLf &
+vbTab & vbTab & "<cbc:ReceivedQuantity unitCode='" & XmlText(eslesenSatir.BirimAd) & "'>" & satir.KabulEdilen.ToString(Globalization.CultureInfo.InvariantCulture) & "</cbc:ReceivedQuantity>" & vbCrLf &
+vbTab & vbTab & "<cbc:RejectedQuantity unitCode='" & XmlText(eslesenSatir.BirimAd) & "'>" & satir.Rededilen.ToString(Globalization.CultureInfo.InvariantCulture) & "</cbc:RejectedQuantity>" & vbCrLf &
+vbTab & vbTab & "<cbc:RejectReason>" & XmlText(satir.RedSebebi) & "</cbc:RejectReason>" & vbCrLf &
 vbTab & vbTab & "<cac:DespatchLineReference>" & vbCrLf &
-vbTab & vbTab & vbTab & "<cbc:LineID>" & XmlText(kt.Id) & "</cbc:LineID>" & vbCrLf &
+vbTab & vbTab & vbTab & "<cbc:LineID>" & XmlText(eslesenSatir.Id) & "</cbc:LineID>" & vbCrLf &
 vbTab & vbTab & "</cac:DespatchLineReference>" & vbCrLf &
 vbTab & vbTab & "<cac:Item>" & vbCrLf &
-vbTab & vbTab & vbTab & "<cbc:Name>" & XmlText(kt.Ad) & "</cbc:Name>" & vbCrLf &
+vbTab & vbTab & vbTab & "<cbc:Name>" & XmlText(eslesenSatir.Ad) & "</cbc:Name>" & vbCrLf &
 vbTab & vbTab & "</cac:Item>" & vbCrLf &
 vbTab & "</cac:ReceiptLine>")
         Next
