@@ -199,10 +199,10 @@ Public Class GondericiInfo
 
             ' The currency is read from the company constants, not per location, and trimmed so
             ' that padding around "TRY" still counts as lira.
-            Dim c As String = DataLayer.GetInstance.GetValue(Of String)("SELECT D.AD FROM FIRMASABITLERI AS F INNER JOIN DOVIZ_AD AS D ON F.DOVIZ_AD=D.ID").Trim()
+            Dim paraBirimi As String = DataLayer.GetInstance.GetValue(Of String)("SELECT D.AD FROM FIRMASABITLERI AS F INNER JOIN DOVIZ_AD AS D ON F.DOVIZ_AD=D.ID").Trim()
             ' The comparison is case-sensitive, and the flag is only ever set to True here, never
             ' back to False.
-            If c <> "TRY" Then ParaBirimiTLDegil = True
+            If paraBirimi <> "TRY" Then ParaBirimiTLDegil = True
 
         Catch ex As Exception
 
