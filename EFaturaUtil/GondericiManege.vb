@@ -23,9 +23,9 @@ Public Class GondericiManege
     End Sub
 
     Public Shared Function WithFisId(fis As Long) As GondericiManege
-        Dim ldom As Long = DataLayer.GetInstance.GetLong("SELECT LOKASYON FROM FIS WHERE ID=" & fis).Value
+        Dim lokasyon As Long = DataLayer.GetInstance.GetLong("SELECT LOKASYON FROM FIS WHERE ID=" & fis).Value
         Dim man As New GondericiManege
-        man.Gonderici = man.GetGonderici(ldom)
+        man.Gonderici = man.GetGonderici(lokasyon)
         Return man
     End Function
 
