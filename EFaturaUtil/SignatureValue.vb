@@ -29,8 +29,8 @@ Public Class SignatureValue
         SignatureMustahsil.Clear()
         If firma = Enumlar.Entegratorler.DIGITAL_PLANET Then
             AddSignatureDigitalPlanet()
-            AddSignaturaDigitalPlanetIrsaliye()
-            AddSignatureDitalPlanetMustahsil()
+            AddSignatureDigitalPlanetIrsaliye()
+            AddSignatureDigitalPlanetMustahsil()
         ElseIf firma = Enumlar.Entegratorler.KolaySoft Then
             AddSignatureKolaySoft()
         End If
@@ -73,7 +73,7 @@ Public Class SignatureValue
 		Signature.Add("</cac:Signature>")
 	End Sub
 
-	Private Sub AddSignaturaDigitalPlanetIrsaliye()
+	Private Sub AddSignatureDigitalPlanetIrsaliye()
 		SignatureIrsaliye.Clear()
 		SignatureIrsaliye.Add("<cac:Signature>")
 		' This block has its own number and URI, separate from the Signature list.
@@ -136,7 +136,7 @@ Public Class SignatureValue
 		Signature.Add("</cac:Signature>")
 	End Sub
 
-	Private Sub AddSignatureDitalPlanetMustahsil()
+	Private Sub AddSignatureDigitalPlanetMustahsil()
 		SignatureMustahsil.Clear()
 		SignatureMustahsil.Add("<cac:Signature>")
 		SignatureMustahsil.Add("<cbc:ID schemeID='VKN_TCKN'>3820222140</cbc:ID>")
