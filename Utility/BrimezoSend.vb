@@ -11,21 +11,19 @@ Public Class BrimezoSend
     ''' A Nothing or empty list returns a failed result without logging in or posting.
     ''' </summary>
     Public Shared Async Function SendProduct(body As List(Of BrimezoUrun)) As Task(Of ResultBrimezo)
-        ' Executex puts the host from the login in front of the path once Init has run.
+        ' Execute puts the host from the login in front of the path once Init has run.
         Dim url As String = "/api/satis/urunkart"
         If IsNothing(body) OrElse body.Count.Equals(0) Then Return New ResultBrimezo("Liste bos Send product")
         ' Null properties are left out of the JSON rather than sent as null.
         Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeObject(body, Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
-        Dim tsk = Await Executex(url, jsonText)
-        Return tsk
+        Return Await Execute(url, jsonText)
     End Function
 
     Public Shared Async Function SendStock(body As List(Of BrimezoStokMiktar)) As Task(Of ResultBrimezo)
         Dim url As String = "/api/satis/rafmiktar"
         If IsNothing(body) OrElse body.Count.Equals(0) Then Return New ResultBrimezo("Liste Bos SendStock")
         Dim jsonText As String = Newtonsoft.Json.JsonConvert.SerializeObject(body, Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
-        Dim tsk = Await Executex(url, jsonText)
-        Return tsk
+        Return Await Execute(url, jsonText)
     End Function
 
 
@@ -33,8 +31,8 @@ Public Class BrimezoSend
     ''' Every failure, whether thrown or not, comes back as a failed ResultBrimezo rather than
     ''' an exception.
     ''' </summary>
-    Private Shared Async Function Executex(url As String, jsonText As String) As Task(Of ResultBrimezo)
-        Dim resultx As String = String.Empty
+    Private Shared Async Function Execute(url As String, jsonText As String) As Task(Of ResultBrimezo)
+        Dim responseText As String = String.Empty
         Try
             ' Init runs before every send, and any error it records stops the request.
             Await BiLogin.GetInstance.Init()
@@ -56,14 +54,14 @@ Public Class BrimezoSend
 
                 ' Only 200 counts as success, so 201 or 204 are reported as failures.
                 If Not response.StatusCode = HttpStatusCode.OK Then
-                    resultx = Await response.Content.ReadAsStringAsync
-                    Return New ResultBrimezo($"BrimezoSend : {url}{jsonText}{If(Not IsNothing(resultx), resultx, "")}")
+                    responseText = Await response.Content.ReadAsStringAsync
+                    Return New ResultBrimezo($"BrimezoSend : {url}{jsonText}{If(Not IsNothing(responseText), responseText, "")}")
                 Else
                     Return New ResultBrimezo
                 End If
             End Using
         Catch ex As Exception
-            Return New ResultBrimezo($"BrimezoSend : {url}{If(Not IsNothing(resultx), resultx, "")}{vbNewLine} Execption Message : {ex.Message}")
+            Return New ResultBrimezo($"BrimezoSend : {url}{If(Not IsNothing(responseText), responseText, "")}{vbNewLine} Execption Message : {ex.Message}")
         End Try
     End Function
 End Class
