@@ -33,36 +33,36 @@ Public Class BrimezoStatus
                                         Optional paketciAd As String = "",
                                         optional redSebebi as string="") As Task
 
-        Dim _posModel As StatusModel
-        _posModel = New StatusModel() With {.id = id, .storeId = LoginModel.GetInstance.LoginInfo.s}
-        Dim _url As String = String.Empty
+        Dim body As StatusModel
+        body = New StatusModel() With {.id = id, .storeId = LoginModel.GetInstance.LoginInfo.s}
+        Dim url As String = String.Empty
 
         If status = Enumlar.BrimezoStatus.ONAYLANDI Then
-            _url = "/api/pos/kabul"
-            _posModel = New StatusModel() With {.id = id, .storeId = LoginModel.GetInstance.LoginInfo.s}
+            url = "/api/pos/kabul"
+            body = New StatusModel() With {.id = id, .storeId = LoginModel.GetInstance.LoginInfo.s}
 
         ElseIf status = Enumlar.BrimezoStatus.HAZIRLANIYOR Then
-            _url = "/api/pos/basla"
+            url = "/api/pos/basla"
         ElseIf status = Enumlar.BrimezoStatus.YOLDA Then
-            _url = "/api/pos/teslimatbasla"
+            url = "/api/pos/teslimatbasla"
             ' Swaps in the subclass so the JSON also carries carrierId and carrierName. When the
             ' optional arguments are omitted, 0 and "" are sent as they are.
-            _posModel = New StatusModelYolda() With {.carrierName = paketciAd, .id = _posModel.id,
-                                                     .storeId = _posModel.storeId, .carrierId = paketciId}
+            body = New StatusModelYolda() With {.carrierName = paketciAd, .id = body.id,
+                                                .storeId = body.storeId, .carrierId = paketciId}
         ElseIf status = Enumlar.BrimezoStatus.TESLIM_EDILDI Then
-            _url = "/api/pos/teslimedildi"
+            url = "/api/pos/teslimedildi"
         ElseIf status = Enumlar.BrimezoStatus.REDDEDILDI Then
-            _url = "/api/siparis/reddet"
+            url = "/api/siparis/reddet"
             ' Only a rejection sets notes. Every other status serializes notes as null.
-            _posModel.notes = redSebebi
+            body.notes = redSebebi
         ElseIf status = Enumlar.BrimezoStatus.IPTAL_EDILDI Then
-            _url = "/api/pos/teslimatsorun"
+            url = "/api/pos/teslimatsorun"
             ' Reports a delivery problem. The subclass always sends the same problem value, and
             ' nothing here changes it.
-            _posModel = New StatusModelIptal() With {.id = _posModel.id, .storeId = _posModel.storeId}
+            body = New StatusModelIptal() With {.id = body.id, .storeId = body.storeId}
         End If
-        If _url.ExNotEmpty Then
-            Await Execute(_url, _posModel)
+        If url.ExNotEmpty Then
+            Await Execute(url, body)
         End If
     End Function
 
@@ -131,7 +131,7 @@ Public Class BrimezoStatus
     ''' </summary>
     Public Async Function ChangeStatus(ByVal stt As Integer) As Task(Of Boolean)
 
-        Dim url As String = String.Empty
+        Dim cevap As String = String.Empty
         Try
             Await BiLogin.GetInstance.Init
 
@@ -155,7 +155,7 @@ Public Class BrimezoStatus
                             If response.StatusCode = HttpStatusCode.OK Then
                                 Return True
                             Else
-                                url = Await response.Content.ReadAsStringAsync
+                                cevap = Await response.Content.ReadAsStringAsync
                                 Return False
                             End If
                         End Using
@@ -172,7 +172,7 @@ Public Class BrimezoStatus
                 Return False
             End If
         Catch ex As Exception
-            LogFile.GetInstance.Log("BrimezoStatus : " & If(Not IsNothing(url), url, ""), ex.Message)
+            LogFile.GetInstance.Log("BrimezoStatus : " & If(Not IsNothing(cevap), cevap, ""), ex.Message)
             Return False
         End Try
     End Function
