@@ -67,7 +67,7 @@ Public Class BrimezoOrderInfo
     ''' </summary>
     Public Async Function GetRows() As Task(Of Boolean)
 
-        Dim reponse As String = String.Empty
+        Dim responseText As String = String.Empty
         Try
             ' Init returns nothing, so its result is read from IsError and Login. It may reuse an
             ' existing login instead of posting again.
@@ -85,21 +85,21 @@ Public Class BrimezoOrderInfo
 
                         ' With the handler's cookie container off, the Cookie header set below is
                         ' sent as given.
-                        Dim bdHandler As New HttpClientHandler() With {.UseCookies = False}
+                        Dim handler As New HttpClientHandler() With {.UseCookies = False}
 
-                        Using HttpClientbd As New HttpClient(bdHandler)
-                            HttpClientbd.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("text/plain"))
-                            HttpClientbd.DefaultRequestHeaders.Add("User-Agent", "pcpos")
+                        Using client As New HttpClient(handler)
+                            client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("text/plain"))
+                            client.DefaultRequestHeaders.Add("User-Agent", "pcpos")
                             ' The token already holds "name=value;" from the login response.
-                            HttpClientbd.DefaultRequestHeaders.Add("Cookie", String.Join(";", BiLogin.GetInstance.Login.token))
-                            Dim GetOrderRespons = Await HttpClientbd.GetAsync("https://" & BiLogin.GetInstance.Login.api & "/api/siparis/urunler?filters=" & getOrder)
-                            reponse = Await GetOrderRespons.Content.ReadAsStringAsync()
+                            client.DefaultRequestHeaders.Add("Cookie", String.Join(";", BiLogin.GetInstance.Login.token))
+                            Dim response = Await client.GetAsync("https://" & BiLogin.GetInstance.Login.api & "/api/siparis/urunler?filters=" & getOrder)
+                            responseText = Await response.Content.ReadAsStringAsync()
 
                             ' Products is replaced only when deserialization succeeds. A body that
                             ' is not a product list throws and ends in the catch.
-                            Products = JsonConvert.DeserializeObject(Of List(Of OrderRow))(reponse)
-                            If Not GetOrderRespons.IsSuccessStatusCode OrElse IsNothing(Products) Then
-                                LogFile.GetInstance.Log("BrimezoOrderModel : " & reponse, GetOrderRespons.StatusCode.ToString)
+                            Products = JsonConvert.DeserializeObject(Of List(Of OrderRow))(responseText)
+                            If Not response.IsSuccessStatusCode OrElse IsNothing(Products) Then
+                                LogFile.GetInstance.Log("BrimezoOrderModel : " & responseText, response.StatusCode.ToString)
                                 Return False
                             End If
 
@@ -123,7 +123,7 @@ Public Class BrimezoOrderInfo
         Catch ex As Exception
             ' Logs the response body read so far, which stays empty if the failure came before the
             ' body was read.
-            LogFile.GetInstance.Log("BrimezoOrderModel : " & If(Not IsNothing(reponse), reponse, ""), ex.Message)
+            LogFile.GetInstance.Log("BrimezoOrderModel : " & If(Not IsNothing(responseText), responseText, ""), ex.Message)
             Return False
         End Try
 
