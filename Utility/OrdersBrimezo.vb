@@ -30,10 +30,9 @@ Public Class OrdersBrimezo
                         ' query is filters={}.
                         Dim myUrl = $"https://{BiLogin.GetInstance.Login.api}/api/pos/bekleyen?filters={{}}"
                         Dim dataResponse As HttpResponseMessage = Await httpClient.GetAsync(myUrl)
-                        Dim dataString As String = Await dataResponse.Content.ReadAsStringAsync()
                         ' The raw body is stored before parsing so the catch block can log it if
                         ' deserialization throws.
-                        currentJson = dataString
+                        currentJson = Await dataResponse.Content.ReadAsStringAsync()
                         Siparisler = JsonConvert.DeserializeObject(Of List(Of BrimezoOrderInfo))(currentJson)
                         If Not dataResponse.IsSuccessStatusCode OrElse IsNothing(Siparisler) Then
                             LogFile.GetInstance.Log("OrdersBrimezo : " & currentJson, dataResponse.StatusCode.ToString)
