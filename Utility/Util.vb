@@ -173,10 +173,10 @@ Public Module Util
             If kontrol = 0.ToString Then Return 0
             Try
                 toplamYuzde = 100
-                Dim xx As String() = Split(gelen, "+")
-                For sayac As Integer = 0 To UBound(xx)
-                    Dim deger As Decimal = Conv.CDec_(xx(sayac).Replace(",", ".").Trim, 0D)
-                    If xx(sayac).ToString.ExNotEmpty Then
+                Dim parcalar As String() = Split(gelen, "+")
+                For sayac As Integer = 0 To UBound(parcalar)
+                    Dim deger As Decimal = Conv.CDec_(parcalar(sayac).Replace(",", ".").Trim, 0D)
+                    If parcalar(sayac).ExNotEmpty Then
                         ' At exactly 0 remaining, later parts are ignored. Below 0, after a step
                         ' over 100, later parts are subtracted flat.
                         If toplamYuzde > 0 Then
@@ -303,12 +303,12 @@ Public Module Util
     Public Function TumHarflerAyni(ByVal name As String) As Boolean
         If String.IsNullOrWhiteSpace(name) Then Return False
         ' 1) Türkçe büyük harfe çevir
-        Dim x As String = Regex.Replace(name.ToUpper(New CultureInfo("tr-TR")), "[^A-ZÇĞIİÖŞÜ]", "")
-        x = x.Replace(" ", "")
-        If x.Length <= 1 Then Return False
-        Dim first As Char = x(0)
-        For i As Integer = 1 To x.Length - 1
-            If x(i) <> first Then Return False
+        Dim harfler As String = Regex.Replace(name.ToUpper(New CultureInfo("tr-TR")), "[^A-ZÇĞIİÖŞÜ]", "")
+        harfler = harfler.Replace(" ", "")
+        If harfler.Length <= 1 Then Return False
+        Dim first As Char = harfler(0)
+        For i As Integer = 1 To harfler.Length - 1
+            If harfler(i) <> first Then Return False
         Next
         Return True
     End Function
