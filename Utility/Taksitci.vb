@@ -144,8 +144,8 @@ Public Class Taksitci
     ''' empty list stays empty.
     ''' </summary>
     Private Sub TaksitArtaniniEke(tutar As Decimal, taksitler As List(Of TaksitValue))
-        For Each i In taksitler
-            tutar -= i.Tutar
+        For Each taksit In taksitler
+            tutar -= taksit.Tutar
         Next
         If tutar = 0 OrElse taksitler.Count = 0 Then Exit Sub
         If _kalanTaksidiSonaEkle Then
