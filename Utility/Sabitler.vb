@@ -10,24 +10,24 @@ Public Module Sabitler
     ''' called on it. Non-empty output is upper-cased with the current culture.
     ''' </summary>
     Public Function ClearText(kod As String, Optional nokta As Boolean = False) As String
-        Dim oDrm As String
+        Dim temiz As String
         If kod.Trim().Length > 0 Then
-            oDrm = UCase(kod)
-            oDrm = Replace(oDrm, "'", "")
-            oDrm = Replace(oDrm, "?", "")
-            oDrm = Replace(oDrm, "<", "")
-            oDrm = Replace(oDrm, ">", "")
-            oDrm = Replace(oDrm, "!", "")
-            oDrm = Replace(oDrm, "'", "")
-            oDrm = Replace(oDrm, "&", "")
+            temiz = UCase(kod)
+            temiz = Replace(temiz, "'", "")
+            temiz = Replace(temiz, "?", "")
+            temiz = Replace(temiz, "<", "")
+            temiz = Replace(temiz, ">", "")
+            temiz = Replace(temiz, "!", "")
+            temiz = Replace(temiz, "'", "")
+            temiz = Replace(temiz, "&", "")
             ' Dots are kept unless nokta is True.
             If nokta Then
-                oDrm = Replace(oDrm, ".", "")
+                temiz = Replace(temiz, ".", "")
             End If
-            oDrm = Replace(oDrm, " ", " ") 'zero width space
+            temiz = Replace(temiz, " ", " ") 'zero width space
             ' Only the CR LF pair becomes a space; a lone CR or LF stays in the text.
-            oDrm = Replace(oDrm, vbCrLf, " ")
-            Return oDrm
+            temiz = Replace(temiz, vbCrLf, " ")
+            Return temiz
         End If
         Return String.Empty
     End Function
