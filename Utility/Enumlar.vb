@@ -221,7 +221,7 @@ Public Class Enumlar
         ''' </summary>
         OzelMatrah = YOLCU_BERABER
         ''' <summary>
-        ''' Sub-types 18, 21 recompute the waived VAT: Xml.4 tests the same with type 11.
+        ''' Sub-types 18, 21 recompute the waived VAT: Xml's invoice lines test the same with type 11.
         ''' </summary>
         IlacTemin = YATIRIMTESVIK
         ''' <summary>
@@ -310,7 +310,7 @@ Public Class Enumlar
     End Enum
 
     ''' <summary>
-    ''' FIS_ALT_TIPI of SGK invoices, 6 to 12: the same groups as the SGK labels in Xml.3.
+    ''' FIS_ALT_TIPI of SGK invoices, 6 to 12: the same groups as Xml's SGK labels.
     ''' </summary>
     Public Enum BelgeAltTipi
         Kira = 6
