@@ -119,7 +119,7 @@ Public Class TarimBarkodu
                 Return False
             End If
             Dim checkSum As String = If(totalMod = 0, "0", (10 - totalMod).ToString())
-            If eanCheckSum.ToString().Trim() = checkSum.ToString().Trim() Then
+            If eanCheckSum.Trim() = checkSum.Trim() Then
                 Return True
             Else
                 Return False
