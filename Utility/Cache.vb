@@ -54,7 +54,7 @@ Private Shared ReadOnly MemCache As MemoryCache = MemoryCache.Default
                     Continue For
                 End If
 
-                cache.Remove(pair.Key)
+                Cache.Remove(pair.Key)
             Next
         Next
     End Sub
