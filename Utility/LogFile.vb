@@ -25,7 +25,7 @@ Public Class LogFile
     Private Sub New()
     End Sub
 
-#Region "Log Methods : Interface ILog"
+#Region "Log Methods"
     ''' <summary>
     ''' On Error Resume Next swallows any failure while building or writing the entry, so logging
     ''' never throws. Always returns False.
