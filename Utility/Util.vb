@@ -101,24 +101,24 @@ Public Module Util
         ' The allowed-character list is built once and shared across the module.
         SetRakamlar()
         Try
-            Dim ss As New StringBuilder
+            Dim sb As New StringBuilder
             gelen = gelen.Trim
             For Each t As String In gelen.ToArray
-                If _rakamlar.Contains(t) Then ss.Append(t)
+                If _rakamlar.Contains(t) Then sb.Append(t)
             Next
-            Return ss.ToString
+            Return sb.ToString
         Catch ex As Exception
             Return String.Empty
         End Try
     End Function
     Public Function TrimRakam(gelen As String) As String
         On Error Resume Next
-        Dim ss As New StringBuilder
+        Dim sb As New StringBuilder
         gelen = gelen.Trim
         For Each m As String In gelen.ToArray
-            If IsNumeric(m) Then ss.Append(m)
+            If IsNumeric(m) Then sb.Append(m)
         Next
-        Return ss.ToString
+        Return sb.ToString
     End Function
 
     ''' <summary>
@@ -286,10 +286,10 @@ Public Module Util
     ''' </summary>
     Public Function ParseFullName(ByVal fullName As String) As NameParts
         If String.IsNullOrWhiteSpace(fullName) Then Return New NameParts("", "")
-        Dim ss = fullName.Trim
-        If String.IsNullOrEmpty(ss) Then Return New NameParts("", "")
-        ss = Regex.Replace(ss, "\s+", " ")
-        Dim parts As String() = ss.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim cleaned = fullName.Trim
+        If String.IsNullOrEmpty(cleaned) Then Return New NameParts("", "")
+        cleaned = Regex.Replace(cleaned, "\s+", " ")
+        Dim parts As String() = cleaned.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If parts.Length < 2 Then Return New NameParts("", "")
         Dim firstName As String = parts(parts.Length - 1)
         Dim lastName As String = String.Join(" ", parts.Take(parts.Length - 1).ToArray())
