@@ -101,24 +101,24 @@ Public Module Util
         ' The allowed-character list is built once and shared across the module.
         SetRakamlar()
         Try
-            Dim ss As New StringBuilder
+            Dim sb As New StringBuilder
             gelen = gelen.Trim
             For Each t As String In gelen.ToArray
-                If _rakamlar.Contains(t) Then ss.Append(t)
+                If _rakamlar.Contains(t) Then sb.Append(t)
             Next
-            Return ss.ToString
+            Return sb.ToString
         Catch ex As Exception
             Return String.Empty
         End Try
     End Function
     Public Function TrimRakam(gelen As String) As String
         On Error Resume Next
-        Dim ss As New StringBuilder
+        Dim sb As New StringBuilder
         gelen = gelen.Trim
         For Each m As String In gelen.ToArray
-            If IsNumeric(m) Then ss.Append(m)
+            If IsNumeric(m) Then sb.Append(m)
         Next
-        Return ss.ToString
+        Return sb.ToString
     End Function
 
     ''' <summary>
@@ -173,10 +173,10 @@ Public Module Util
             If kontrol = 0.ToString Then Return 0
             Try
                 toplamYuzde = 100
-                Dim xx As String() = Split(gelen, "+")
-                For sayac As Integer = 0 To UBound(xx)
-                    Dim deger As Decimal = Conv.CDec_(xx(sayac).Replace(",", ".").Trim, 0D)
-                    If xx(sayac).ToString.ExNotEmpty Then
+                Dim parcalar As String() = Split(gelen, "+")
+                For sayac As Integer = 0 To UBound(parcalar)
+                    Dim deger As Decimal = Conv.CDec_(parcalar(sayac).Replace(",", ".").Trim, 0D)
+                    If parcalar(sayac).ExNotEmpty Then
                         ' At exactly 0 remaining, later parts are ignored. Below 0, after a step
                         ' over 100, later parts are subtracted flat.
                         If toplamYuzde > 0 Then
@@ -286,10 +286,10 @@ Public Module Util
     ''' </summary>
     Public Function ParseFullName(ByVal fullName As String) As NameParts
         If String.IsNullOrWhiteSpace(fullName) Then Return New NameParts("", "")
-        Dim ss = fullName.Trim
-        If String.IsNullOrEmpty(ss) Then Return New NameParts("", "")
-        ss = Regex.Replace(ss, "\s+", " ")
-        Dim parts As String() = ss.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim cleaned = fullName.Trim
+        If String.IsNullOrEmpty(cleaned) Then Return New NameParts("", "")
+        cleaned = Regex.Replace(cleaned, "\s+", " ")
+        Dim parts As String() = cleaned.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If parts.Length < 2 Then Return New NameParts("", "")
         Dim firstName As String = parts(parts.Length - 1)
         Dim lastName As String = String.Join(" ", parts.Take(parts.Length - 1).ToArray())
@@ -303,12 +303,12 @@ Public Module Util
     Public Function TumHarflerAyni(ByVal name As String) As Boolean
         If String.IsNullOrWhiteSpace(name) Then Return False
         ' 1) Türkçe büyük harfe çevir
-        Dim x As String = Regex.Replace(name.ToUpper(New CultureInfo("tr-TR")), "[^A-ZÇĞIİÖŞÜ]", "")
-        x = x.Replace(" ", "")
-        If x.Length <= 1 Then Return False
-        Dim first As Char = x(0)
-        For i As Integer = 1 To x.Length - 1
-            If x(i) <> first Then Return False
+        Dim harfler As String = Regex.Replace(name.ToUpper(New CultureInfo("tr-TR")), "[^A-ZÇĞIİÖŞÜ]", "")
+        harfler = harfler.Replace(" ", "")
+        If harfler.Length <= 1 Then Return False
+        Dim first As Char = harfler(0)
+        For i As Integer = 1 To harfler.Length - 1
+            If harfler(i) <> first Then Return False
         Next
         Return True
     End Function
