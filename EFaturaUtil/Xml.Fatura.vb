@@ -149,7 +149,7 @@ Partial Public Class Xml
         ' literals into valid attribute quoting, so it must run after the last line is added and
         ' before DosyaOlustur.
         For i = 0 To (_rowFile.Count) - 1
-            _rowFile.Item(i) = _rowFile (i).ToString.Replace("'", """")
+            _rowFile.Item(i) = _rowFile (i).Replace("'", """")
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus
@@ -196,10 +196,10 @@ Partial Public Class Xml
         ' last part, so the code steps back once. With "JOHN SMITH " the parts are "JOHN",
         ' "SMITH" and "", giving surname "SMITH". Two trailing spaces still leave it empty,
         ' and the check below throws.
-        soyadi = adi(sayac).ToString().Trim()
+        soyadi = adi(sayac).Trim()
         If soyadi.IsEmpty Then
             sayac -= 1
-            soyadi = adi(sayac).ToString()
+            soyadi = adi(sayac)
         End If
 
         Dim isim = String.Empty
@@ -499,7 +499,7 @@ Partial Public Class Xml
         End If
         _rowFile.Add("</Invoice>")
         For i = 0 To (_rowFile.Count) - 1
-            _rowFile.Item(i) = _rowFile (i).ToString.Replace("'", """")
+            _rowFile.Item(i) = _rowFile (i).Replace("'", """")
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus
@@ -581,7 +581,7 @@ Partial Public Class Xml
         End If
         _rowFile.Add("</Invoice>")
         For i = 0 To (_rowFile.Count) - 1
-            _rowFile.Item(i) = _rowFile (i).ToString.Replace("'", """")
+            _rowFile.Item(i) = _rowFile (i).Replace("'", """")
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus

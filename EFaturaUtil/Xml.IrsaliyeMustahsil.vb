@@ -336,7 +336,7 @@ Partial Public Class Xml
             ' Every attribute in this document is written with single quotes, and this pass turns
             ' them into double quotes. It has to run after the last row is added and before
             ' DosyaOlustur writes the file, so anything added later would keep its single quotes.
-            _rowFile(i) = _rowFile(i).ToString.Replace("'", ControlChars.Quote)
+            _rowFile(i) = _rowFile(i).Replace("'", ControlChars.Quote)
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus

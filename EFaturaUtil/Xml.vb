@@ -127,7 +127,7 @@ Partial Public Class Xml
         ' data value that XmlMetin does not escape, such as the table name, becomes a double
         ' quote as well.
         For i As Integer = 0 To _rowFile.Count - 1
-            _rowFile.Item(i) = _rowFile.Item(i).ToString().Replace("'", ControlChars.Quote)
+            _rowFile.Item(i) = _rowFile.Item(i).Replace("'", ControlChars.Quote)
         Next
 
         _xmlDonus.DosyaOlustur(_rowFile)
@@ -185,7 +185,7 @@ Partial Public Class Xml
 
         _rowFile.Add("</Invoice>")
         For i As Integer = 0 To _rowFile.Count - 1
-            _rowFile.Item(i) = _rowFile.Item(i).ToString.Replace("'", ControlChars.Quote)
+            _rowFile.Item(i) = _rowFile.Item(i).Replace("'", ControlChars.Quote)
         Next
 
         _xmlDonus.DosyaOlustur(_rowFile)
@@ -451,7 +451,7 @@ Partial Public Class Xml
 
         _rowFile.Add("</DespatchAdvice>")
         For i As Integer = 0 To _rowFile.Count - 1
-            _rowFile.Item(i) = _rowFile.Item(i).ToString.Replace("'", ControlChars.Quote)
+            _rowFile.Item(i) = _rowFile.Item(i).Replace("'", ControlChars.Quote)
         Next
 
         _xmlDonus.DosyaOlustur(_rowFile)
