@@ -48,10 +48,10 @@ Partial Public Class Xml
             _rowFile.Add("<cbc:TaxableAmount currencyID='" & _belge.DovizAd & "'>" & _
                         Aritmetik.GetInstance.YuvarlaSatir(s.HesaplananTutar).ToString() & "</cbc:TaxableAmount>")
 
-            ' Receiver type 11 with sub-type 18 or 21 recomputes VAT from Tutar and the stock
+            ' An IlacTemin receiver with sub-type 18 or 21 recomputes VAT from Tutar and the stock
             ' rate, for example 1000 / 100 * 18 = 180. Its Percent comes from StokVergiOrani
             ' instead of KdvToptanOran.
-            If _belge.Alici.EFaturaTipId = CType(11, Enumlar.BelgeGonderimSekli) AndAlso _belge.FisAltTipi.In(18, 21) Then
+            If _belge.Alici.EFaturaTipId = Enumlar.BelgeGonderimSekli.IlacTemin AndAlso _belge.FisAltTipi.In(18, 21) Then
                 Dim realKdv = (s.Tutar / 100) * s.StokVergiOrani
 
                 _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & realKdv.ToString() & "</cbc:TaxAmount>")
