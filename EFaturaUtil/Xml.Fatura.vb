@@ -400,7 +400,7 @@ Partial Public Class Xml
     Public Function GetCaprazKur(tarih As String) As Decimal
         ' Single quotes in the date are doubled so the value stays inside the quoted literal
         ' passed to FARKLI_DOVIZ_KURU.
-        Return (DataLayer.GetInstance.GetValue(Of Decimal)((Convert.ToString("EXEC FARKLI_DOVIZ_KURU @TARIH = '") & Replace(tarih, "'", "''")) + "'"))
+        Return DataLayer.GetInstance.GetValue(Of Decimal)("EXEC FARKLI_DOVIZ_KURU @TARIH = '" & Replace(tarih, "'", "''") & "'")
     End Function
 
     Private Sub XmlFileCreateControl()
