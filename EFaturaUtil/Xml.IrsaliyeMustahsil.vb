@@ -58,28 +58,24 @@ Partial Public Class Xml
     End Sub
     Private Function IrsaliyeGetNote() As String
         Dim sb = New StringBuilder()
-        Dim akylyNot As String = Sabitler.ClearText(_belge.Aciklama, False)
+        Dim aciklama As String = Sabitler.ClearText(_belge.Aciklama, False)
 
         ' A "-" note always comes before the description note, and both appear only when the
         ' cleaned description is non-empty.
-        If akylyNot.NotEmpty Then
+        If aciklama.NotEmpty Then
             sb.Append("<cbc:Note>-</cbc:Note>")
-            Dim akyly = "<cbc:Note>" & akylyNot & "</cbc:Note>"
-            sb.Append(akyly)
+            sb.Append("<cbc:Note>" & aciklama & "</cbc:Note>")
         End If
         If _belge.Alici.MusteriKodumuz.NotEmpty Then
-            Dim not1 = "<cbc:Note>Satıcı Müşteri Kodu :" & _belge.Alici.MusteriKodumuz & "</cbc:Note>"
-            sb.Append(not1)
+            sb.Append("<cbc:Note>Satıcı Müşteri Kodu :" & _belge.Alici.MusteriKodumuz & "</cbc:Note>")
         End If
         If _belge.SevkNedeni.NotEmpty Then
-            Dim not1 = "<cbc:Note>Sevk Nedeni:" & _belge.SevkNedeni & "</cbc:Note>"
-            sb.Append(not1)
+            sb.Append("<cbc:Note>Sevk Nedeni:" & _belge.SevkNedeni & "</cbc:Note>")
         End If
         ' User notes are appended as they are, without ClearText, after the fixed notes.
         If Not IsNothing(_belge) AndAlso Not IsNothing(_belge.KullaniNotlari) AndAlso Not IsNothing(_belge.KullaniNotlari.Notlar) AndAlso _belge.KullaniNotlari.Notlar.Count > 0 Then
-            For Each ad In _belge.KullaniNotlari.Notlar
-                Dim n = "<cbc:Note>" & ad & "</cbc:Note>"
-                sb.Append(n)
+            For Each n In _belge.KullaniNotlari.Notlar
+                sb.Append("<cbc:Note>" & n & "</cbc:Note>")
             Next
         End If
         Return sb.ToString()
