@@ -19,11 +19,11 @@ Partial Public Class Xml
         ' root element. A custom Xslt is used only if it is non-empty and contains ".xslt";
         ' otherwise general.xslt is used.
         If _gonderici.Entegrator.Equals(Entegratorler.Uyumsoft) Then
-            Dim xstl As String = "general.xslt"
+            Dim xslt As String = "general.xslt"
             If _gonderici.Xslt.ExNotEmpty AndAlso _gonderici.Xslt.Contains(".xslt") Then
-                xstl = _gonderici.Xslt
+                xslt = _gonderici.Xslt
             End If
-            _rowFile.Add("<?xml-stylesheet type='text/xsl' href='" & xstl & "'?>")
+            _rowFile.Add("<?xml-stylesheet type='text/xsl' href='" & xslt & "'?>")
         End If
 
         _rowFile.Add("<DespatchAdvice xmlns:cbc='urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2' xmlns:cac='urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2' xmlns:xades='http://uri.etsi.org/01903/v1.3.2#' xmlns:xsi='http://www.w3.org/2001/XMLSchema-instance' xmlns:ext='urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2' xmlns:ds='http://www.w3.org/2000/09/xmldsig#' xsi:schemaLocation='urn:oasis:names:specification:ubl:schema:xsd:DespatchAdvice-2 UBL-DespatchAdvice-2.1.xsd' xmlns='urn:oasis:names:specification:ubl:schema:xsd:DespatchAdvice-2'>")
