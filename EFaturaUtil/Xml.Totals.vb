@@ -414,11 +414,10 @@ Partial Public Class Xml
     Private Function GetNote() As String
         Dim sb As New Text.StringBuilder
 
-        'Fiş altı tutarın yazıya çevirilmiş hali satır notu olarak eklenir
-        Dim str = "<cbc:Note> #Yalnız:" & XmlMetin(_belge.Yaziyla) & "#</cbc:Note>"
         ' Notes go out in this order: amount in words, description, vehicle labels, fixed legal
         ' notes, then user notes.
-        sb.Append(str)
+        'Fiş altı tutarın yazıya çevirilmiş hali satır notu olarak eklenir
+        sb.Append("<cbc:Note> #Yalnız:" & XmlMetin(_belge.Yaziyla) & "#</cbc:Note>")
 
         ' Only CRLF splits the description. Each cleaned line that is not empty becomes its own
         ' Note.
@@ -430,8 +429,7 @@ Partial Public Class Xml
                 Dim value = Sabitler.ClearText(arr(i), False)
 
                 If value.NotEmpty Then
-                    str = "<cbc:Note>" & value & "</cbc:Note>"
-                    sb.Append(str)
+                    sb.Append("<cbc:Note>" & value & "</cbc:Note>")
                 End If
 
             Next
@@ -439,8 +437,7 @@ Partial Public Class Xml
         Else
             Dim value = Sabitler.ClearText(_belge.Aciklama, False)
             If value.NotEmpty Then
-                str = "<cbc:Note>" & value & "</cbc:Note>"
-                sb.Append(str)
+                sb.Append("<cbc:Note>" & value & "</cbc:Note>")
             End If
         End If
 
@@ -450,8 +447,7 @@ Partial Public Class Xml
                 ' A "-" note separates the vehicle labels from the notes before them.
                 sb.Append("<cbc:Note>-</cbc:Note>")
                 For Each etiket In _belge.AracSatis.Etiketler
-                    str = "<cbc:Note>" & XmlMetin(etiket) & "</cbc:Note>"
-                    sb.Append(str)
+                    sb.Append("<cbc:Note>" & XmlMetin(etiket) & "</cbc:Note>")
                 Next
             End If
         End If
@@ -459,8 +455,7 @@ Partial Public Class Xml
         'Yasal Notlar
         If SabitNotlar.GetInstance.Notlar.Count > 0 Then
             For Each n In SabitNotlar.GetInstance.Notlar
-                str = "<cbc:Note>" & XmlMetin(n) & "</cbc:Note>"
-                sb.Append(str)
+                sb.Append("<cbc:Note>" & XmlMetin(n) & "</cbc:Note>")
             Next
         End If
 
@@ -468,8 +463,7 @@ Partial Public Class Xml
         If Not IsNothing(_belge.KullaniNotlari) Then
             If _belge.KullaniNotlari.Notlar.Count > 0 Then
                 For Each n In _belge.KullaniNotlari.Notlar
-                    str = "<cbc:Note>" & XmlMetin(n) & "</cbc:Note>"
-                    sb.Append(str)
+                    sb.Append("<cbc:Note>" & XmlMetin(n) & "</cbc:Note>")
                 Next
             End If
         End If
