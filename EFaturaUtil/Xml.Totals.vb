@@ -483,12 +483,12 @@ Partial Public Class Xml
         Dim ls As New List(Of String)
 
         If _belge.IrsaliyeSiparis.IrsaliyeList.Count > 0 Then
-            For Each i In _belge.IrsaliyeSiparis.IrsaliyeList
+            For Each irsaliye In _belge.IrsaliyeSiparis.IrsaliyeList
                 ' References without a document number are skipped.
-                If i.BelgeNo.NotEmpty Then
+                If irsaliye.BelgeNo.NotEmpty Then
                     ls.Add("<cac:DespatchDocumentReference>")
-                    ls.Add("<cbc:ID>" & XmlMetin(i.BelgeNo) & "</cbc:ID>")
-                    ls.Add("<cbc:IssueDate>" & GetDateString(i.Tarih) & "</cbc:IssueDate>")
+                    ls.Add("<cbc:ID>" & XmlMetin(irsaliye.BelgeNo) & "</cbc:ID>")
+                    ls.Add("<cbc:IssueDate>" & GetDateString(irsaliye.Tarih) & "</cbc:IssueDate>")
                     ls.Add("</cac:DespatchDocumentReference>")
                 End If
             Next
