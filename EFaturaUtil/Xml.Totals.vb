@@ -364,7 +364,7 @@ Partial Public Class Xml
         For Each s In _belge.Satirlar
 
             Dim muafiyetKodu = s.MuhafiyetKodu
-            Dim tevkifValue = s.TevkifatKodu
+            Dim tevkifatKodu = s.TevkifatKodu
 
             ' Exemption codes 801-812 mark special-base lines and are tested first. A line
             ' carrying both such a code and a withholding code counts only as special base.
@@ -372,7 +372,7 @@ Partial Public Class Xml
             ' zero. Any other positive exemption code except 351 counts as an exemption.
             If muafiyetKodu >= 801 AndAlso muafiyetKodu <= 812 Then
                 ozelMatrahUrun = True
-            ElseIf tevkifValue >= 601 AndAlso tevkifValue <= 650 Then
+            ElseIf tevkifatKodu >= 601 AndAlso tevkifatKodu <= 650 Then
 
                 If _belge.TefkifatToplam > 0 Then
                     tevkifatUrun = True
