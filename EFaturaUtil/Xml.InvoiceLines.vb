@@ -165,8 +165,8 @@ Partial Public Class Xml
         Next
 
         If dovizNotlari.Count > 0 Then
-            For Each linee In dovizNotlari
-                _rowFile.Add(linee)
+            For Each dovizNotu In dovizNotlari
+                _rowFile.Add(dovizNotu)
             Next
         End If
 
