@@ -374,7 +374,7 @@ Partial Public Class Xml
     ''' </summary>
     Private Sub AddLineInvoiceBedelsiz(s As Satir, ByRef satirNo As Integer)
         If s.MiktarBedelsiz = 0 Then Exit Sub
-        Dim bedelsizStr = Aritmetik.GetInstance.YuvarlaMiktar(s.MiktarBedelsiz)
+        Dim bedelsizMiktar = Aritmetik.GetInstance.YuvarlaMiktar(s.MiktarBedelsiz)
 
         satirNo += 1
         _rowFile.Add("<cac:InvoiceLine>")
@@ -382,7 +382,7 @@ Partial Public Class Xml
         SatirNotKuru(s)
         _rowFile.Add("<cbc:Note>ISKONTO:</cbc:Note>")
         SatirNot(s)
-        _rowFile.Add("<cbc:InvoicedQuantity unitCode='" & s.StokBrimListeAd & "'>" & bedelsizStr & "</cbc:InvoicedQuantity>")
+        _rowFile.Add("<cbc:InvoicedQuantity unitCode='" & s.StokBrimListeAd & "'>" & bedelsizMiktar & "</cbc:InvoicedQuantity>")
         _rowFile.Add("<cbc:LineExtensionAmount currencyID='" & _belge.DovizAd & "'>0</cbc:LineExtensionAmount>")
         _rowFile.Add("<cac:AllowanceCharge>")
         _rowFile.Add("<cbc:ChargeIndicator>false</cbc:ChargeIndicator>")
