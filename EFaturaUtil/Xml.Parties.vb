@@ -7,7 +7,7 @@ Partial Public Class Xml
     Implements IDisposable
 #Region "Private Method"
 
-    Private Sub AddDecpatchDocunetReferansOrder(Optional temp As List(Of String) = Nothing)
+    Private Sub AddDespatchDocumentReferenceOrder(Optional temp As List(Of String) = Nothing)
         ' The first order with a document number becomes the OrderReference. Every later one
         ' is written as an AdditionalDocumentReference. If orders exist but none has a
         ' BelgeNo, nothing is written, including temp.

@@ -494,7 +494,7 @@ Partial Public Class Xml
             Next
         End If
 
-        AddDecpatchDocunetReferansOrder(ls)
+        AddDespatchDocumentReferenceOrder(ls)
     End Sub
 
 #End Region

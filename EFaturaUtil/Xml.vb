@@ -436,11 +436,11 @@ Partial Public Class Xml
         If _gonderici.Entegrator.Equals(Entegratorler.Nilvera) Then
             ' For Nilvera the document reference comes before the signature block; every other
             ' integrator gets the reverse order.
-            AddDecpatchDocunetReferansOrder(Nothing)
+            AddDespatchDocumentReferenceOrder(Nothing)
             IrsaliyeAddSignature()
         Else
             IrsaliyeAddSignature()
-            AddDecpatchDocunetReferansOrder(Nothing)
+            AddDespatchDocumentReferenceOrder(Nothing)
         End If
 
         IrsaliyeAddDespatchSupplierParty()
