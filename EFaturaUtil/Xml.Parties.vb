@@ -7,10 +7,10 @@ Partial Public Class Xml
     Implements IDisposable
 #Region "Private Method"
 
-    Private Sub AddDespatchDocumentReferenceOrder(Optional temp As List(Of String) = Nothing)
+    Private Sub AddDespatchDocumentReferenceOrder(Optional irsaliyeReferanslari As List(Of String) = Nothing)
         ' The first order with a document number becomes the OrderReference. Every later one
         ' is written as an AdditionalDocumentReference. If orders exist but none has a
-        ' BelgeNo, nothing is written, including temp.
+        ' BelgeNo, nothing is written, including irsaliyeReferanslari.
         If _belge.IrsaliyeSiparis.SiparisList.Count > 0 Then
             Dim elemanSayisi As Integer = 0
             For Each order As Siparis In _belge.IrsaliyeSiparis.SiparisList
@@ -21,10 +21,10 @@ Partial Public Class Xml
                         _rowFile.Add("<cbc:IssueDate>" & GetDateString(order.Tarih) & "</cbc:IssueDate>")
                         _rowFile.Add("</cac:OrderReference>")
                         elemanSayisi = elemanSayisi + 1
-                        ' temp goes straight after the first OrderReference, so its lines sit
-                        ' between the order reference and the additional references.
-                        If Not IsNothing(temp) Then
-                            _rowFile.AddRange(temp)
+                        ' irsaliyeReferanslari go straight after the first OrderReference, so
+                        ' their lines sit between the order reference and the additional references.
+                        If Not IsNothing(irsaliyeReferanslari) Then
+                            _rowFile.AddRange(irsaliyeReferanslari)
                         End If
                     Else
                         _rowFile.Add("<cac:AdditionalDocumentReference>")
@@ -35,10 +35,10 @@ Partial Public Class Xml
                 End If
             Next
         Else
-            ' With no orders at all, temp is written on its own, at the point where the order
-            ' reference would have gone.
-            If Not IsNothing(temp) AndAlso temp.Count > 0 Then
-                _rowFile.AddRange(temp)
+            ' With no orders at all, irsaliyeReferanslari are written on their own, at the point
+            ' where the order reference would have gone.
+            If Not IsNothing(irsaliyeReferanslari) AndAlso irsaliyeReferanslari.Count > 0 Then
+                _rowFile.AddRange(irsaliyeReferanslari)
             End If
         End If
     End Sub
