@@ -151,7 +151,7 @@ Partial Public Class Xml
 	End Sub
 
 	Private Sub AddFisBilgileriFatura(belgeTipi As String, fisDetayRowCount As Integer)
-		_addXslt()
+		AddXslt()
 
 		_rowFile.Add("<Invoice xmlns='urn:oasis:names:specification:ubl:schema:xsd:Invoice-2' xmlns:xsi='http://www.w3.org/2001/XMLSchema-instance' xmlns:cac='urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2' xmlns:ext='urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2' xmlns:ds='http://www.w3.org/2000/09/xmldsig#' xmlns:xades='http://uri.etsi.org/01903/v1.3.2#' xmlns:cbc='urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2'>")
 		_rowFile.Add("<ext:UBLExtensions><ext:UBLExtension><ext:ExtensionContent/></ext:UBLExtension></ext:UBLExtensions><cbc:UBLVersionID>2.1</cbc:UBLVersionID><cbc:CustomizationID>TR1.2</cbc:CustomizationID>")
@@ -262,7 +262,7 @@ Partial Public Class Xml
 	End Sub
 
 
-	Private Sub _addXslt()
+	Private Sub AddXslt()
 
 		Dim path As String = "general.xslt"
 
@@ -321,7 +321,7 @@ Partial Public Class Xml
 	''' elements are written.
 	''' </summary>
 	Private Sub AddFisBilgileriArsiv(belgeTipi As String, fisDetayRowCount As Integer)
-		_addXslt()
+		AddXslt()
 
 		_rowFile.Add("<Invoice xmlns='urn:oasis:names:specification:ubl:schema:xsd:Invoice-2' xmlns:xsi='http://www.w3.org/2001/XMLSchema-instance' xmlns:cac='urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2' xmlns:ext='urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2' xmlns:ds='http://www.w3.org/2000/09/xmldsig#' xmlns:xades='http://uri.etsi.org/01903/v1.3.2#' xmlns:cbc='urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2'>")
 		_rowFile.Add("<ext:UBLExtensions><ext:UBLExtension><ext:ExtensionContent/></ext:UBLExtension></ext:UBLExtensions><cbc:UBLVersionID>2.1</cbc:UBLVersionID><cbc:CustomizationID>TR1.2</cbc:CustomizationID>")
