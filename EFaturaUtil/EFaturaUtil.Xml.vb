@@ -362,20 +362,20 @@ Partial Public Class Xml
 			If _belge.AlisBelgeTarihi.ExEmpty Then
 				Throw New Utility.UtilityException(" Alış tarihi girmediniz ", "Xml.Iade", True)
 			End If
-			_billingReference(_belge.AlisBelgeNo, _belge.GetAlisDateString())
+			AddBillingReference(_belge.AlisBelgeNo, _belge.GetAlisDateString())
 
 
 			If Not _belge.AlisBelgeNo2.ExEmpty AndAlso Not _belge.AlisBelgeTarihi2.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo2, _belge.GetAlisDateString2())
+				AddBillingReference(_belge.AlisBelgeNo2, _belge.GetAlisDateString2())
 			End If
 			If Not _belge.AlisBelgeNo3.ExEmpty AndAlso Not _belge.AlisBelgeTarihi3.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo3, _belge.GetAlisDateString3())
+				AddBillingReference(_belge.AlisBelgeNo3, _belge.GetAlisDateString3())
 			End If
 			If Not _belge.AlisBelgeNo4.ExEmpty AndAlso Not _belge.AlisBelgeTarihi4.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo4, _belge.GetAlisDateString4())
+				AddBillingReference(_belge.AlisBelgeNo4, _belge.GetAlisDateString4())
 			End If
 			If Not _belge.AlisBelgeNo5.ExEmpty AndAlso Not _belge.AlisBelgeTarihi5.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo5, _belge.GetAlisDateString5())
+				AddBillingReference(_belge.AlisBelgeNo5, _belge.GetAlisDateString5())
 			End If
 		End If
 	End Sub
@@ -383,7 +383,7 @@ Partial Public Class Xml
 	''' <summary>
 	''' belgeTarihi is written as given, so callers pass an already formatted date string.
 	''' </summary>
-	Private Sub _billingReference(belgeNo As String, belgeTarihi As String)
+	Private Sub AddBillingReference(belgeNo As String, belgeTarihi As String)
 		_rowFile.Add("<cac:BillingReference>")
 		_rowFile.Add("<cac:InvoiceDocumentReference>")
 		_rowFile.Add("<cbc:ID>" & XmlMetin(belgeNo) & "</cbc:ID>")
