@@ -221,8 +221,6 @@ Partial Public Class Xml
     End Sub
 
     Private Sub bayiNo()
-        ' Each Replace maps a symbol to a space, so a symbol between two words still splits
-        ' them in Dogrumu. For example, "Ali+Veli" becomes "Ali Veli", which is two words.
         If Not _belge.Alici.BayiNo.ExEmpty Then
 
             _rowFile.Add("<cac:PartyIdentification>")
@@ -611,6 +609,8 @@ Public Class AdBilgisiYeterlimi
 
     Private Function AdTemizele(kod As String) As String
 
+        ' Each Replace maps a symbol to a space, so a symbol between two words still splits
+        ' them in Dogrumu. For example, "Ali+Veli" becomes "Ali Veli", which is two words.
         kod = Replace(kod, "'", " ")
         kod = Replace(kod, "<", " ")
         kod = Replace(kod, "é", " ")
