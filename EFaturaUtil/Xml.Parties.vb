@@ -570,12 +570,12 @@ Public Class AdBilgisiYeterlimi
         End If
         ' Consecutive spaces produce empty entries. These count as all-equal in
         ' AdTumHarflerEsit, so they do not inflate the count.
-        Dim h = Split(value, " ")
-        If h.Length <= 1 Then
+        Dim kelimeler = Split(value, " ")
+        If kelimeler.Length <= 1 Then
             Return False
         End If
         Dim sayisi As Integer
-        sayisi += h.Count(Function(s) Not AdTumHarflerEsit(s))
+        sayisi += kelimeler.Count(Function(s) Not AdTumHarflerEsit(s))
         If sayisi <= 1 Then
             Return False
         Else
