@@ -607,41 +607,41 @@ Public Class AdBilgisiYeterlimi
         Return True
     End Function
 
-    Private Function AdTemizele(kod As String) As String
+    Private Function AdTemizele(ad As String) As String
 
         ' Each Replace maps a symbol to a space, so a symbol between two words still splits
         ' them in Dogrumu. For example, "Ali+Veli" becomes "Ali Veli", which is two words.
-        kod = Replace(kod, "'", " ")
-        kod = Replace(kod, "<", " ")
-        kod = Replace(kod, "é", " ")
-        kod = Replace(kod, "!", " ")
-        kod = Replace(kod, ">", " ")
-        kod = Replace(kod, "£", " ")
-        kod = Replace(kod, "^", " ")
-        kod = Replace(kod, "#", " ")
-        kod = Replace(kod, "+", " ")
-        kod = Replace(kod, "$", " ")
+        ad = Replace(ad, "'", " ")
+        ad = Replace(ad, "<", " ")
+        ad = Replace(ad, "é", " ")
+        ad = Replace(ad, "!", " ")
+        ad = Replace(ad, ">", " ")
+        ad = Replace(ad, "£", " ")
+        ad = Replace(ad, "^", " ")
+        ad = Replace(ad, "#", " ")
+        ad = Replace(ad, "+", " ")
+        ad = Replace(ad, "$", " ")
 
-        kod = Replace(kod, "%", " ")
-        kod = Replace(kod, "½", " ")
-        kod = Replace(kod, "&", " ")
-        kod = Replace(kod, "/", " ")
-        kod = Replace(kod, "{", " ")
-        kod = Replace(kod, "(", " ")
-        kod = Replace(kod, "[", " ")
-        kod = Replace(kod, ")", " ")
-        kod = Replace(kod, ")", " ")
-        kod = Replace(kod, "=", " ")
-        kod = Replace(kod, "}", " ")
-        kod = Replace(kod, "?", " ")
-        kod = Replace(kod, "\", " ")
-        kod = Replace(kod, "|", " ")
-        kod = Replace(kod, "-", " ")
-        kod = Replace(kod, "&", " ")
+        ad = Replace(ad, "%", " ")
+        ad = Replace(ad, "½", " ")
+        ad = Replace(ad, "&", " ")
+        ad = Replace(ad, "/", " ")
+        ad = Replace(ad, "{", " ")
+        ad = Replace(ad, "(", " ")
+        ad = Replace(ad, "[", " ")
+        ad = Replace(ad, ")", " ")
+        ad = Replace(ad, ")", " ")
+        ad = Replace(ad, "=", " ")
+        ad = Replace(ad, "}", " ")
+        ad = Replace(ad, "?", " ")
+        ad = Replace(ad, "\", " ")
+        ad = Replace(ad, "|", " ")
+        ad = Replace(ad, "-", " ")
+        ad = Replace(ad, "&", " ")
         ' Only CRLF pairs are replaced. A lone line feed stays inside the word.
-        kod = Replace(kod, vbCrLf, " ")
+        ad = Replace(ad, vbCrLf, " ")
 
-        Return kod
+        Return ad
 
     End Function
 
