@@ -188,25 +188,25 @@ Partial Public Class Xml
             _belge.Alici.Adi = ". " & _belge.Alici.Adi
         End If
 
-        Dim adi As String()
-        adi = _belge.Alici.Adi.Split(" "c)
+        Dim adParcalari As String()
+        adParcalari = _belge.Alici.Adi.Split(" "c)
         Dim soyadi As String
-        Dim sayac = adi.Length - 1
+        Dim sayac = adParcalari.Length - 1
         ' The surname is the last space-separated part. One trailing space leaves an empty
         ' last part, so the code steps back once. With "JOHN SMITH " the parts are "JOHN",
         ' "SMITH" and "", giving surname "SMITH". Two trailing spaces still leave it empty,
         ' and the check below throws.
-        soyadi = adi(sayac).Trim()
+        soyadi = adParcalari(sayac).Trim()
         If soyadi.IsEmpty Then
             sayac -= 1
-            soyadi = adi(sayac)
+            soyadi = adParcalari(sayac)
         End If
 
         Dim isim = String.Empty
         ' The first name joins every part before the surname, each preceded by a space. Trim
         ' below removes the leading one.
         For i = 0 To sayac - 1
-            isim = isim & " " & adi(i)
+            isim = isim & " " & adParcalari(i)
         Next i
         If soyadi.IsEmpty Then Throw New UtilityException((_belge.Alici.Adi & "  Müsterisi İSİM bilgisi yetersiz"), "Xml.AddPerson", True)
         _rowFile.Add("<cac:Person>")
