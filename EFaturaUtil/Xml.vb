@@ -138,9 +138,9 @@ Partial Public Class Xml
     Private Sub AddTaxTotalAdisyon()
         ' The header TaxAmount is rounded from KdvToplam, not summed from the per-rate subtotals
         ' written below.
-        Dim paraHesap As Decimal = Aritmetik.GetInstance.Yuvarla(_belge.KdvToplam)
+        Dim toplamKdv As Decimal = Aritmetik.GetInstance.Yuvarla(_belge.KdvToplam)
         _rowFile.Add("<cac:TaxTotal>")
-        _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & paraHesap & "</cbc:TaxAmount>")
+        _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & toplamKdv & "</cbc:TaxAmount>")
 
         ' One TaxSubtotal is written per entry in Kdvler. If Kdvler is empty, the TaxTotal holds
         ' only the header amount.
