@@ -151,7 +151,7 @@ Partial Public Class Xml
 	End Sub
 
 	Private Sub AddFisBilgileriFatura(belgeTipi As String, fisDetayRowCount As Integer)
-		_addXslt()
+		AddXslt()
 
 		_rowFile.Add("<Invoice xmlns='urn:oasis:names:specification:ubl:schema:xsd:Invoice-2' xmlns:xsi='http://www.w3.org/2001/XMLSchema-instance' xmlns:cac='urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2' xmlns:ext='urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2' xmlns:ds='http://www.w3.org/2000/09/xmldsig#' xmlns:xades='http://uri.etsi.org/01903/v1.3.2#' xmlns:cbc='urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2'>")
 		_rowFile.Add("<ext:UBLExtensions><ext:UBLExtension><ext:ExtensionContent/></ext:UBLExtension></ext:UBLExtensions><cbc:UBLVersionID>2.1</cbc:UBLVersionID><cbc:CustomizationID>TR1.2</cbc:CustomizationID>")
@@ -262,7 +262,7 @@ Partial Public Class Xml
 	End Sub
 
 
-	Private Sub _addXslt()
+	Private Sub AddXslt()
 
 		Dim path As String = "general.xslt"
 
@@ -321,7 +321,7 @@ Partial Public Class Xml
 	''' elements are written.
 	''' </summary>
 	Private Sub AddFisBilgileriArsiv(belgeTipi As String, fisDetayRowCount As Integer)
-		_addXslt()
+		AddXslt()
 
 		_rowFile.Add("<Invoice xmlns='urn:oasis:names:specification:ubl:schema:xsd:Invoice-2' xmlns:xsi='http://www.w3.org/2001/XMLSchema-instance' xmlns:cac='urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2' xmlns:ext='urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2' xmlns:ds='http://www.w3.org/2000/09/xmldsig#' xmlns:xades='http://uri.etsi.org/01903/v1.3.2#' xmlns:cbc='urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2'>")
 		_rowFile.Add("<ext:UBLExtensions><ext:UBLExtension><ext:ExtensionContent/></ext:UBLExtension></ext:UBLExtensions><cbc:UBLVersionID>2.1</cbc:UBLVersionID><cbc:CustomizationID>TR1.2</cbc:CustomizationID>")
@@ -362,20 +362,20 @@ Partial Public Class Xml
 			If _belge.AlisBelgeTarihi.ExEmpty Then
 				Throw New Utility.UtilityException(" Alış tarihi girmediniz ", "Xml.Iade", True)
 			End If
-			_billingReference(_belge.AlisBelgeNo, _belge.GetAlisDateString())
+			AddBillingReference(_belge.AlisBelgeNo, _belge.GetAlisDateString())
 
 
 			If Not _belge.AlisBelgeNo2.ExEmpty AndAlso Not _belge.AlisBelgeTarihi2.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo2, _belge.GetAlisDateString2())
+				AddBillingReference(_belge.AlisBelgeNo2, _belge.GetAlisDateString2())
 			End If
 			If Not _belge.AlisBelgeNo3.ExEmpty AndAlso Not _belge.AlisBelgeTarihi3.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo3, _belge.GetAlisDateString3())
+				AddBillingReference(_belge.AlisBelgeNo3, _belge.GetAlisDateString3())
 			End If
 			If Not _belge.AlisBelgeNo4.ExEmpty AndAlso Not _belge.AlisBelgeTarihi4.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo4, _belge.GetAlisDateString4())
+				AddBillingReference(_belge.AlisBelgeNo4, _belge.GetAlisDateString4())
 			End If
 			If Not _belge.AlisBelgeNo5.ExEmpty AndAlso Not _belge.AlisBelgeTarihi5.ExEmpty Then
-				_billingReference(_belge.AlisBelgeNo5, _belge.GetAlisDateString5())
+				AddBillingReference(_belge.AlisBelgeNo5, _belge.GetAlisDateString5())
 			End If
 		End If
 	End Sub
@@ -383,7 +383,7 @@ Partial Public Class Xml
 	''' <summary>
 	''' belgeTarihi is written as given, so callers pass an already formatted date string.
 	''' </summary>
-	Private Sub _billingReference(belgeNo As String, belgeTarihi As String)
+	Private Sub AddBillingReference(belgeNo As String, belgeTarihi As String)
 		_rowFile.Add("<cac:BillingReference>")
 		_rowFile.Add("<cac:InvoiceDocumentReference>")
 		_rowFile.Add("<cbc:ID>" & XmlMetin(belgeNo) & "</cbc:ID>")

@@ -127,7 +127,7 @@ Partial Public Class Xml
         ' data value that XmlMetin does not escape, such as the table name, becomes a double
         ' quote as well.
         For i As Integer = 0 To _rowFile.Count - 1
-            _rowFile.Item(i) = _rowFile.Item(i).ToString().Replace("'", Chr(34))
+            _rowFile.Item(i) = _rowFile.Item(i).Replace("'", ControlChars.Quote)
         Next
 
         _xmlDonus.DosyaOlustur(_rowFile)
@@ -138,9 +138,9 @@ Partial Public Class Xml
     Private Sub AddTaxTotalAdisyon()
         ' The header TaxAmount is rounded from KdvToplam, not summed from the per-rate subtotals
         ' written below.
-        Dim paraHesap As Decimal = Aritmetik.GetInstance.Yuvarla(_belge.KdvToplam)
+        Dim toplamKdv As Decimal = Aritmetik.GetInstance.Yuvarla(_belge.KdvToplam)
         _rowFile.Add("<cac:TaxTotal>")
-        _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & paraHesap & "</cbc:TaxAmount>")
+        _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & toplamKdv & "</cbc:TaxAmount>")
 
         ' One TaxSubtotal is written per entry in Kdvler. If Kdvler is empty, the TaxTotal holds
         ' only the header amount.
@@ -185,7 +185,7 @@ Partial Public Class Xml
 
         _rowFile.Add("</Invoice>")
         For i As Integer = 0 To _rowFile.Count - 1
-            _rowFile.Item(i) = _rowFile.Item(i).ToString.Replace("'", Chr(34))
+            _rowFile.Item(i) = _rowFile.Item(i).Replace("'", ControlChars.Quote)
         Next
 
         _xmlDonus.DosyaOlustur(_rowFile)
@@ -436,11 +436,11 @@ Partial Public Class Xml
         If _gonderici.Entegrator.Equals(Entegratorler.Nilvera) Then
             ' For Nilvera the document reference comes before the signature block; every other
             ' integrator gets the reverse order.
-            AddDecpatchDocunetReferansOrder(Nothing)
+            AddDespatchDocumentReferenceOrder(Nothing)
             IrsaliyeAddSignature()
         Else
             IrsaliyeAddSignature()
-            AddDecpatchDocunetReferansOrder(Nothing)
+            AddDespatchDocumentReferenceOrder(Nothing)
         End If
 
         IrsaliyeAddDespatchSupplierParty()
@@ -451,7 +451,7 @@ Partial Public Class Xml
 
         _rowFile.Add("</DespatchAdvice>")
         For i As Integer = 0 To _rowFile.Count - 1
-            _rowFile.Item(i) = _rowFile.Item(i).ToString.Replace("'", Chr(34))
+            _rowFile.Item(i) = _rowFile.Item(i).Replace("'", ControlChars.Quote)
         Next
 
         _xmlDonus.DosyaOlustur(_rowFile)

@@ -7,10 +7,10 @@ Partial Public Class Xml
     Implements IDisposable
 #Region "Private Method"
 
-    Private Sub AddDecpatchDocunetReferansOrder(Optional temp As List(Of String) = Nothing)
+    Private Sub AddDespatchDocumentReferenceOrder(Optional irsaliyeReferanslari As List(Of String) = Nothing)
         ' The first order with a document number becomes the OrderReference. Every later one
         ' is written as an AdditionalDocumentReference. If orders exist but none has a
-        ' BelgeNo, nothing is written, including temp.
+        ' BelgeNo, nothing is written, including irsaliyeReferanslari.
         If _belge.IrsaliyeSiparis.SiparisList.Count > 0 Then
             Dim elemanSayisi As Integer = 0
             For Each order As Siparis In _belge.IrsaliyeSiparis.SiparisList
@@ -21,10 +21,10 @@ Partial Public Class Xml
                         _rowFile.Add("<cbc:IssueDate>" & GetDateString(order.Tarih) & "</cbc:IssueDate>")
                         _rowFile.Add("</cac:OrderReference>")
                         elemanSayisi = elemanSayisi + 1
-                        ' temp goes straight after the first OrderReference, so its lines sit
-                        ' between the order reference and the additional references.
-                        If Not IsNothing(temp) Then
-                            _rowFile.AddRange(temp)
+                        ' irsaliyeReferanslari go straight after the first OrderReference, so
+                        ' their lines sit between the order reference and the additional references.
+                        If Not IsNothing(irsaliyeReferanslari) Then
+                            _rowFile.AddRange(irsaliyeReferanslari)
                         End If
                     Else
                         _rowFile.Add("<cac:AdditionalDocumentReference>")
@@ -35,10 +35,10 @@ Partial Public Class Xml
                 End If
             Next
         Else
-            ' With no orders at all, temp is written on its own, at the point where the order
-            ' reference would have gone.
-            If Not IsNothing(temp) AndAlso temp.Count > 0 Then
-                _rowFile.AddRange(temp)
+            ' With no orders at all, irsaliyeReferanslari are written on their own, at the point
+            ' where the order reference would have gone.
+            If Not IsNothing(irsaliyeReferanslari) AndAlso irsaliyeReferanslari.Count > 0 Then
+                _rowFile.AddRange(irsaliyeReferanslari)
             End If
         End If
     End Sub
@@ -221,8 +221,6 @@ Partial Public Class Xml
     End Sub
 
     Private Sub bayiNo()
-        ' Each Replace maps a symbol to a space, so a symbol between two words still splits
-        ' them in Dogrumu. For example, "Ali+Veli" becomes "Ali Veli", which is two words.
         If Not _belge.Alici.BayiNo.ExEmpty Then
 
             _rowFile.Add("<cac:PartyIdentification>")
@@ -572,12 +570,12 @@ Public Class AdBilgisiYeterlimi
         End If
         ' Consecutive spaces produce empty entries. These count as all-equal in
         ' AdTumHarflerEsit, so they do not inflate the count.
-        Dim h = Split(value, " ")
-        If h.Length <= 1 Then
+        Dim kelimeler = Split(value, " ")
+        If kelimeler.Length <= 1 Then
             Return False
         End If
         Dim sayisi As Integer
-        sayisi += h.Count(Function(s) Not AdTumHarflerEsit(s))
+        sayisi += kelimeler.Count(Function(s) Not AdTumHarflerEsit(s))
         If sayisi <= 1 Then
             Return False
         Else
@@ -609,39 +607,41 @@ Public Class AdBilgisiYeterlimi
         Return True
     End Function
 
-    Private Function AdTemizele(kod As String) As String
+    Private Function AdTemizele(ad As String) As String
 
-        kod = Replace(kod, "'", " ")
-        kod = Replace(kod, "<", " ")
-        kod = Replace(kod, "é", " ")
-        kod = Replace(kod, "!", " ")
-        kod = Replace(kod, ">", " ")
-        kod = Replace(kod, "£", " ")
-        kod = Replace(kod, "^", " ")
-        kod = Replace(kod, "#", " ")
-        kod = Replace(kod, "+", " ")
-        kod = Replace(kod, "$", " ")
+        ' Each Replace maps a symbol to a space, so a symbol between two words still splits
+        ' them in Dogrumu. For example, "Ali+Veli" becomes "Ali Veli", which is two words.
+        ad = Replace(ad, "'", " ")
+        ad = Replace(ad, "<", " ")
+        ad = Replace(ad, "é", " ")
+        ad = Replace(ad, "!", " ")
+        ad = Replace(ad, ">", " ")
+        ad = Replace(ad, "£", " ")
+        ad = Replace(ad, "^", " ")
+        ad = Replace(ad, "#", " ")
+        ad = Replace(ad, "+", " ")
+        ad = Replace(ad, "$", " ")
 
-        kod = Replace(kod, "%", " ")
-        kod = Replace(kod, "½", " ")
-        kod = Replace(kod, "&", " ")
-        kod = Replace(kod, "/", " ")
-        kod = Replace(kod, "{", " ")
-        kod = Replace(kod, "(", " ")
-        kod = Replace(kod, "[", " ")
-        kod = Replace(kod, ")", " ")
-        kod = Replace(kod, ")", " ")
-        kod = Replace(kod, "=", " ")
-        kod = Replace(kod, "}", " ")
-        kod = Replace(kod, "?", " ")
-        kod = Replace(kod, "\", " ")
-        kod = Replace(kod, "|", " ")
-        kod = Replace(kod, "-", " ")
-        kod = Replace(kod, "&", " ")
+        ad = Replace(ad, "%", " ")
+        ad = Replace(ad, "½", " ")
+        ad = Replace(ad, "&", " ")
+        ad = Replace(ad, "/", " ")
+        ad = Replace(ad, "{", " ")
+        ad = Replace(ad, "(", " ")
+        ad = Replace(ad, "[", " ")
+        ad = Replace(ad, ")", " ")
+        ad = Replace(ad, ")", " ")
+        ad = Replace(ad, "=", " ")
+        ad = Replace(ad, "}", " ")
+        ad = Replace(ad, "?", " ")
+        ad = Replace(ad, "\", " ")
+        ad = Replace(ad, "|", " ")
+        ad = Replace(ad, "-", " ")
+        ad = Replace(ad, "&", " ")
         ' Only CRLF pairs are replaced. A lone line feed stays inside the word.
-        kod = Replace(kod, vbCrLf, " ")
+        ad = Replace(ad, vbCrLf, " ")
 
-        Return kod
+        Return ad
 
     End Function
 

@@ -149,7 +149,7 @@ Partial Public Class Xml
         ' literals into valid attribute quoting, so it must run after the last line is added and
         ' before DosyaOlustur.
         For i = 0 To (_rowFile.Count) - 1
-            _rowFile.Item(i) = _rowFile (i).ToString.Replace("'", """")
+            _rowFile.Item(i) = _rowFile (i).Replace("'", """")
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus
@@ -188,25 +188,25 @@ Partial Public Class Xml
             _belge.Alici.Adi = ". " & _belge.Alici.Adi
         End If
 
-        Dim adi As String()
-        adi = _belge.Alici.Adi.Split(" "c)
+        Dim adParcalari As String()
+        adParcalari = _belge.Alici.Adi.Split(" "c)
         Dim soyadi As String
-        Dim sayac = adi.Length - 1
+        Dim sayac = adParcalari.Length - 1
         ' The surname is the last space-separated part. One trailing space leaves an empty
         ' last part, so the code steps back once. With "JOHN SMITH " the parts are "JOHN",
         ' "SMITH" and "", giving surname "SMITH". Two trailing spaces still leave it empty,
         ' and the check below throws.
-        soyadi = adi(sayac).ToString().Trim()
+        soyadi = adParcalari(sayac).Trim()
         If soyadi.IsEmpty Then
             sayac -= 1
-            soyadi = adi(sayac).ToString()
+            soyadi = adParcalari(sayac)
         End If
 
         Dim isim = String.Empty
         ' The first name joins every part before the surname, each preceded by a space. Trim
         ' below removes the leading one.
         For i = 0 To sayac - 1
-            isim = isim & " " & adi(i)
+            isim = isim & " " & adParcalari(i)
         Next i
         If soyadi.IsEmpty Then Throw New UtilityException((_belge.Alici.Adi & "  Müsterisi İSİM bilgisi yetersiz"), "Xml.AddPerson", True)
         _rowFile.Add("<cac:Person>")
@@ -400,7 +400,7 @@ Partial Public Class Xml
     Public Function GetCaprazKur(tarih As String) As Decimal
         ' Single quotes in the date are doubled so the value stays inside the quoted literal
         ' passed to FARKLI_DOVIZ_KURU.
-        Return (DataLayer.GetInstance.GetValue(Of Decimal)((Convert.ToString("EXEC FARKLI_DOVIZ_KURU @TARIH = '") & Replace(tarih, "'", "''")) + "'"))
+        Return DataLayer.GetInstance.GetValue(Of Decimal)("EXEC FARKLI_DOVIZ_KURU @TARIH = '" & Replace(tarih, "'", "''") & "'")
     End Function
 
     Private Sub XmlFileCreateControl()
@@ -499,7 +499,7 @@ Partial Public Class Xml
         End If
         _rowFile.Add("</Invoice>")
         For i = 0 To (_rowFile.Count) - 1
-            _rowFile.Item(i) = _rowFile (i).ToString.Replace("'", """")
+            _rowFile.Item(i) = _rowFile (i).Replace("'", """")
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus
@@ -581,7 +581,7 @@ Partial Public Class Xml
         End If
         _rowFile.Add("</Invoice>")
         For i = 0 To (_rowFile.Count) - 1
-            _rowFile.Item(i) = _rowFile (i).ToString.Replace("'", """")
+            _rowFile.Item(i) = _rowFile (i).Replace("'", """")
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus

@@ -48,10 +48,10 @@ Partial Public Class Xml
             _rowFile.Add("<cbc:TaxableAmount currencyID='" & _belge.DovizAd & "'>" & _
                         Aritmetik.GetInstance.YuvarlaSatir(s.HesaplananTutar).ToString() & "</cbc:TaxableAmount>")
 
-            ' Receiver type 11 with sub-type 18 or 21 recomputes VAT from Tutar and the stock
+            ' An IlacTemin receiver with sub-type 18 or 21 recomputes VAT from Tutar and the stock
             ' rate, for example 1000 / 100 * 18 = 180. Its Percent comes from StokVergiOrani
             ' instead of KdvToptanOran.
-            If _belge.Alici.EFaturaTipId = CType(11, Enumlar.BelgeGonderimSekli) AndAlso _belge.FisAltTipi.In(18, 21) Then
+            If _belge.Alici.EFaturaTipId = Enumlar.BelgeGonderimSekli.IlacTemin AndAlso _belge.FisAltTipi.In(18, 21) Then
                 Dim realKdv = (s.Tutar / 100) * s.StokVergiOrani
 
                 _rowFile.Add("<cbc:TaxAmount currencyID='" & _belge.DovizAd & "'>" & realKdv.ToString() & "</cbc:TaxAmount>")
@@ -165,8 +165,8 @@ Partial Public Class Xml
         Next
 
         If dovizNotlari.Count > 0 Then
-            For Each linee In dovizNotlari
-                _rowFile.Add(linee)
+            For Each dovizNotu In dovizNotlari
+                _rowFile.Add(dovizNotu)
             Next
         End If
 
@@ -374,7 +374,7 @@ Partial Public Class Xml
     ''' </summary>
     Private Sub AddLineInvoiceBedelsiz(s As Satir, ByRef satirNo As Integer)
         If s.MiktarBedelsiz = 0 Then Exit Sub
-        Dim bedelsizStr = Aritmetik.GetInstance.YuvarlaMiktar(s.MiktarBedelsiz)
+        Dim bedelsizMiktar = Aritmetik.GetInstance.YuvarlaMiktar(s.MiktarBedelsiz)
 
         satirNo += 1
         _rowFile.Add("<cac:InvoiceLine>")
@@ -382,7 +382,7 @@ Partial Public Class Xml
         SatirNotKuru(s)
         _rowFile.Add("<cbc:Note>ISKONTO:</cbc:Note>")
         SatirNot(s)
-        _rowFile.Add("<cbc:InvoicedQuantity unitCode='" & s.StokBrimListeAd & "'>" & bedelsizStr & "</cbc:InvoicedQuantity>")
+        _rowFile.Add("<cbc:InvoicedQuantity unitCode='" & s.StokBrimListeAd & "'>" & bedelsizMiktar & "</cbc:InvoicedQuantity>")
         _rowFile.Add("<cbc:LineExtensionAmount currencyID='" & _belge.DovizAd & "'>0</cbc:LineExtensionAmount>")
         _rowFile.Add("<cac:AllowanceCharge>")
         _rowFile.Add("<cbc:ChargeIndicator>false</cbc:ChargeIndicator>")

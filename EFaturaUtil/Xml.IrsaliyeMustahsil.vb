@@ -19,11 +19,11 @@ Partial Public Class Xml
         ' root element. A custom Xslt is used only if it is non-empty and contains ".xslt";
         ' otherwise general.xslt is used.
         If _gonderici.Entegrator.Equals(Entegratorler.Uyumsoft) Then
-            Dim xstl As String = "general.xslt"
+            Dim xslt As String = "general.xslt"
             If _gonderici.Xslt.ExNotEmpty AndAlso _gonderici.Xslt.Contains(".xslt") Then
-                xstl = _gonderici.Xslt
+                xslt = _gonderici.Xslt
             End If
-            _rowFile.Add("<?xml-stylesheet type='text/xsl' href='" & xstl & "'?>")
+            _rowFile.Add("<?xml-stylesheet type='text/xsl' href='" & xslt & "'?>")
         End If
 
         _rowFile.Add("<DespatchAdvice xmlns:cbc='urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2' xmlns:cac='urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2' xmlns:xades='http://uri.etsi.org/01903/v1.3.2#' xmlns:xsi='http://www.w3.org/2001/XMLSchema-instance' xmlns:ext='urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2' xmlns:ds='http://www.w3.org/2000/09/xmldsig#' xsi:schemaLocation='urn:oasis:names:specification:ubl:schema:xsd:DespatchAdvice-2 UBL-DespatchAdvice-2.1.xsd' xmlns='urn:oasis:names:specification:ubl:schema:xsd:DespatchAdvice-2'>")
@@ -58,28 +58,24 @@ Partial Public Class Xml
     End Sub
     Private Function IrsaliyeGetNote() As String
         Dim sb = New StringBuilder()
-        Dim akylyNot As String = Sabitler.ClearText(_belge.Aciklama, False)
+        Dim aciklama As String = Sabitler.ClearText(_belge.Aciklama, False)
 
         ' A "-" note always comes before the description note, and both appear only when the
         ' cleaned description is non-empty.
-        If akylyNot.NotEmpty Then
+        If aciklama.NotEmpty Then
             sb.Append("<cbc:Note>-</cbc:Note>")
-            Dim akyly = "<cbc:Note>" & akylyNot & "</cbc:Note>"
-            sb.Append(akyly)
+            sb.Append("<cbc:Note>" & aciklama & "</cbc:Note>")
         End If
         If _belge.Alici.MusteriKodumuz.NotEmpty Then
-            Dim not1 = "<cbc:Note>Satıcı Müşteri Kodu :" & _belge.Alici.MusteriKodumuz & "</cbc:Note>"
-            sb.Append(not1)
+            sb.Append("<cbc:Note>Satıcı Müşteri Kodu :" & _belge.Alici.MusteriKodumuz & "</cbc:Note>")
         End If
         If _belge.SevkNedeni.NotEmpty Then
-            Dim not1 = "<cbc:Note>Sevk Nedeni:" & _belge.SevkNedeni & "</cbc:Note>"
-            sb.Append(not1)
+            sb.Append("<cbc:Note>Sevk Nedeni:" & _belge.SevkNedeni & "</cbc:Note>")
         End If
         ' User notes are appended as they are, without ClearText, after the fixed notes.
         If Not IsNothing(_belge) AndAlso Not IsNothing(_belge.KullaniNotlari) AndAlso Not IsNothing(_belge.KullaniNotlari.Notlar) AndAlso _belge.KullaniNotlari.Notlar.Count > 0 Then
-            For Each ad In _belge.KullaniNotlari.Notlar
-                Dim n = "<cbc:Note>" & ad & "</cbc:Note>"
-                sb.Append(n)
+            For Each n In _belge.KullaniNotlari.Notlar
+                sb.Append("<cbc:Note>" & n & "</cbc:Note>")
             Next
         End If
         Return sb.ToString()
@@ -336,7 +332,7 @@ Partial Public Class Xml
             ' Every attribute in this document is written with single quotes, and this pass turns
             ' them into double quotes. It has to run after the last row is added and before
             ' DosyaOlustur writes the file, so anything added later would keep its single quotes.
-            _rowFile(i) = _rowFile(i).ToString.Replace("'", ControlChars.Quote)
+            _rowFile(i) = _rowFile(i).Replace("'", ControlChars.Quote)
         Next
         _xmlDonus.DosyaOlustur(_rowFile)
         Return _xmlDonus
