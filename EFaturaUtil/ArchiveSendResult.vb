@@ -2,7 +2,6 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Security.Cryptography.X509Certificates.X509Certificate2
 Imports System.Security.Cryptography
-Imports EFaturaUtil.Utils
 Imports Newtonsoft.Json.Serialization
 
 ''' <summary>

@@ -4,10 +4,8 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports System.Text
-Imports EFaturaUtil.RESTBeldelix
 Imports Newtonsoft.Json
 Imports RestSharp
-Imports Utility.Extensions
 ''' <summary>
 ''' Singleton client for the e-document service. Every address starts as the test address, and the
 ''' constructor swaps them all to live ones. One shared token serves the calls of the sender it
