@@ -182,7 +182,7 @@ Public Class HttpSuper
     ''' </summary>
     ''' <returns></returns>
     Public Async Function InvoiceCustomerList(gonderici As GondericiInfo) As Task(Of InvoiceCustomerListResult)
-        Dim sonuc = New InvoiceCustomerListResponse With
+        Dim obj = New InvoiceCustomerListResponse With
             {
                 .userType = "EInvoice",
                 .aliasType = "PK"
@@ -190,19 +190,19 @@ Public Class HttpSuper
 
         ' ExecuteAsync returns an empty text when no token is available or the request throws,
         ' which DeserializeObject reads as Nothing, here and in every method below.
-        Dim text = Await ExecuteAsync(_invoiceCustomerListApi, sonuc, gonderici)
+        Dim text = Await ExecuteAsync(_invoiceCustomerListApi, obj, gonderici)
         Dim result As InvoiceCustomerListResult = JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
         Return result
 
     End Function
 
     Public Async Function InvoiceIsCustomer(identifier As String, gonderici As GondericiInfo) As Task(Of InvoiceIsCustomerResult)
-        Dim sonuc = New InvoiceIsCustomerResponse With
+        Dim obj = New InvoiceIsCustomerResponse With
             {
                 .identifier = identifier
             }
 
-        Dim text = Await ExecuteAsync(_invoiceIsCustomerApi, sonuc, gonderici)
+        Dim text = Await ExecuteAsync(_invoiceIsCustomerApi, obj, gonderici)
         Dim result As InvoiceIsCustomerResult = JsonConvert.DeserializeObject(Of InvoiceIsCustomerResult)(text)
         Return result
 
@@ -210,8 +210,8 @@ Public Class HttpSuper
 
     Public Async Function InvoiceSendAcceptReject(gonderici As GondericiInfo, uid As String, isAccept As Boolean) As Task(Of InvoiceSendAcceptRejectResult)
         ' A rejection always sends this fixed reason text; callers cannot supply their own.
-        Dim sonuc = If(isAccept, InvoiceSendAcceptRejectResponse.Accept(uid), InvoiceSendAcceptRejectResponse.Reject(uid, "Fatura kabul edilmemiştir."))
-        Dim text = Await ExecuteAsync(_invoiceSendAcceptRejectApi, sonuc, gonderici)
+        Dim obj = If(isAccept, InvoiceSendAcceptRejectResponse.Accept(uid), InvoiceSendAcceptRejectResponse.Reject(uid, "Fatura kabul edilmemiştir."))
+        Dim text = Await ExecuteAsync(_invoiceSendAcceptRejectApi, obj, gonderici)
         Dim result As InvoiceSendAcceptRejectResult = JsonConvert.DeserializeObject(Of InvoiceSendAcceptRejectResult)(text)
         Return result
 
@@ -416,14 +416,14 @@ Public Class HttpSuper
 
     '' Irsall
     Public Async Function DespatchCustomerList(gonderici As GondericiInfo) As Task(Of InvoiceCustomerListResult)
-        Dim sonuc = New InvoiceCustomerListResponse With
+        Dim obj = New InvoiceCustomerListResponse With
            {
                .userType = "EDespatch",
                .aliasType = "PK"
            }
 
         ' Same user list endpoint as InvoiceCustomerList; only userType differs.
-        Dim text = Await ExecuteAsync(_invoiceCustomerListApi, sonuc, gonderici)
+        Dim text = Await ExecuteAsync(_invoiceCustomerListApi, obj, gonderici)
         Dim result As InvoiceCustomerListResult = JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
         Return result
     End Function
