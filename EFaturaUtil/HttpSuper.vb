@@ -191,8 +191,7 @@ Public Class HttpSuper
         ' ExecuteAsync returns an empty text when no token is available or the request throws,
         ' which DeserializeObject reads as Nothing, here and in every method below.
         Dim text = Await ExecuteAsync(_invoiceCustomerListApi, obj, gonderici)
-        Dim result As InvoiceCustomerListResult = JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
 
     End Function
 
@@ -203,8 +202,7 @@ Public Class HttpSuper
             }
 
         Dim text = Await ExecuteAsync(_invoiceIsCustomerApi, obj, gonderici)
-        Dim result As InvoiceIsCustomerResult = JsonConvert.DeserializeObject(Of InvoiceIsCustomerResult)(text)
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceIsCustomerResult)(text)
 
     End Function
 
@@ -212,8 +210,7 @@ Public Class HttpSuper
         ' A rejection always sends this fixed reason text; callers cannot supply their own.
         Dim obj = If(isAccept, InvoiceSendAcceptRejectResponse.Accept(uid), InvoiceSendAcceptRejectResponse.Reject(uid, "Fatura kabul edilmemiştir."))
         Dim text = Await ExecuteAsync(_invoiceSendAcceptRejectApi, obj, gonderici)
-        Dim result As InvoiceSendAcceptRejectResult = JsonConvert.DeserializeObject(Of InvoiceSendAcceptRejectResult)(text)
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceSendAcceptRejectResult)(text)
 
     End Function
     ''' <summary>
@@ -227,8 +224,7 @@ Public Class HttpSuper
         Dim obj = New InvoiceGetDocumenListResponse(kacGunlukBelgeAlinacak)
 
         Dim text = Await ExecuteAsync(_invoiceGetDocumentListApi, obj, gonderici)
-        Dim result As InvoiceGetDocumentListResult = JsonConvert.DeserializeObject(Of InvoiceGetDocumentListResult)(text)
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceGetDocumentListResult)(text)
 
     End Function
 
@@ -256,9 +252,7 @@ Public Class HttpSuper
 
         ' The invoice send reply is read into the same ArchiveSendResult type that the e-archive
         ' and e-receipt sends use.
-        Dim result2 As ArchiveSendResult = JsonConvert.DeserializeObject(Of ArchiveSendResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of ArchiveSendResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
     ''' <summary>
@@ -283,9 +277,7 @@ Public Class HttpSuper
         Dim obj = New InvoiceGetRespons(uid, If(isGelen, "Incoming", "Outgoing"), type)
 
         Dim text = Await ExecuteAsync(_invoiceGetApi, obj, gonderici)
-        Dim result As InvoiceGetResult = JsonConvert.DeserializeObject(Of InvoiceGetResult)(text, EBelgeConsts.JsonNullSetting)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceGetResult)(text, EBelgeConsts.JsonNullSetting)
     End Function
 
 
@@ -295,9 +287,7 @@ Public Class HttpSuper
         Dim obj = New ArciveGetRespons(uid, type)
 
         Dim text = Await ExecuteAsync(_archiveGetApi, obj, gonderici)
-        Dim result As ArciveGetResult = JsonConvert.DeserializeObject(Of ArciveGetResult)(text, EBelgeConsts.JsonNullSetting)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of ArciveGetResult)(text, EBelgeConsts.JsonNullSetting)
     End Function
 
     Public Async Function ArchivevSend(gonderici As GondericiInfo, xml As XmlDonus) As Task(Of ArchiveSendResult)
@@ -314,9 +304,7 @@ Public Class HttpSuper
 
         Dim result = Await ExecuteAsync(_archivevSendApi, obj, gonderici)
 
-        Dim result2 As ArchiveSendResult = JsonConvert.DeserializeObject(Of ArchiveSendResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of ArchiveSendResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
 
@@ -324,8 +312,7 @@ Public Class HttpSuper
     ''' Plain GET with no Authorization header, so it needs no token and never triggers AuthAsync.
     ''' </summary>
     Public Async Function ArchivevTest() As Task(Of String)
-        Dim result = Await ExecuteGetAsync(_archiveTestApi)
-        Return result
+        Return Await ExecuteGetAsync(_archiveTestApi)
     End Function
 
 #Region "EFIS"
@@ -344,9 +331,7 @@ Public Class HttpSuper
 
         Dim result = Await ExecuteAsync(_efisSendApi, obj, gonderici)
 
-        Dim result2 As ArchiveSendResult = JsonConvert.DeserializeObject(Of ArchiveSendResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of ArchiveSendResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
 
@@ -362,18 +347,14 @@ Public Class HttpSuper
         Dim obj = New InvoiceGetStatusRespons(uid)
 
         Dim text = Await ExecuteAsync(_invoiceGetStatusApi, obj, gonderici)
-        Dim result As InvoiceGetStatusResult = JsonConvert.DeserializeObject(Of InvoiceGetStatusResult)(text, EBelgeConsts.JsonNullSetting)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceGetStatusResult)(text, EBelgeConsts.JsonNullSetting)
     End Function
 
     Public Async Function ArchiveGetStatus(gonderici As GondericiInfo, uid As List(Of String)) As Task(Of InvoiceGetStatusResult)
         Dim obj = New ArchiveGetStatusResponse(uid)
 
         Dim text = Await ExecuteAsync(_archiveGetStatusApi, obj, gonderici)
-        Dim result As InvoiceGetStatusResult = JsonConvert.DeserializeObject(Of InvoiceGetStatusResult)(text, EBelgeConsts.JsonNullSetting)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceGetStatusResult)(text, EBelgeConsts.JsonNullSetting)
     End Function
 
     Public Async Function AdisyonSend(gonderici As GondericiInfo, xml As XmlDonus) As Task(Of AdisyonSendResult)
@@ -383,9 +364,7 @@ Public Class HttpSuper
                 .documentData = Base64Encode(xml.Xml)
             }
         Dim result = Await ExecuteAsync(_adisyonSendApi, obj, gonderici)
-        Dim result2 As AdisyonSendResult = JsonConvert.DeserializeObject(Of AdisyonSendResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of AdisyonSendResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
     ''' <summary>
@@ -408,9 +387,7 @@ Public Class HttpSuper
 
         Dim result = Await ExecuteAsync(_despatchSendApi, obj, gonderici)
 
-        Dim result2 As DespatchSendResult = JsonConvert.DeserializeObject(Of DespatchSendResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of DespatchSendResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
 
@@ -424,16 +401,14 @@ Public Class HttpSuper
 
         ' Same user list endpoint as InvoiceCustomerList; only userType differs.
         Dim text = Await ExecuteAsync(_invoiceCustomerListApi, obj, gonderici)
-        Dim result As InvoiceCustomerListResult = JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
-        Return result
+        Return JsonConvert.DeserializeObject(Of InvoiceCustomerListResult)(text)
     End Function
 
     Public Async Function DespatchGetDocumentList(gonderici As GondericiInfo, kacGunlukBelgeAlinacak As Integer) As Task(Of DespatchGetDocumentListResult)
         Dim obj = New DespatchGetDocumentListResponse(kacGunlukBelgeAlinacak)
 
         Dim text = Await ExecuteAsync(_despatchGetDocumentListApi, obj, gonderici)
-        Dim result As DespatchGetDocumentListResult = JsonConvert.DeserializeObject(Of DespatchGetDocumentListResult)(text)
-        Return result
+        Return JsonConvert.DeserializeObject(Of DespatchGetDocumentListResult)(text)
 
     End Function
 
@@ -441,9 +416,7 @@ Public Class HttpSuper
         Dim obj = New DespatchGetResponse(uid, If(isGelen, "Incoming", "Outgoing"), type)
 
         Dim text = Await ExecuteAsync(_despatchGetApi, obj, gonderici)
-        Dim result As DespatchGetResult = JsonConvert.DeserializeObject(Of DespatchGetResult)(text, EBelgeConsts.JsonNullSetting)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of DespatchGetResult)(text, EBelgeConsts.JsonNullSetting)
 
     End Function
 
@@ -454,16 +427,12 @@ Public Class HttpSuper
         Dim obj = New DespatGetStatusResponse(uid)
 
         Dim text = Await ExecuteAsync(_despatGetStatusApi, obj, gonderici)
-        Dim result As DespatGetStatusResult = JsonConvert.DeserializeObject(Of DespatGetStatusResult)(text, EBelgeConsts.JsonNullSetting)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of DespatGetStatusResult)(text, EBelgeConsts.JsonNullSetting)
     End Function
     Public Async Function DespatRed(gonderici As GondericiInfo, uid As String, rejectReason As String) As Task(Of DespatRedResult)
         Dim obj = New DespatRedResponse(uid, rejectReason)
         Dim result = Await ExecuteAsync(_despatRedApi, obj, gonderici)
-        Dim result2 As DespatRedResult = JsonConvert.DeserializeObject(Of DespatRedResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of DespatRedResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
     'Return response(HTTP 200 OK)
@@ -474,9 +443,7 @@ Public Class HttpSuper
     Public Async Function DespatKabul(gonderici As GondericiInfo, uid As String) As Task(Of DespatKabulResult)
         Dim obj = New DespatKabulResponse(uid)
         Dim result = Await ExecuteAsync(_despatKabulApi, obj, gonderici)
-        Dim result2 As DespatKabulResult = JsonConvert.DeserializeObject(Of DespatKabulResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of DespatKabulResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
     'Return response(HTTP 200 OK)
@@ -493,9 +460,7 @@ Public Class HttpSuper
                 .receiptAdviceData = Base64Encode(xml)
             }
         Dim result = Await ExecuteAsync(_despatKismiKabulApi, obj, gonderici)
-        Dim result2 As DespatKismiKabulResult = JsonConvert.DeserializeObject(Of DespatKismiKabulResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of DespatKismiKabulResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
     ''' <summary>
@@ -511,18 +476,14 @@ Public Class HttpSuper
             }
         Dim result = Await ExecuteAsync(_mustahsilSendApi, obj, gonderici)
 
-        Dim result2 As MustahsilSendResult = JsonConvert.DeserializeObject(Of MustahsilSendResult)(result, EBelgeConsts.JsonNullSetting)
-
-        Return result2
+        Return JsonConvert.DeserializeObject(Of MustahsilSendResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
     Public Async Function MustahsilGet(gonderici As GondericiInfo, uid As String, type As String) As Task(Of MustahsilGetResult)
         Dim obj = New MustahsilGetResponse(uid, type)
 
         Dim text = Await ExecuteAsync(_mustahsilGetApi, obj, gonderici)
-        Dim result As MustahsilGetResult = JsonConvert.DeserializeObject(Of MustahsilGetResult)(text, EBelgeConsts.JsonNullSetting)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of MustahsilGetResult)(text, EBelgeConsts.JsonNullSetting)
     End Function
 
     ''' <summary>
