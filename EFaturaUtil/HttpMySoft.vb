@@ -154,8 +154,7 @@ Public Class HttpMySoft
                 Return Nothing
             End If
 
-            Dim result As InvoiceCustomerListResultMySoft = JsonConvert.DeserializeObject(Of InvoiceCustomerListResultMySoft)(resutData)
-            Return result
+            Return JsonConvert.DeserializeObject(Of InvoiceCustomerListResultMySoft)(resutData)
         Catch ex As Exception
             Log.GetInstance.Log(ex.Message, "Status : " & If(Not (IsNothing(resutData)), resutData, ex.Message))
             Return Nothing
@@ -170,8 +169,6 @@ Public Class HttpMySoft
         Dim result As String = String.Empty
         _tokenKey = gonderici.Key
         Try
-            Dim path As String = _autPath
-
             Dim client = New RestClient(_autPath)
             Dim request As New RestRequest(method:=Method.POST)
             request.AddHeader("Content-Type", "application/x-www-form-urlencoded")
@@ -370,9 +367,7 @@ Public Class HttpMySoft
                 client.DefaultRequestHeaders.Add("Authorization", $"Bearer {_token.access_token}")
 
                 Dim Sonuc As HttpResponseMessage = Await client.PostAsync(path, Stringpayload)
-                Dim TextResult As String = Await Sonuc.Content.ReadAsStringAsync()
-
-                Return TextResult
+                Return Await Sonuc.Content.ReadAsStringAsync()
             End Using
         Catch ex As Exception
             Log.GetInstance.Log(ex.Message, "")
