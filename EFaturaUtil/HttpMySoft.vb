@@ -85,10 +85,10 @@ Public Class HttpMySoft
     Private Sub GetCustomerAfterValue(result As InvoiceCustomerListResultMySoft, gonderici As GondericiInfo)
         If Not IsNothing(result) AndAlso result.succeed Then
             If result.afterValue > 0 Then
-                Dim result2 As InvoiceCustomerListResultMySoft = ExecuteGetCustomerList(result.afterValue, gonderici)
-                If Not IsNothing(result2) AndAlso result2.data.Count > 0 Then
-                    result.data.AddRange(result2.data)
-                    result.afterValue = result2.afterValue
+                Dim nextPage As InvoiceCustomerListResultMySoft = ExecuteGetCustomerList(result.afterValue, gonderici)
+                If Not IsNothing(nextPage) AndAlso nextPage.data.Count > 0 Then
+                    result.data.AddRange(nextPage.data)
+                    result.afterValue = nextPage.afterValue
                     ' Example: page one holds 500 rows with afterValue 812 and page two holds 120
                     ' rows with afterValue 0. The merged data then has 620 rows, and this call
                     ' sees 0 and stops.
