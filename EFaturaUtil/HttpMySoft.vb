@@ -35,20 +35,20 @@ Public Class HttpMySoft
     Private _invoiceSendPath As String = "https://edocumentapitest.mysoft.com.tr/api/InvoiceOutbox/invoiceOutboxWithUblXml"
     Private _redPath As String = "https://edocumentapitest.mysoft.com.tr/api/InvoiceInbox/denyInvoice?invoiceETTN={0}&rejectReason={1}"
     Private _kabulPath As String = "https://edocumentapitest.mysoft.com.tr/api/InvoiceInbox/acceptInvoice?invoiceETTN="
-    Private _invoiceGetDocumentListPaht = "https://edocumentapitest.mysoft.com.tr/api/InvoiceInbox/getNewInvoiceInboxWithHeaderInfoList"
+    Private _invoiceGetDocumentListPath = "https://edocumentapitest.mysoft.com.tr/api/InvoiceInbox/getNewInvoiceInboxWithHeaderInfoList"
     Private _invoiceGetPdfGelen = "https://edocumentapitest.mysoft.com.tr/api/InvoiceInbox/getInvoiceInboxPdfAsZip?invoiceETTN="
     Private _invoiceGetPdfGiden = "https://edocumentapitest.mysoft.com.tr/api/InvoiceOutbox/getInvoiceOutboxPdfAsZip?invoiceETTN="
     Private _invoiceGetUblGelen = "https://edocumentapitest.mysoft.com.tr/api/InvoiceInbox/getInvoiceInboxUBLXMLAsZip?invoiceETTN="
     Private _invoiceGetUblGiden = "https://edocumentapitest.mysoft.com.tr/api/InvoiceOutbox/getInvoiceOutboxXMLAsZip?invoiceETTN="
     Private _invoiceGetStatusPath = "https://edocumentapitest.mysoft.com.tr/api/InvoiceOutbox/getInvoiceOutboxStatus?invoiceETTN="
-    Private _daspatcheSendPath As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/despatchOutboxWithUblXml"
-    Private _daspatcheSendYanitPath As String = "https://edocumentapitest.mysoft.com.tr/api/ReceiptOutbox/receiptOutboxWithUblXml"
-    Private _daspatcheGetPdfGiden As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxPdfAsZip?despatchETTN="
-    Private _daspatcheGetPdfGelen As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchInbox/getDespatchInboxPdfAsZip?despatchETTN="
-    Private _daspatcheGetUblGiden As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxUBLXMLAsZip?despatchETTN="
-    Private _daspatcheGetUblGelen As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchInbox/getDespatchInboxUBLXMLAsZip?despatchETTN="
-    Private _daspatcheGetDocumentListPaht = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxWithHeaderInfoList"
-    Private _daspatchGetStatusPath = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxStatus?despatchETTN="
+    Private _despatchSendPath As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/despatchOutboxWithUblXml"
+    Private _despatchSendYanitPath As String = "https://edocumentapitest.mysoft.com.tr/api/ReceiptOutbox/receiptOutboxWithUblXml"
+    Private _despatchGetPdfGiden As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxPdfAsZip?despatchETTN="
+    Private _despatchGetPdfGelen As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchInbox/getDespatchInboxPdfAsZip?despatchETTN="
+    Private _despatchGetUblGiden As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxUBLXMLAsZip?despatchETTN="
+    Private _despatchGetUblGelen As String = "https://edocumentapitest.mysoft.com.tr/api/DespatchInbox/getDespatchInboxUBLXMLAsZip?despatchETTN="
+    Private _despatchGetDocumentListPath = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxWithHeaderInfoList"
+    Private _despatchGetStatusPath = "https://edocumentapitest.mysoft.com.tr/api/DespatchOutbox/getDespatchOutboxStatus?despatchETTN="
 
     ''' <summary>
     ''' Once a token with isSuccessed True is held, later calls for the same sender reuse it until
@@ -211,7 +211,7 @@ Public Class HttpMySoft
     Public Async Function InvoiceGetDocumentList(gonderici As GondericiInfo, kacGunlukBelgeAlinacak As Integer) As Task(Of InvoiceGetDocumentMyResult)
         ' The constructor argument is the number of days of documents to request.
         Dim obj As New InvoivceGetDocumentResponse(kacGunlukBelgeAlinacak)
-        Dim result As String = Await ExecuteAsync(Of InvoivceGetDocumentResponse)(_invoiceGetDocumentListPaht, obj, gonderici)
+        Dim result As String = Await ExecuteAsync(Of InvoivceGetDocumentResponse)(_invoiceGetDocumentListPath, obj, gonderici)
 
         Return JsonConvert.DeserializeObject(Of InvoiceGetDocumentMyResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
@@ -284,7 +284,7 @@ Public Class HttpMySoft
     ''' <summary>  Gönder </summary> 
     Public Async Function DespatchSend(gonderici As GondericiInfo, xml As XmlDonus, receiverPkAlias As String) As Task(Of SendDecpatchResult)
         Dim obj As New SendDecpatchResponse With {.despatchAdviceTypeUblString = Zip(xml.Xml), .prefix = xml.Prefix, .pkAlias = receiverPkAlias}
-        Dim result As String = Await ExecuteAsync(_daspatcheSendPath, obj, gonderici)
+        Dim result As String = Await ExecuteAsync(_despatchSendPath, obj, gonderici)
 
         Return JsonConvert.DeserializeObject(Of SendDecpatchResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
@@ -296,7 +296,7 @@ Public Class HttpMySoft
         ' A receipt reply takes raw XML instead of an XmlDonus, so the prefix comes from the
         ' optional argument and defaults to empty.
         Dim obj As New SendDecpatchYanitResponse With {.receiptAdviceTypeUblString = Zip(xml), .prefix = prefix, .pkAlias = receiverPkAlias}
-        Dim result As String = Await ExecuteAsync(_daspatcheSendYanitPath, obj, gonderici)
+        Dim result As String = Await ExecuteAsync(_despatchSendYanitPath, obj, gonderici)
 
         Return JsonConvert.DeserializeObject(Of SendDecpatchYanitResult)(result, EBelgeConsts.JsonNullSetting)
     End Function
@@ -307,9 +307,9 @@ Public Class HttpMySoft
     Public Async Function DespatchGetPdf(gonderici As GondericiInfo, uid As String, isGelen As Boolean) As Task(Of GetZipRequest)
         Dim result As String = String.Empty
         If isGelen Then
-            result = ExecuteGet(_daspatcheGetPdfGelen & uid, gonderici)
+            result = ExecuteGet(_despatchGetPdfGelen & uid, gonderici)
         Else
-            result = ExecuteGet(_daspatcheGetPdfGiden & uid, gonderici)
+            result = ExecuteGet(_despatchGetPdfGiden & uid, gonderici)
         End If
 
         Return JsonConvert.DeserializeObject(Of GetZipRequest)(result, EBelgeConsts.JsonNullSetting)
@@ -318,9 +318,9 @@ Public Class HttpMySoft
     Public Async Function DespatchGetUbl(gonderici As GondericiInfo, uid As String, isGelen As Boolean) As Task(Of GetZipRequest)
         Dim result As String = String.Empty
         If isGelen Then
-            result = ExecuteGet(_daspatcheGetUblGelen & uid, gonderici)
+            result = ExecuteGet(_despatchGetUblGelen & uid, gonderici)
         Else
-            result = ExecuteGet(_daspatcheGetUblGiden & uid, gonderici)
+            result = ExecuteGet(_despatchGetUblGiden & uid, gonderici)
         End If
 
         Return JsonConvert.DeserializeObject(Of GetZipRequest)(result, EBelgeConsts.JsonNullSetting)
@@ -330,7 +330,7 @@ Public Class HttpMySoft
 
 #Region "Arşiv Sevk İralesı Status"
     Public Async Function DespatchGetStatus(gonderici As GondericiInfo, uid As String) As Task(Of DespatcGetStatusResultMySoft)
-        Dim result As String = ExecuteGet(_daspatchGetStatusPath & uid, gonderici)
+        Dim result As String = ExecuteGet(_despatchGetStatusPath & uid, gonderici)
         Return JsonConvert.DeserializeObject(Of DespatcGetStatusResultMySoft)(result, EBelgeConsts.JsonNullSetting)
     End Function
 
@@ -340,7 +340,7 @@ Public Class HttpMySoft
 
     Public Async Function DespatchGetDocumentList(gonderici As GondericiInfo, kacGunlukBelgeAlinacak As Integer) As Task(Of DespacthGetDocumentMyResult)
         Dim obj As New DespatchGetDocumentResponse(kacGunlukBelgeAlinacak)
-        Dim result As String = Await ExecuteAsync(_daspatcheGetDocumentListPaht, obj, gonderici)
+        Dim result As String = Await ExecuteAsync(_despatchGetDocumentListPath, obj, gonderici)
 
         Return JsonConvert.DeserializeObject(Of DespacthGetDocumentMyResult)(result, EBelgeConsts.JsonNullSetting)
     End Function

@@ -158,7 +158,7 @@ Public Class HttpMySoftTests
     <Fact>
     Public Async Function UnreachableHostGivesNoResult() As Task
         Dim my As New HttpMySoft()
-        For Each alan In {"_kabulPath", "_invoiceGetDocumentListPaht"}
+        For Each alan In {"_kabulPath", "_invoiceGetDocumentListPath"}
             GetType(HttpMySoft).GetField(alan, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(my, "https://127.0.0.1:1/")
         Next
         Assert.Null(Await my.Kabul(_g, Guid.NewGuid.ToString))
