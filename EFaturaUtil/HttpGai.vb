@@ -15,13 +15,13 @@ Public Class HttpGai
 
     Private _token As GaiResponseToken
     Private _tokenKey As String
-    Private _tempPah As String
+    Private _tempPath As String
 
 #Region "Path"
     Private _loginPath As String = "https://integration-test.gai.com.tr/api/IntegrationKullanici/Login"
     Private _customerPath As String = "https://integration-test.gai.com.tr/api/IntegrationGibKullaniciListe/CheckUser"
     Private _gibInvoiceCustomerListPath As String = "https://integration-test.gai.com.tr/api/IntegrationGibKullaniciListe/GetGibUserListFile"
-    Private _getCustometPath = "https://integration-test.gai.com.tr/api/IntegrationGibKullaniciListe/CheckUserDetail"
+    Private _getCustomerPath = "https://integration-test.gai.com.tr/api/IntegrationGibKullaniciListe/CheckUserDetail"
 
     Private _sendInvoicePath = "https://integration-test.gai.com.tr/api/IntegrationGidenFatura/CreateUbl"
     Private _getInvoiceListPath = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/GetAllNewInboxInvoice"
@@ -34,9 +34,9 @@ Public Class HttpGai
     Private _gtGidenPdfPath = "https://integration-test.gai.com.tr/api/IntegrationGidenFatura/DownloadOutboxInvoice"
     Private _gtGelenPdfPath = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/DownloadInboxInvoice"
 
-    Private _dtInvoiceRedKAbul = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/SendInvoiceResponse"
+    Private _invoiceRedKabulPath = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/SendInvoiceResponse"
 
-    Private _gtInfoviceSaveData = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/IsMarkReadInvoice"
+    Private _invoiceSaveDataPath = "https://integration-test.gai.com.tr/api/IntegrationGelenFatura/IsMarkReadInvoice"
 
 #End Region
 
@@ -63,7 +63,7 @@ Public Class HttpGai
             _customerPath = _customerPath.Replace("-test", "")
             _gibInvoiceCustomerListPath = _gibInvoiceCustomerListPath.Replace("-test", "")
 
-            _getCustometPath = _getCustometPath.Replace("-test", "")
+            _getCustomerPath = _getCustomerPath.Replace("-test", "")
             _sendInvoicePath = _sendInvoicePath.Replace("-test", "")
             _getInvoiceListPath = _getInvoiceListPath.Replace("-test", "")
             _invoiceGetStatusPath = _invoiceGetStatusPath.Replace("-test", "")
@@ -74,15 +74,15 @@ Public Class HttpGai
             _gtGidenPdfPath = _gtGidenPdfPath.Replace("-test", "")
             _gtGelenPdfPath = _gtGelenPdfPath.Replace("-test", "")
 
-            _dtInvoiceRedKAbul = _dtInvoiceRedKAbul.Replace("-test", "")
+            _invoiceRedKabulPath = _invoiceRedKabulPath.Replace("-test", "")
 
-            _gtInfoviceSaveData = _gtInfoviceSaveData.Replace("-test", "")
+            _invoiceSaveDataPath = _invoiceSaveDataPath.Replace("-test", "")
 
         End If
-        ' _tempPah has no other assignment, so this always sets it to the Temp folder under
+        ' _tempPath has no other assignment, so this always sets it to the Temp folder under
         ' EBelgeConsts.Klasor.
-        If _tempPah.ExEmpty Then
-            _tempPah = System.IO.Path.Combine(EBelgeConsts.GetInstance.Klasor, "Temp")
+        If _tempPath.ExEmpty Then
+            _tempPath = System.IO.Path.Combine(EBelgeConsts.GetInstance.Klasor, "Temp")
         End If
     End Sub
 
@@ -116,13 +116,13 @@ Public Class HttpGai
 
     Public Async Function Red(ByVal gonderici As GondericiInfo, ByVal uid As String) As Task(Of GaiResponse(Of String))
         Dim request = GaiRequestSetStatus.Red(uid)
-        Dim retval = Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _dtInvoiceRedKAbul, request)
+        Dim retval = Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _invoiceRedKabulPath, request)
         Return retval
     End Function
 
     Public Async Function Kabul(ByVal gonderici As GondericiInfo, ByVal uid As String) As Task(Of GaiResponse(Of String))
         Dim request = GaiRequestSetStatus.Kabul(uid)
-        Dim retval = Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _dtInvoiceRedKAbul, request)
+        Dim retval = Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _invoiceRedKabulPath, request)
         Return retval
     End Function
 
@@ -134,7 +134,7 @@ Public Class HttpGai
 
 
     Public Async Function SetInvoiceSaveDate(ByVal gonderici As GondericiInfo, gaiRequestInvoiceSaveData As GaiRequestInvoiceSaveData) As Task(Of GaiResponse(Of Object))
-        Return Await ExecuteAsync(Of GaiRequestInvoiceSaveData, GaiResponse(Of Object))(gonderici, _gtInfoviceSaveData, gaiRequestInvoiceSaveData)
+        Return Await ExecuteAsync(Of GaiRequestInvoiceSaveData, GaiResponse(Of Object))(gonderici, _invoiceSaveDataPath, gaiRequestInvoiceSaveData)
     End Function
 
     Public Async Function InvoiceSend(ByVal gonderici As GondericiInfo, xml As XmlDonus, receiverPkAlias As String) As Task(Of GaiResponseInvoice)
@@ -159,7 +159,7 @@ Public Class HttpGai
 
     Public Async Function GetCustomerInvoice(ByVal gonderici As GondericiInfo, ByVal vkn As String) As Task(Of String)
         Dim request = New GaiRequestHasCustomer(vkn, "Invoice")
-        Dim retval = Await ExecuteAsync(Of GaiRequestHasCustomer, GaiResponse(Of GibResponseCostomerDto))(gonderici, _getCustometPath, request)
+        Dim retval = Await ExecuteAsync(Of GaiRequestHasCustomer, GaiResponse(Of GibResponseCostomerDto))(gonderici, _getCustomerPath, request)
 
         ' If the call failed or the number is not registered, there is no title and Nothing is
         ' returned.
@@ -177,17 +177,17 @@ Public Class HttpGai
         ' A failed call gives no list, as the other calls give no result.
         If IsNothing(strList?.data) Then Return Nothing
 
-        Dim xmlPath = IO.Path.Combine(_tempPah, "newUserPkList.xml")
-        Dim zipFilePath = IO.Path.Combine(_tempPah, "userlist.zip")
+        Dim xmlPath = IO.Path.Combine(_tempPath, "newUserPkList.xml")
+        Dim zipFilePath = IO.Path.Combine(_tempPath, "userlist.zip")
         ' Old files are removed first so that an earlier extraction's XML is never parsed as the
         ' new list.
         Utility.Filing.GetInstance.DeleteFile(zipFilePath)
         Utility.Filing.GetInstance.DeleteFile(xmlPath)
-        IO.Directory.CreateDirectory(_tempPah)
+        IO.Directory.CreateDirectory(_tempPath)
         ' The data field is expected to be Base64 of a zip archive. Invalid Base64 throws here,
         ' and this method has no catch.
         IO.File.WriteAllBytes(zipFilePath, System.Convert.FromBase64String(strList.data))
-        Utility.ZipFileManeger.GetInstance.ExtractToDirectory(zipFilePath, _tempPah)
+        Utility.ZipFileManeger.GetInstance.ExtractToDirectory(zipFilePath, _tempPath)
         Dim list As List(Of EFaturaMusteri) = New List(Of EFaturaMusteri)
         ' If the archive holds no newUserPkList.xml, the method returns an empty list instead of
         ' failing.
