@@ -173,9 +173,9 @@ Public Class HttpGai
     End Function
 
     Public Async Function CustomerListAsync(gonderici As GondericiInfo) As Task(Of List(Of EFaturaMusteri))
-        Dim strList = Await ExecuteAsync(Of GaiRequestEmpty, GaiResponse(Of String))(gonderici, _gibInvoiceCustomerListPath, New GaiRequestEmpty)
+        Dim response = Await ExecuteAsync(Of GaiRequestEmpty, GaiResponse(Of String))(gonderici, _gibInvoiceCustomerListPath, New GaiRequestEmpty)
         ' A failed call gives no list, as the other calls give no result.
-        If IsNothing(strList?.data) Then Return Nothing
+        If IsNothing(response?.data) Then Return Nothing
 
         Dim xmlPath = IO.Path.Combine(_tempPath, "newUserPkList.xml")
         Dim zipFilePath = IO.Path.Combine(_tempPath, "userlist.zip")
@@ -186,21 +186,21 @@ Public Class HttpGai
         IO.Directory.CreateDirectory(_tempPath)
         ' The data field is expected to be Base64 of a zip archive. Invalid Base64 throws here,
         ' and this method has no catch.
-        IO.File.WriteAllBytes(zipFilePath, System.Convert.FromBase64String(strList.data))
+        IO.File.WriteAllBytes(zipFilePath, System.Convert.FromBase64String(response.data))
         Utility.ZipFileManeger.GetInstance.ExtractToDirectory(zipFilePath, _tempPath)
         Dim list As List(Of EFaturaMusteri) = New List(Of EFaturaMusteri)
         ' If the archive holds no newUserPkList.xml, the method returns an empty list instead of
         ' failing.
         If File.Exists(xmlPath) Then
             Dim ser = New XmlSerializer(GetType(UserList))
-            Dim mal As UserList
+            Dim users As UserList
             ' The True flag lets a byte-order mark override the UTF-8 default.
             Using sr As IO.TextReader = New IO.StreamReader(xmlPath, Encoding.UTF8, True)
-                mal = ser.Deserialize(sr)
+                users = ser.Deserialize(sr)
             End Using
-            If Not IsNothing(mal) Then
-                For Each item In mal.User
-                    Dim emslak = New EFaturaMusteri With {
+            If Not IsNothing(users) Then
+                For Each item In users.User
+                    Dim musteri = New EFaturaMusteri With {
                             .Aliass = item.Documents.Document.Alias(0).Name,
                             .AliasCrateDate = item.Documents.Document.Alias(0).CreationTime,
                             .FirstCreationTime = item.FirstCreationTime,
@@ -210,7 +210,7 @@ Public Class HttpGai
                             .Type = item.Type,
                             .Name = item.Title
                         }
-                    list.Add(emslak)
+                    list.Add(musteri)
                 Next
             End If
         End If
