@@ -96,40 +96,34 @@ Public Class HttpGai
 
     Public Async Function InvoiceGet(ByVal gonderici As GondericiInfo, ByVal uid As String, ByVal type As String, ByVal isGelen As Boolean) As Task(Of GaiResponse(Of String))
         Dim request = New GaiRequestEttn(uid)
-        Dim retval = Await ExecuteAsync(Of GaiRequestEttn, GaiResponse(Of String))(gonderici, If(isGelen, _gtGelenUblPath, _gtGidenUblPath), request)
-        Return retval
+        Return Await ExecuteAsync(Of GaiRequestEttn, GaiResponse(Of String))(gonderici, If(isGelen, _gtGelenUblPath, _gtGidenUblPath), request)
 
     End Function
 
     Public Async Function InvoiceGetPdf(ByVal gonderici As GondericiInfo, ByVal uid As String, ByVal isGelen As Boolean) As Task(Of GaiResoncePdf)
         Dim request = New GaiRequestPdf(uid)
-        Dim retval = Await ExecuteAsync(Of GaiRequestPdf, GaiResoncePdf)(gonderici, If(isGelen, _gtGelenPdfPath, _gtGidenPdfPath), request)
-        Return retval
+        Return Await ExecuteAsync(Of GaiRequestPdf, GaiResoncePdf)(gonderici, If(isGelen, _gtGelenPdfPath, _gtGidenPdfPath), request)
     End Function
 
     Public Async Function InvoiceGetStatus(ByVal gonderici As GondericiInfo, ByVal uid As List(Of String)) As Task(Of GaiResponse(Of List(Of GaiResponseInvoiseStatus)))
         ' The same identifier list is sent as both refNoList and ettnList.
         Dim request = New GaiRequestInvoigeGetStatus With {.refNoList = uid, .ettnList = uid}
-        Dim retval = Await ExecuteAsync(Of GaiRequestInvoigeGetStatus, GaiResponse(Of List(Of GaiResponseInvoiseStatus)))(gonderici, _invoiceGetStatusPath, request)
-        Return retval
+        Return Await ExecuteAsync(Of GaiRequestInvoigeGetStatus, GaiResponse(Of List(Of GaiResponseInvoiseStatus)))(gonderici, _invoiceGetStatusPath, request)
     End Function
 
     Public Async Function Red(ByVal gonderici As GondericiInfo, ByVal uid As String) As Task(Of GaiResponse(Of String))
         Dim request = GaiRequestSetStatus.Red(uid)
-        Dim retval = Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _invoiceRedKabulPath, request)
-        Return retval
+        Return Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _invoiceRedKabulPath, request)
     End Function
 
     Public Async Function Kabul(ByVal gonderici As GondericiInfo, ByVal uid As String) As Task(Of GaiResponse(Of String))
         Dim request = GaiRequestSetStatus.Kabul(uid)
-        Dim retval = Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _invoiceRedKabulPath, request)
-        Return retval
+        Return Await ExecuteAsync(Of GaiRequestSetStatus, GaiResponse(Of String))(gonderici, _invoiceRedKabulPath, request)
     End Function
 
     Public Async Function GetInvoiceListAsync(ByVal gonderici As GondericiInfo) As Task(Of GaiResponseInvoiceList)
         Dim request = New GaiRequestInvoiceList
-        Dim retval = Await ExecuteAsync(Of GaiRequestInvoiceList, GaiResponseInvoiceList)(gonderici, _getInvoiceListPath, request)
-        Return retval
+        Return Await ExecuteAsync(Of GaiRequestInvoiceList, GaiResponseInvoiceList)(gonderici, _getInvoiceListPath, request)
     End Function
 
 
@@ -261,12 +255,11 @@ Public Class HttpGai
         _tokenKey = gonderici.Key
         Try
             Dim request = New GaiLoginRequest(gonderici.FaturaFirmaKodu, gonderici.FaturaSifre)
-            Dim path = _loginPath
             Dim responseMessage As Http.HttpResponseMessage = Nothing
             Dim json As HttpContent = New StringContent(If(Not IsNothing(request), JsonConvert.SerializeObject(request), ""), Encoding.UTF8, "application/json")
             Using httpClient As New HttpClient
                 httpClient.DefaultRequestHeaders.Accept.Add(New Net.Http.Headers.MediaTypeWithQualityHeaderValue("application/json"))
-                responseMessage = Await httpClient.PostAsync(path, json)
+                responseMessage = Await httpClient.PostAsync(_loginPath, json)
                 contentString = Await responseMessage.Content.ReadAsStringAsync
                 ' Any status other than 200 stores a failed token (status False). The next
                 ' ExecuteAsync call will then try to log in again.
