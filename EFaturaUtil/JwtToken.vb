@@ -4,7 +4,6 @@ Public Class JwtToken
     Public Function hasTokenTime() As Boolean
         ' Minutes from expiration to now. This is negative before expiration, so only a future
         ' expiration returns True.
-        Dim day = DateDiff(DateInterval.Minute, expiration, Date.Now)
-        Return day < 0 'süresi dolmadıysa gecerli token var
+        Return DateDiff(DateInterval.Minute, expiration, Date.Now) < 0 'süresi dolmadıysa gecerli token var
     End Function
 End Class
