@@ -12,10 +12,10 @@ Friend Class ZipManager
     Using zippedStream = New MemoryStream()
       ' leaveOpen is True so zippedStream stays readable once the archive is disposed.
       Using archive = New ZipArchive(zippedStream, ZipArchiveMode.Create, True)
-        Dim zipFile = archive.CreateEntry(fileName)
+        Dim zipEntry = archive.CreateEntry(fileName)
 
         Using originalStream = New MemoryStream(data)
-          Using zipEntryStream = zipFile.Open()
+          Using zipEntryStream = zipEntry.Open()
             originalStream.CopyTo(zipEntryStream)
           End Using
         End Using
@@ -80,8 +80,7 @@ Friend Class ZipManager
             Using unzippedEntryStream = zipEntry.Open()
               Using ms As New MemoryStream()
                 unzippedEntryStream.CopyTo(ms)
-                Dim buffer() As Byte = ms.ToArray()
-                Return buffer
+                Return ms.ToArray()
               End Using
             End Using
           Else
