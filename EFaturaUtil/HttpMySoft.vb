@@ -361,13 +361,13 @@ Public Class HttpMySoft
             End If
 
             ' A Nothing payload is posted as an empty JSON body rather than the text "null".
-            Dim Stringpayload As HttpContent = New StringContent(If(Not (IsNothing(obj)), JsonConvert.SerializeObject(obj), ""), Encoding.UTF8, "application/json")
+            Dim stringContent As HttpContent = New StringContent(If(Not (IsNothing(obj)), JsonConvert.SerializeObject(obj), ""), Encoding.UTF8, "application/json")
             ' A new HttpClient is created and disposed for every post.
             Using client As HttpClient = New HttpClient()
                 client.DefaultRequestHeaders.Add("Authorization", $"Bearer {_token.access_token}")
 
-                Dim Sonuc As HttpResponseMessage = Await client.PostAsync(path, Stringpayload)
-                Return Await Sonuc.Content.ReadAsStringAsync()
+                Dim responseMessage As HttpResponseMessage = Await client.PostAsync(path, stringContent)
+                Return Await responseMessage.Content.ReadAsStringAsync()
             End Using
         Catch ex As Exception
             Log.GetInstance.Log(ex.Message, "")
